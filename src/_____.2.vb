@@ -546,7 +546,7 @@ Public Class 最小外接圆
         For i As Integer = 0 To Points.Length - 1
             If GetDistance(Points(i), Center) > R Then
                 ReDim Preserve CreatPoints(Index)
-                CreatPoints(Index) = Points(i)
+                CreatPoints.SetValue(Points(i), Index)
                 Index += 1
             End If
         Next

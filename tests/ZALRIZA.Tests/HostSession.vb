@@ -1,0 +1,102 @@
+' 测试辅助：在本进程中启动宿主替身（与 acad.exe 同一代码），逐行输入命令和应答，读取命令行输出，
+' 并像用户一样操作弹出的窗体（找到窗体，按其按钮或填其控件）。
+Imports System.Collections.Concurrent
+Imports System.Threading
+Imports System.Windows.Forms
+Imports Autodesk.AutoCAD.ApplicationServices
+
+Public Class HostSession
+    Implements IDisposable
+
+    ''' <summary>测试可以逐行喂入的输入。</summary>
+    Private Class LineReader
+        Inherits TextReader
+        Public ReadOnly Lines As New BlockingCollection(Of String)
+        Public Overrides Function ReadLine() As String
+            Dim l As String = Nothing
+            Return If(Lines.TryTake(l, -1), l, Nothing)
+        End Function
+    End Class
+
+    Private ReadOnly Input As New LineReader
+    Private ReadOnly Output As New StringWriter
+    Private ReadOnly Worker As Thread
+    Public Shared ReadOnly Property PluginFolder As String = Path.GetDirectoryName(GetType(HostSession).Assembly.Location)
+
+    ''' <summary>以图形 drawing 启动宿主并 NETLOAD 插件。</summary>
+    Public Sub New(drawing As String)
+        Dim w = TextWriter.Synchronized(Output)
+        Worker = New Thread(Sub() Host.Run({drawing}, Input, w)) With {.IsBackground = True}
+        Worker.SetApartmentState(ApartmentState.STA)
+        Worker.Start()
+        Send("NETLOAD", Path.Combine(PluginFolder, "ZALRIZA.dll"))
+    End Sub
+
+    Public Sub Send(ParamArray lines As String())
+        For Each l In lines
+            Input.Lines.Add(l)
+        Next
+    End Sub
+
+    Public ReadOnly Property Text As String
+        Get
+            Return Output.ToString
+        End Get
+    End Property
+
+    ''' <summary>等命令行上出现 s。</summary>
+    Public Function WaitFor(s As String, Optional seconds As Integer = 30) As Boolean
+        Dim t = DateTime.Now.AddSeconds(seconds)
+        While DateTime.Now < t
+            If Text.Contains(s) Then Return True
+            Thread.Sleep(50)
+        End While
+        Return False
+    End Function
+
+    ''' <summary>等标题为 title 的窗体出现。</summary>
+    Public Function WaitForForm(title As String, Optional seconds As Integer = 30) As Form
+        Dim t = DateTime.Now.AddSeconds(seconds)
+        While DateTime.Now < t
+            Try
+                Dim f = System.Windows.Forms.Application.OpenForms.Cast(Of Form).FirstOrDefault(Function(x) x.Visible AndAlso x.Text = title)
+                If f IsNot Nothing Then Return f
+            Catch ex As InvalidOperationException
+            End Try
+            Thread.Sleep(50)
+        End While
+        Throw New TimeoutException("窗体未出现: " & title & vbLf & Text)
+    End Function
+
+    ''' <summary>在窗体的界面线程上操作它。</summary>
+    Public Sub OnForm(f As Form, action As Action(Of Form))
+        f.Invoke(Sub() action(f))
+    End Sub
+
+    ''' <summary>按下窗体上文字为 caption 的按钮（消息框的“是/否/确定”也一样）。</summary>
+    Public Sub Press(f As Form, caption As String)
+        OnForm(f, Sub(x) FindButton(x, caption).PerformClick())
+    End Sub
+    Private Shared Function FindButton(c As Control, caption As String) As Button
+        For Each k As Control In c.Controls
+            If TypeOf k Is Button AndAlso k.Text.Replace(" ", "").Replace("&", "") = caption Then Return k
+            Dim b = FindButton(k, caption)
+            If b IsNot Nothing Then Return b
+        Next
+        Return Nothing
+    End Function
+
+    ''' <summary>存盘、退出并等宿主结束；返回全部命令行输出。</summary>
+    Public Function Finish(Optional save As Boolean = True) As String
+        If save Then Send("QSAVE")
+        Send("QUIT")
+        Input.Lines.CompleteAdding()
+        If Not Worker.Join(60000) Then Throw New TimeoutException("宿主未结束:" & vbLf & Text)
+        Return Text
+    End Function
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        If Not Input.Lines.IsAddingCompleted Then Input.Lines.CompleteAdding()
+        Worker.Join(10000)
+    End Sub
+End Class
