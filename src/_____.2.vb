@@ -516,7 +516,7 @@ Public Class 最小外接圆
         If Ent.Eangle > Ent.Sangle Then
             ArcCadEntMinR.Ept = New Autodesk.AutoCAD.Geometry.Point3d(Ent.Center.X + Ent.R * Math.Cos((Ent.Sangle + 180) * Math.PI / 180), Ent.Center.Y + Ent.R * Math.Sin((Ent.Sangle + 180) * Math.PI / 180), 0)
         Else
-            ArcCadEntMinR.Ept = New Autodesk.AutoCAD.Geometry.Point3d(Ent.Center.X + Ent.R * Math.Cos((360 - Ent.Eangle) * Math.PI / 180), Ent.Center.Y + Ent.R * Math.Sin((360 - Ent.Eangle) * Math.PI / 180), 0)
+            ArcCadEntMinR.Ept = New Autodesk.AutoCAD.Geometry.Point3d(Ent.Center.X + Ent.R * Math.Cos((Ent.Sangle + 180) * Math.PI / 180), Ent.Center.Y + Ent.R * Math.Sin((Ent.Sangle + 180) * Math.PI / 180), 0)
         End If
 
     End Function

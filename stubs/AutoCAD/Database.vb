@@ -122,6 +122,17 @@ Namespace Autodesk.AutoCAD.DatabaseServices
     Public Class DBObjectCollection
         Inherits List(Of DBObject)
         Implements IDisposable
+        ''' <summary>按下标遍历，遍历中删去元素不出错（被删元素之后的一个被跳过）。</summary>
+        Public Shadows Function GetEnumerator() As IEnumerator(Of DBObject)
+            Return ByIndex.GetEnumerator
+        End Function
+        Private Iterator Function ByIndex() As IEnumerable(Of DBObject)
+            Dim i = 0
+            While i < Count
+                Yield Me(i)
+                i += 1
+            End While
+        End Function
         Public Sub Dispose() Implements IDisposable.Dispose
         End Sub
     End Class

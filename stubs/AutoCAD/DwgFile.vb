@@ -147,10 +147,13 @@ Namespace Autodesk.AutoCAD.DatabaseServices
                 db.NextHandle = Math.Max(db.NextHandle, o.H + 1)
                 order.Add(o)
             Next
-            db.AddDefaults()
             For Each o In order
-                If o.Owner = 0 AndAlso TypeOf o Is SymbolTableRecord Then o.Owner = TableOf(db, o).H
-                If o.Owner = 0 AndAlso TypeOf o Is Entity Then o.Owner = db.ModelSpaceRecord.H
+                If o.Owner <> 0 Then db.Objects(o.Owner).Kids.Add(o.H)
+            Next
+            db.AddDefaults()
+            For Each o In order.Where(Function(x) x.Owner = 0)
+                If TypeOf o Is SymbolTableRecord Then o.Owner = TableOf(db, o).H
+                If TypeOf o Is Entity Then o.Owner = db.ModelSpaceRecord.H
                 If o.Owner <> 0 Then db.Objects(o.Owner).Kids.Add(o.H)
             Next
         End Sub

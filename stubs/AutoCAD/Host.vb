@@ -184,7 +184,7 @@ Namespace Autodesk.AutoCAD.ApplicationServices
                 End If
                 m.Invoke(target, Nothing)
             Catch ex As TargetInvocationException
-                Write(vbLf & "命令出错: " & ex.InnerException.GetType.Name & ": " & ex.InnerException.Message & vbLf)
+                Write(vbLf & "命令出错: " & ex.InnerException.GetType.Name & ": " & ex.InnerException.Message & vbLf) : If Environ("ACAD_TRACE") <> "" Then Write(ex.InnerException.StackTrace & vbLf)
             End Try
         End Sub
 

@@ -321,8 +321,14 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         Friend Overrides Function Extents() As Extents3d
             Return Boundary.Extents
         End Function
+        ''' <summary>边界曲线；由圆生成的面域（两段同圆心的半圆）炸开为圆。</summary>
         Public Overrides Sub Explode(result As DBObjectCollection)
-            For Each s In Boundary.Segs
+            Dim segs = Boundary.Segs
+            If segs.Count = 2 AndAlso segs.All(Function(s) Math.Abs(s.Bulge) = 1) AndAlso segs(0).Bulge = segs(1).Bulge Then
+                result.Add(Styled(New Circle(segs(0).Center, Vector3d.ZAxis, segs(0).Radius)))
+                Return
+            End If
+            For Each s In segs
                 result.Add(Styled(s.ToCurve))
             Next
         End Sub
