@@ -42,7 +42,8 @@ Namespace Autodesk.AutoCAD.ApplicationServices
         ''' <summary>打开图形（没有就以 acad.dwt 新建），逐行执行 input，直到 QUIT 或输入结束。</summary>
         Public Sub Run(args As String(), input As TextReader, out As TextWriter)
             Output = out
-            Lines = New BlockingCollection(Of String)
+            Dim queue As New BlockingCollection(Of String)
+            Lines = queue
             Pending.Clear() : Commands.Clear() : Instances.Clear() : CoreApp.Docs.List.Clear() : CoreApp.SystemVariables.Clear()
             CoreApp.SystemVariables("CVPORT") = 2S
             Directory.CreateDirectory(CType(Application.Preferences, Preferences).Files.PrinterConfigPath)
@@ -51,9 +52,9 @@ Namespace Autodesk.AutoCAD.ApplicationServices
                                          Do
                                              Dim l = input.ReadLine
                                              If l Is Nothing Then Exit Do
-                                             Lines.Add(l)
+                                             queue.Add(l)
                                          Loop
-                                         Lines.CompleteAdding()
+                                         queue.CompleteAdding()
                                      End Sub) With {.IsBackground = True}
             reader.Start()
             CoreApp.Window.Form = New Form With {.ShowInTaskbar = False, .Text = "AutoCAD"}

@@ -5,6 +5,9 @@ Imports System.Threading
 Imports System.Windows.Forms
 Imports Autodesk.AutoCAD.ApplicationServices
 
+' 宿主是进程内唯一的一个（同 AutoCAD），测试不能并行。
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
 Public Class HostSession
     Implements IDisposable
 
