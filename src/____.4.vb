@@ -369,7 +369,7 @@ Public Class 模具规格
         If DecorateSurfList.Count = 1 Then
             Dim Min1 = MinPoint(DecorateSurfList(0))
             Dim Max1 = MaxPoint(DecorateSurfList(0))
-            Max = New Autodesk.AutoCAD.Geometry.Point3d(Max.X + 10, Max.Y, 0)
+            Max1 = New Autodesk.AutoCAD.Geometry.Point3d(Max1.X + 10, Max1.Y, 0)
             ' Only the first layer-7 entity that crosses the note's extents is removed. Exit For
             ' is required, because the enumerator would fail after Remove if the loop went on.
             For Each ent As Entity In CheckSevenEnt

@@ -196,7 +196,7 @@ Module 图形特征识别
                                 For j = i + 8 To i + 15
                                     If j > NewPL.Count - 1 Then Exit For
                                     If NewPL(j).Name = "ARC" AndAlso NewPL(j + 1).Name = "LINE" Then
-                                        If Abs(NewPL(i).R - 0.2 * Bl) <= 0.15 * Bl Then
+                                        If Abs(NewPL(j).R - 0.2 * Bl) <= 0.15 * Bl Then
                                             ' The two arc centres must be 3·Bl to 6.5·Bl apart.
                                             If GetDistance(NewPL(i).Pc, NewPL(j).Pc) >= 3 * Bl AndAlso GetDistance(NewPL(i).Pc, NewPL(j).Pc) <= 6.5 * Bl Then
                                                 Sn.StartNum = i
@@ -242,7 +242,7 @@ Module 图形特征识别
                                 For j = i + 8 To i + 15
                                     If j > NewPL.Count - 1 Then Exit For
                                     If NewPL(j).Name = "ARC" AndAlso NewPL(j + 1).Name = "LINE" Then
-                                        If Abs(NewPL(i).R - 0.2 * Bl) <= 0.15 * Bl Then
+                                        If Abs(NewPL(j).R - 0.2 * Bl) <= 0.15 * Bl Then
                                             If GetDistance(NewPL(i).Pc, NewPL(j).Pc) >= 3 * Bl AndAlso GetDistance(NewPL(i).Pc, NewPL(j).Pc) <= 6.5 * Bl Then
                                                 ' GRPos_Check must succeed before NewGRPos, because
                                                 ' it sets Sn.MidNum, which NewGRPos indexes.

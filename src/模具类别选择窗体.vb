@@ -1,9 +1,8 @@
 ''' <summary>
 ''' Asks for the die category of MJNEW: sets MouldLB to 平模 or 分流模 on OK. Closing without OK
-''' leaves a valid MouldLB as it was.
+''' leaves MouldLB as it was.
 ''' </summary>
 Public Class 模具类别选择窗体
-    Private Confirmed As Boolean = False
 
     Private Sub Button1_Click(sender As Object, e As EventArgs) Handles Button1.Click
         ' With neither button checked, OK does nothing.
@@ -14,7 +13,6 @@ Public Class 模具类别选择窗体
         Else
             Exit Sub
         End If
-        Confirmed = True
         Me.Close()
     End Sub
 
@@ -28,14 +26,6 @@ Public Class 模具类别选择窗体
             RadioButton1.Checked = True
         ElseIf MouldLB = "分流模" Then
             RadioButton2.Checked = True
-        End If
-    End Sub
-
-    Private Sub 模具类别选择窗体_FormClosing(sender As Object, e As FormClosingEventArgs) Handles MyBase.FormClosing
-        ' MJNEW shows this form again while MouldLB is "错误". Closing without a choice from that
-        ' state clears MouldLB, so the user can leave the loop; a valid value stays unchanged.
-        If Not Confirmed AndAlso MouldLB <> "平模" AndAlso MouldLB <> "分流模" Then
-            MouldLB = ""
         End If
     End Sub
 End Class
