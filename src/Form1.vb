@@ -67,7 +67,7 @@ Public Class PDF窗体
 
     Public Function ReTurnFTPFileString()
         Try
-            Dim url As String = "ftp://192.168.4.3/pdf/"
+            Dim url As String = "ftp://" & My.Settings.PDF服务器 & "/pdf/"
             Dim responseString As String
             Dim request As FtpWebRequest = WebRequest.Create(url)
             request.UseBinary = True
@@ -99,7 +99,7 @@ Public Class PDF窗体
     Private Sub ListBox1_MouseDoubleClick(sender As Object, e As MouseEventArgs) Handles ListBox1.MouseDoubleClick
         If e.Button = MouseButtons.Left Then
             Clipboard.Clear()
-            Dim Directory As String = "\\192.168.4.3\pdf\" & ListBox1.SelectedItem
+            Dim Directory As String = "\\" & My.Settings.PDF服务器 & "\pdf\" & ListBox1.SelectedItem
             Try
                 Process.Start(Directory)
             Catch ex As Exception
@@ -126,7 +126,7 @@ Public Class PDF窗体
                 Clipboard.SetText(Mid(ListBox1.SelectedItems(0).ToString, 1, Len(ListBox1.SelectedItems(0).ToString) - 4))
             End If
             Try
-                Process.Start("\\192.168.4.3\pdf\" & ListBox1.SelectedItems(i).ToString)
+                Process.Start("\\" & My.Settings.PDF服务器 & "\pdf\" & ListBox1.SelectedItems(i).ToString)
             Catch ex As Exception
                 MsgBox(ex.Message, MsgBoxStyle.OkOnly, "提示")
             End Try
@@ -146,7 +146,7 @@ Public Class PDF窗体
                 ' Existing files are overwritten; the first failed copy stops the rest, and the
                 ' done message shows only if every copy succeeded.
                 For i As Integer = ListBox1.SelectedItems.Count - 1 To 0 Step -1
-                    Filename = "\\192.168.4.3\pdf\" & ListBox1.SelectedItems(i).ToString
+                    Filename = "\\" & My.Settings.PDF服务器 & "\pdf\" & ListBox1.SelectedItems(i).ToString
                     newFilename = Directory & ListBox1.SelectedItems(i).ToString
                     File.Copy(Filename, newFilename, True)
                 Next

@@ -137,6 +137,17 @@ Namespace My
                 Me("壁厚公差标准") = Value
             End Set
         End Property
+
+        <Global.System.Configuration.UserScopedSettingAttribute(),
+         Global.System.Configuration.DefaultSettingValueAttribute("127.0.0.1")>
+        Public Property PDF服务器() As String
+            Get
+                Return CType(Me("PDF服务器"), String)
+            End Get
+            Set
+                Me("PDF服务器") = Value
+            End Set
+        End Property
     End Class
 End Namespace
 

@@ -4,6 +4,7 @@ Imports System.Collections.Concurrent
 Imports System.Threading
 Imports System.Windows.Forms
 Imports Autodesk.AutoCAD.ApplicationServices
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 Public Class HostSession
     Implements IDisposable
