@@ -258,17 +258,17 @@ Module 图纸检测
             ' matching check.
             Dim IsKh As Boolean = IsCustomerEPDM(CAD)
             If IsKh = False Then
-                If JTZL = "获取错误" Then
+                If JTZL = "获取失败" Then
                     ResultS += CAD.CADName & "胶条重量获取失败!"
                 End If
-                If CZQZL = "获取错误" Then
+                If CZQZL = "获取失败" Then
                     ResultS += CAD.CADName & "穿胶前重量获取失败!"
                 End If
-                If CZHZL = "获取错误" Then
+                If CZHZL = "获取失败" Then
                     ResultS += CAD.CADName & "穿胶后重量获取失败!"
                 End If
             End If
-            If JTZL <> "获取错误" Then
+            If JTZL <> "获取失败" Then
                 If CDbl(JTZL) <> 0 Or IsKh = False Then
                     Dim EPDMNO As String = Read_CAD_EPDMNO(CAD)
                     If EPDMNO <> "" Then
@@ -329,6 +329,7 @@ Module 图纸检测
                                 If CzqzlSQL <> "获取失败" Then
                                     If CzqzlSQL = "" Then CzqzlSQL = "0"
                                     CZQZLValue += CDbl(CzqzlSQL)
+                                    FindSign = True
                                 End If
                             End If
                             ' Any subnumber that is still unmatched turns the total into -1 and
@@ -385,7 +386,7 @@ Module 图纸检测
     Public Function Read_SQL_DRAWINGDATA(Name As String, Key As String) As String
         Dim RSTRING As String = ""
         Try
-            Dim myConnection As New SqlClient.SqlConnection("Data Source=203.0.113.10;Initial Catalog=ZYDATA;Integrated Security=False;User ID=sa;Password=<password>;")
+            Dim myConnection As New SqlClient.SqlConnection("Data Source=" & My.Settings.SQL服务器 & ";Initial Catalog=ZYDATA;Integrated Security=False;User ID=sa;Password=<password>;")
             myConnection.Open()
             Dim myCommand As New SqlClient.SqlCommand
             myCommand.Connection = myConnection
@@ -416,7 +417,7 @@ Module 图纸检测
     Public Function Read_SQL_EPDMDATA(Name As String, Key As String) As String
         Dim RSTRING As String = ""
         Try
-            Dim myConnection As New SqlClient.SqlConnection("Data Source=203.0.113.10;Initial Catalog=ZYDATA;Integrated Security=False;User ID=sa;Password=<password>;")
+            Dim myConnection As New SqlClient.SqlConnection("Data Source=" & My.Settings.SQL服务器 & ";Initial Catalog=ZYDATA;Integrated Security=False;User ID=sa;Password=<password>;")
             myConnection.Open()
             Dim myCommand As New SqlClient.SqlCommand
             myCommand.Connection = myConnection
@@ -829,7 +830,7 @@ Module 图纸检测
                         End If
 
                         If CDbl(JJMJ) <> CDbl(CAD.CADDic("ZC")) / 1000 Then
-                            ResultString += CAD.CADName & "装饰面实际面积应为" & CDbl(CAD.CADDic("ZC")) / 1000 & "!"
+                            ResultString += CAD.CADName & "装饰面计价面积应为" & CDbl(CAD.CADDic("ZC")) / 1000 & "!"
                         End If
 
                     End If
@@ -858,7 +859,7 @@ Module 图纸检测
             ' These checks apply to powder-coated and fluorocarbon finishes.
             If BMCL.Contains("喷涂") OrElse BMCL.Contains("氟碳") Then
                 If IsInfo = False Then
-                    If CDbl(SJMJ) <> 0 AndAlso CDbl(SJMJ) <> 0 Then
+                    If CDbl(SJMJ) <> 0 AndAlso CDbl(JJMJ) <> 0 Then
                         ' The billing area must lie between 60% and 100% of ZC/1000. For example,
                         ' ZC 250 gives a range of 0.150 to 0.250.
                         If SJMJ <= JJMJ AndAlso CDbl(JJMJ) >= CDbl(DoubleDisplay(CDbl(CAD.CADDic("ZC")) / 1000 * 0.6, 3)) AndAlso CDbl(JJMJ) <= CDbl(DoubleDisplay(CDbl(CAD.CADDic("ZC")) / 1000, 3)) Then
@@ -867,9 +868,9 @@ Module 图纸检测
                             ResultString += CAD.CADName & "装饰面实际面积或者计价面积有误!"
                         End If
                     ElseIf CDbl(SJMJ) = 0 AndAlso CDbl(JJMJ) <> 0 Then
-                        ResultString += CAD.CADName & "装饰面计价面积不能为零!"
-                    ElseIf CDbl(SJMJ) <> 0 AndAlso CDbl(JJMJ) = 0 Then
                         ResultString += CAD.CADName & "装饰面实际面积不能为零!"
+                    ElseIf CDbl(SJMJ) <> 0 AndAlso CDbl(JJMJ) = 0 Then
+                        ResultString += CAD.CADName & "装饰面计价面积不能为零!"
                     Else
                         ResultString += CAD.CADName & "装饰面实际和计价面积不能为零!"
                     End If
@@ -909,7 +910,7 @@ Module 图纸检测
                     End If
                 Else
                     If IsInfo = False Then
-                        If CDbl(SJMJ) <> 0 AndAlso CDbl(SJMJ) <> 0 Then
+                        If CDbl(SJMJ) <> 0 AndAlso CDbl(JJMJ) <> 0 Then
                             If SJMJ <= JJMJ AndAlso CDbl(JJMJ) >= CDbl(DoubleDisplay(CDbl(CAD.CADDic("ZC")) / 1000 * 0.6, 3)) AndAlso CDbl(JJMJ) <= CDbl(DoubleDisplay(CDbl(CAD.CADDic("ZC")) / 1000, 3)) Then
 
                             Else
@@ -1437,7 +1438,7 @@ Module 图纸检测
             Dim GRSign As Boolean = 图形特征识别.EntityGRSign(GetMaxEntity, 1 / CAD.CADDic("BL"))
             If GRSign = True Then
                 If ZYZLDic Is Nothing Then
-                    ZYZLDic = New Dictionary(Of String, String)
+                    ZYZLDic = New Dictionary(Of String, String) From {{CAD.CADName, CAD.CADDic("ZL")}}
                 Else
                     If Not ZYZLDic.ContainsKey(CAD.CADName) Then
                         ZYZLDic.Add(CAD.CADName, CAD.CADDic("ZL"))

@@ -596,7 +596,7 @@ notone:
         PDFPath1 = UpDatePath
         Try
             If PDFPath1 <> "" AndAlso AppPrinterConfigPath <> "" AndAlso AppPrinterDescPath <> "" Then
-                PDFPath2 = System.IO.Path.GetDirectoryName(PDFPath1)
+                PDFPath2 = System.IO.Path.GetDirectoryName(PDFPath1) & "\"
                 AfPath = 常用已封装函数.GetMyDllPath() '软件内部路径
                 For Each FDocument As String In My.Computer.FileSystem.GetFiles(PDFPath2)
                     Dim DocName As String = System.IO.Path.GetFileName(FDocument)
@@ -649,7 +649,7 @@ notone:
                         ElseIf FolderName.Contains(".pmp") Then
                             FolderNewPath = AppPrinterDescPath & "\" & FolderName
                         ElseIf FolderName.Contains(".joboptions") Then
-                            FolderNewPath = "C:\Users\" & Environ("USERNAME") & "\AppData\Roaming\Adobe\Adobe PDF\Settings\" & FolderName
+                            FolderNewPath = Environ("SystemDrive") & "\Users\" & Environ("USERNAME") & "\AppData\Roaming\Adobe\Adobe PDF\Settings\" & FolderName
                         End If
                         If FolderNewPath <> "" Then
                             Dim NeedCopy As Boolean = False
@@ -687,7 +687,7 @@ notone:
         End Try
     End Sub
     Public Sub WriteText(ByVal str As String) '将错误信息写入
-        Dim sw As New System.IO.StreamWriter("C:\Program Files\Autodesk\AutoCAD 2018\ZALRIZA.txt", True, System.Text.Encoding.Default)
+        Dim sw As New System.IO.StreamWriter(Environ("SystemDrive") & "\Program Files\Autodesk\AutoCAD 2018\ZALRIZA.txt", True, System.Text.Encoding.Default)
         sw.WriteLine(DateString & " " & TimeString & " " & str)
         sw.Close()
     End Sub

@@ -29,6 +29,17 @@ Namespace My
         End Property
 
         <Global.System.Configuration.UserScopedSettingAttribute(),
+         Global.System.Configuration.DefaultSettingValueAttribute("127.0.0.1")>
+        Public Property SQL服务器() As String
+            Get
+                Return CType(Me("SQL服务器"), String)
+            End Get
+            Set
+                Me("SQL服务器") = Value
+            End Set
+        End Property
+
+        <Global.System.Configuration.UserScopedSettingAttribute(),
          Global.System.Configuration.DefaultSettingValueAttribute("1")>
         Public Property 报价模式() As Integer
             Get

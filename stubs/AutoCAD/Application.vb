@@ -177,6 +177,10 @@ Namespace Autodesk.AutoCAD.ApplicationServices
             RaiseEvent DocumentCreated(Me, New DocumentCollectionEventArgs(d))
             Return d
         End Function
+        ''' <summary>宿主重新启动（新的 AutoCAD 进程）：没有文档，也没有插件挂上的事件处理程序。</summary>
+        Friend Sub Reset()
+            List.Clear() : DocumentCreatedEvent = Nothing
+        End Sub
         Friend Sub Close(d As Document)
             List.Remove(d)
             If Active Is d Then MdiActiveDocument = List.LastOrDefault

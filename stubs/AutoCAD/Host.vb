@@ -45,8 +45,11 @@ Namespace Autodesk.AutoCAD.ApplicationServices
             Lines = New BlockingCollection(Of String)
             Pending.Clear() : Commands.Clear() : Instances.Clear() : CoreApp.Docs.List.Clear() : CoreApp.SystemVariables.Clear()
             CoreApp.SystemVariables("CVPORT") = 2S
+            CoreApp.Docs.Reset()
             Directory.CreateDirectory(CType(Application.Preferences, Preferences).Files.PrinterConfigPath)
             Directory.CreateDirectory(CType(Application.Preferences, Preferences).Files.PrinterDescPath)
+            ' AutoCAD 2018 装在系统盘的 Program Files 下（插件的日志 ZALRIZA.txt 写在那里）
+            Directory.CreateDirectory(Environ("SystemDrive") & "\Program Files\Autodesk\AutoCAD 2018")
             Dim reader As New Thread(Sub()
                                          Do
                                              Dim l = input.ReadLine

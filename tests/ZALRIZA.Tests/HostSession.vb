@@ -5,6 +5,9 @@ Imports System.Threading
 Imports System.Windows.Forms
 Imports Autodesk.AutoCAD.ApplicationServices
 
+' 宿主（如同 AutoCAD 进程）在本进程中只有一个，各测试类不能并行使用它。
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
 Public Class HostSession
     Implements IDisposable
 

@@ -1,0 +1,158 @@
+' 启动类的工作经宿主运行：关闭图形时的图纸检测（普通图框；组合图主编号对 SQL 替身的胶条和穿胶前重量）、UPDATE、载入时的自动更新。
+' SQL 替身须在运行（.ci/run 在测试前启动 mono bin/SqlServer.exe）。
+Imports System.Reflection
+Imports System.Windows.Forms
+
+Public Class StartClassTests
+    Private Shared ReadOnly Share As String = "/fileserver.example/软件/软件设置/CAD扩展工具/"   ' 即 \\fileserver.example\软件\软件设置\CAD扩展工具\
+    Private Shared ReadOnly LogFile As String = Environ("SystemDrive") & "\Program Files\Autodesk\AutoCAD 2018\ZALRIZA.txt"
+    Private Shared ReadOnly Bin As String = HostSession.PluginFolder
+
+    ''' <summary>图框块（A4 外框 297×210，带属性）加图层 1 上 20×10 的矩形截面，以及表面处理和装饰面计价面积两行文字、总宽总高两个标注。</summary>
+    Private Shared Function Frame(name As String, ZL As String) As Drawing
+        Dim atts = {"BSTH=" & name, "BL=1:1", "MJ=200", "WD=22.36", "ZC=60", "ZL=" & ZL, "LB=型材"}
+        Return New Drawing(name & ".dwg", {"BlockTableRecord|10|RecordName=ZALRIZA_A4", "Polyline|11|Owner=10|Verts=0,0;297,0;297,210;0,210|Bulges=0;0;0;0|IsClosed=True",
+                           "BlockReference|20|Block=10|Links=2.71;2;3", "Polyline|30|LayerName=1|Verts=100,100;120,100;120,110;100,110|Bulges=0;0;0;0|IsClosed=True",
+                           "DBText|31|Pos=30,60,0|Text=1.表面处理是:", "DBText|32|Pos=55,60,0|Text=阳极氧化", "DBText|33|Pos=30,50,0|Text=装饰面计价面积:", "DBText|34|Pos=51,50,0|Text=0",
+                           "RotatedDimension|35|X1=100,100,0|X2=120,100,0|DimLine=110,95,0|TextPos=110,95,0",
+                           "RotatedDimension|36|X1=120,100,0|X2=120,110,0|DimLine=125,105,0|TextPos=125,105,0|Rot=1.5707963267948966"}.
+                           Concat(atts.Select(Function(a, i) "AttributeReference|" & (40 + i) & "|Owner=20|Pos=200," & (20 + 4 * i) & ",0|AttTag=" & a.Replace("=", "|Text="))).ToArray)
+    End Function
+
+    ''' <summary>等标题以 title 开头的消息框出现，返回它显示的文字。</summary>
+    Private Shared Function WaitForMessage(title As String, ByRef box As Form) As String
+        Dim t = DateTime.Now.AddSeconds(30)
+        While box Is Nothing AndAlso DateTime.Now < t
+            Threading.Thread.Sleep(50)
+            Try
+                box = System.Windows.Forms.Application.OpenForms.Cast(Of Form).FirstOrDefault(Function(x) x.Visible AndAlso x.Text.StartsWith(title))
+            Catch ex As InvalidOperationException
+            End Try
+        End While
+        Assert.NotNull(box)
+        Return CStr(box.GetType.GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(box))
+    End Function
+
+    Private Shared Function LogCount() As Integer
+        Return If(File.Exists(LogFile), Split(File.ReadAllText(LogFile, Text.Encoding.Default), "更新成功").Length - 1, 0)
+    End Function
+    Private Shared Sub WaitForLog(count As Integer)
+        Dim t = DateTime.Now.AddSeconds(30)
+        While LogCount() <= count AndAlso DateTime.Now < t
+            Threading.Thread.Sleep(50)
+        End While
+        Assert.True(LogCount() > count, "日志里没有新的 更新成功")
+    End Sub
+    Private Shared Sub PutFile(p As String, text As String, time As DateTime)
+        Directory.CreateDirectory(Path.GetDirectoryName(p))
+        File.WriteAllText(p, text)
+        File.SetLastWriteTime(p, time)
+    End Sub
+    ''' <summary>删去共享文件夹和复制到插件旁的文件，并像新开的 AutoCAD 一样让插件忘掉更新路径。</summary>
+    Private Shared Sub CleanUp(ParamArray copied As String())
+        Directory.Delete(Share, True)
+        Dim up = Path.GetDirectoryName(Share.TrimEnd("/"c))
+        While up <> "/" AndAlso Not Directory.EnumerateFileSystemEntries(up).Any
+            Directory.Delete(up) : up = Path.GetDirectoryName(up)
+        End While
+        For Each c In copied
+            If Directory.Exists(c) Then Directory.Delete(c, True) Else File.Delete(c)
+        Next
+        For Each a In AppDomain.CurrentDomain.GetAssemblies.Where(Function(x) x.GetName.Name = "ZALRIZA")
+            a.GetType("ZALRIZA.常用未封装函数").GetField("UpDatePath").SetValue(Nothing, "")
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub Close_CorrectDrawingClosesSilently()
+        Using s As New HostSession(Frame("A-001", "0.542").Path)
+            s.Send("CLOSE")
+            Assert.True(s.WaitFor("已关闭 "), s.Text)
+            Assert.DoesNotContain("关闭已取消", s.Finish(False))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Close_WrongWeightAsks_NoKeepsOpen_YesCloses()
+        Using s As New HostSession(Frame("A-001", "0.543").Path)
+            s.Send("CLOSE")
+            Dim box As Form = Nothing
+            Assert.Equal("A-001重量不对(重量应为:0.542kg/m,检测到1个截面)!", WaitForMessage("请确认是否关闭?", box))
+            s.Press(box, "No")
+            Assert.True(s.WaitFor("关闭已取消。"), s.Text)
+            s.Send("CLOSE")
+            box = Nothing
+            WaitForMessage("请确认是否关闭?", box)
+            s.Press(box, "Yes")
+            Assert.True(s.WaitFor("已关闭 "), s.Text)
+            s.Finish(False)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Close_MainFrameWeightsComparedWithSql()
+        ' 主编号 A-002：胶条 ZALRIZA-JT201 在 EPDMDATA 中为 0.210；分编号 ZY1001、ZY1002 在 DRAWINGDATA 中为 0.856、1.234。
+        Dim d As New Drawing("A-002.dwg", "BlockTableRecord|10|RecordName=ZALRIZA_A4", "Polyline|11|Owner=10|Verts=0,0;297,0;297,210;0,210|Bulges=0;0;0;0|IsClosed=True",
+                             "BlockReference|20|Block=10", "AttributeReference|21|Owner=20|Pos=200,20,0|AttTag=BSTH|Text=A-002",
+                             "Polyline|30|LayerName=1|Verts=100,100;120,100;120,110;100,110|Bulges=0;0;0;0|IsClosed=True",
+                             "DBText|31|Pos=30,80,0|Text=胶条米重", "DBText|32|Pos=42,80,0|Text=0.2", "DBText|33|Pos=30,70,0|Text=穿胶前米重", "DBText|34|Pos=44,70,0|Text=2.0",
+                             "DBText|35|Pos=30,60,0|Text=穿胶后米重", "DBText|36|Pos=44,60,0|Text=2.3", "DBText|37|Pos=30,40,0|Text=A-002=", "DBText|38|Pos=47,40,0|Text=ZY1001",
+                             "DBText|39|Pos=47,36,0|Text=+ZY1002", "DBText|3A|Pos=30,20,0|Text=ZALRIZA-JT201")
+        Using s As New HostSession(d.Path)
+            s.Send("CLOSE")
+            Dim box As Form = Nothing
+            Assert.Equal("A-002胶条重量应该为0.21KG/M!A-002穿胶前重量应该为2.09KG/M!", WaitForMessage("请确认是否关闭?", box))
+            s.Press(box, "Yes")
+            Assert.True(s.WaitFor("已关闭 "), s.Text)
+            s.Finish(False)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Update_CopiesShareAndPrinterFiles()
+        Dim old = New DateTime(2001, 1, 1)
+        PutFile(Share & "ZALRIZA.dll", "新插件", old)
+        PutFile(Share & "DY/测试.pc3", "pc3", old)
+        PutFile(Share & "DY/测试.pmp", "pmp", old)
+        Dim pc3 = Path.Combine(Bin, "Plotters", "测试.pc3"), pmp = Path.Combine(Bin, "PrinterStyleSheets", "测试.pmp")
+        Try
+            Dim n = LogCount()
+            Using s As New HostSession(Frame("A-001", "0.542").Path)
+                WaitForLog(n)                     ' 载入时的更新先做完
+                s.Send("UPDATE")
+                Dim box As Form = Nothing
+                Assert.Equal("CAD辅助绘图插件主程序已更新,请关闭CAD以完成更新!", WaitForMessage("更新提示(是否查看更新说明?)", box))
+                s.Press(box, "No")
+                WaitForLog(n + 1)
+                s.Finish(False)
+            End Using
+            Assert.Equal("新插件", File.ReadAllText(Path.Combine(Bin, "ZYtemp.dll")))
+            Assert.Equal("pc3", File.ReadAllText(pc3))
+            Assert.Equal("pmp", File.ReadAllText(pmp))
+        Finally
+            CleanUp(Path.Combine(Bin, "ZYtemp.dll"), Path.Combine(Bin, "DY"), pc3, pmp)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub UpdateAtLoad_CopiesOnlyNewerFiles()
+        Dim old = New DateTime(2001, 1, 1)
+        PutFile(Share & "ZALRIZA.dll", "旧插件", old)
+        PutFile(Share & "更新甲.txt", "服务器", DateTime.Now)
+        PutFile(Path.Combine(Bin, "更新甲.txt"), "本地", old)
+        PutFile(Share & "更新乙.txt", "服务器", old)
+        PutFile(Path.Combine(Bin, "更新乙.txt"), "本地", DateTime.Now)
+        Try
+            Dim n = LogCount()
+            Using s As New HostSession(Frame("A-001", "0.542").Path)
+                WaitForLog(n)
+                s.Finish(False)
+            End Using
+            Assert.Equal("服务器", File.ReadAllText(Path.Combine(Bin, "更新甲.txt")))
+            Assert.Equal("本地", File.ReadAllText(Path.Combine(Bin, "更新乙.txt")))
+            Assert.False(File.Exists(Path.Combine(Bin, "ZYtemp.dll")))
+        Finally
+            CleanUp(Path.Combine(Bin, "更新甲.txt"), Path.Combine(Bin, "更新乙.txt"))
+        End Try
+    End Sub
+End Class
