@@ -9,6 +9,9 @@ Imports Autodesk.AutoCAD.ApplicationServices
 ' 宿主是进程内唯一的一个（同 AutoCAD），测试不能并行。
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
+' 宿主（如同 AutoCAD 进程）在本进程中只有一个，各测试类不能并行使用它。
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
 Public Class HostSession
     Implements IDisposable
 
