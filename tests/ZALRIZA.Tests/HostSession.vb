@@ -4,12 +4,8 @@ Imports System.Collections.Concurrent
 Imports System.Threading
 Imports System.Windows.Forms
 Imports Autodesk.AutoCAD.ApplicationServices
-<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 ' 宿主是进程内唯一的一个（同 AutoCAD），测试不能并行。
-<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
-
-' 宿主（如同 AutoCAD 进程）在本进程中只有一个，各测试类不能并行使用它。
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 Public Class HostSession
