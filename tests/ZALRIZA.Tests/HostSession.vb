@@ -4,6 +4,7 @@ Imports System.Collections.Concurrent
 Imports System.Threading
 Imports System.Windows.Forms
 Imports Autodesk.AutoCAD.ApplicationServices
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 Public Class HostSession
     Implements IDisposable
@@ -59,8 +60,9 @@ Public Class HostSession
         Dim t = DateTime.Now.AddSeconds(seconds)
         While DateTime.Now < t
             Try
-                Dim f = System.Windows.Forms.Application.OpenForms.Cast(Of Form).FirstOrDefault(Function(x) x.Visible AndAlso x.Text = title)
-                If f IsNot Nothing Then Return f
+                Dim f = System.Windows.Forms.Application.OpenForms.Cast(Of Form).FirstOrDefault(Function(x) x.Visible AndAlso x.InvokeRequired AndAlso x.Text = title)
+                ' Mono 先置 Visible、建好窗口（此后 InvokeRequired）再运行 Load：等界面线程处理完 Load，窗体才算显示好。
+                If f IsNot Nothing Then f.Invoke(New MethodInvoker(Sub() Exit Sub)) : Return f
             Catch ex As InvalidOperationException
             End Try
             Thread.Sleep(50)
