@@ -69,7 +69,7 @@ Public Class HostSession
             End Try
             Thread.Sleep(50)
         End While
-        Throw New TimeoutException("窗体未出现: " & title & vbLf & Text)
+        Throw New TimeoutException("窗体未出现: " & title & "，已打开: " & String.Join("、", System.Windows.Forms.Application.OpenForms.Cast(Of Form).Select(Function(x) x.Text)) & vbLf & Text)
     End Function
 
     ''' <summary>在窗体的界面线程上操作它。</summary>

@@ -2,33 +2,45 @@
 Imports System.Windows.Forms
 
 Public Class MouldSpecTests
-    ' A4 图框（块名含 ZALRIZA，带属性），框内 1 层上一个 100×50 的闭合型材。
-    Private Shared Function Frame(ParamArray extra As String()) As Drawing
-        Return New Drawing("A-001.dwg", {"LayerTableRecord|50|RecordName=1", "BlockTableRecord|60|RecordName=ZALRIZA_A4",
-            "Polyline|61|Owner=60|Verts=0,0;297,0;297,210;0,210|Bulges=0;0;0;0|IsClosed=True", "BlockReference|200|Block=60",
-            "AttributeReference|201|Owner=200|AttTag=BSTH|Text=A-001|Pos=250,20,0", "AttributeReference|202|Owner=200|AttTag=WD|Text=%%C111.80|Pos=250,30,0",
-            "AttributeReference|203|Owner=200|AttTag=ZL|Text=13.550|Pos=250,40,0", "AttributeReference|204|Owner=200|AttTag=BL|Text=1:1|Pos=250,50,0"}.Concat(extra).ToArray)
-    End Function
-
     Private Shared Function Checked(f As Form) As String()
         Return f.Controls.OfType(Of GroupBox).SelectMany(Function(g) g.Controls.OfType(Of RadioButton)).Where(Function(r) r.Checked).Select(Function(r) r.Text).ToArray
     End Function
 
+    ' 运行 MJNEW，返回模具规格窗体显示的：选中的单选项、模具规格、档次。
+    Private Shared Function Spec(s As HostSession) As String
+        Dim f = s.WaitForForm("模具规格")
+        Dim shown = ""
+        s.OnForm(f, Sub(x) shown = String.Join(",", Checked(x)) & "|" & x.Controls("ComboBox1").Text & "|" & x.Controls("ComboBox2").Text)
+        s.Press(f, "关闭")
+        Return shown
+    End Function
+
     <Fact>
     Public Sub MJNEW_ShowsSpecFromPriceTable()
-        Dim d = Frame("Polyline|300|LayerName=1|Verts=100,100;200,100;200,150;100,150|Bulges=0;0;0;0|IsClosed=True")
-        Using s As New HostSession(d.Path)
-            s.Send("MJNEW", "200")
-            Dim f = s.WaitForForm("模具规格")
-            Dim shown As String() = Nothing, spec = "", grade = ""
-            s.OnForm(f, Sub(x)
-                            shown = Checked(x)
-                            spec = x.Controls("ComboBox1").Text
-                            grade = x.Controls("ComboBox2").Text
-                        End Sub)
-            s.Press(f, "关闭")
-            Assert.Equal(2, shown.Length)
+        ' 与关闭时检测无误的图相同：图框 20，框内 1 层上 20×10 的截面。
+        Using s As New HostSession(StartClassTests.Frame("A-001", "0.542").Path)
+            s.Send("MJNEW", "20")
+            Assert.Equal("平模,600T|Φ150×50|B", Spec(s))
             s.Finish(False)
         End Using
+    End Sub
+
+    <Fact>
+    Public Sub MJNEW_RegionAsksDieType()
+        Dim d = StartClassTests.Frame("A-001", "0.542", "Region|301|LayerName=1|Verts=150,100;160,100;160,110;150,110|Bulges=0;0;0;0")
+        Using s As New HostSession(d.Path)
+            s.Send("MJNEW", "20")
+            Dim ask = s.WaitForForm("请选择模具类别")
+            s.OnForm(ask, Sub(x) CType(x.Controls.Find("RadioButton2", True)(0), RadioButton).Checked = True)
+            s.Press(ask, "确定")
+            Assert.StartsWith("分流模,", Spec(s))
+            s.Finish(False)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub MJNEW_RejectsWrongPicks()
+        Dim text = StartClassTests.Frame("A-001", "0.542", "Line|300|P2=10,0,0").Run("MJNEW", "300")
+        Assert.Contains("你选择的图框不对!", text)
     End Sub
 End Class

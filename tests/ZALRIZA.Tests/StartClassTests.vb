@@ -9,14 +9,14 @@ Public Class StartClassTests
     Private Shared ReadOnly Bin As String = HostSession.PluginFolder
 
     ''' <summary>图框块（A4 外框 297×210，带属性）加图层 1 上 20×10 的矩形截面，以及表面处理和装饰面计价面积两行文字、总宽总高两个标注。</summary>
-    Private Shared Function Frame(name As String, ZL As String) As Drawing
+    Friend Shared Function Frame(name As String, ZL As String, ParamArray extra As String()) As Drawing
         Dim atts = {"BSTH=" & name, "BL=1:1", "MJ=200", "WD=22.36", "ZC=60", "ZL=" & ZL, "LB=型材"}
         Return New Drawing(name & ".dwg", {"BlockTableRecord|10|RecordName=ZALRIZA_A4", "Polyline|11|Owner=10|Verts=0,0;297,0;297,210;0,210|Bulges=0;0;0;0|IsClosed=True",
                            "BlockReference|20|Block=10|Links=2.71;2;3", "Polyline|30|LayerName=1|Verts=100,100;120,100;120,110;100,110|Bulges=0;0;0;0|IsClosed=True",
                            "DBText|31|Pos=30,60,0|Text=1.表面处理是:", "DBText|32|Pos=55,60,0|Text=阳极氧化", "DBText|33|Pos=30,50,0|Text=装饰面计价面积:", "DBText|34|Pos=51,50,0|Text=0",
                            "RotatedDimension|35|X1=100,100,0|X2=120,100,0|DimLine=110,95,0|TextPos=110,95,0",
                            "RotatedDimension|36|X1=120,100,0|X2=120,110,0|DimLine=125,105,0|TextPos=125,105,0|Rot=1.5707963267948966"}.
-                           Concat(atts.Select(Function(a, i) "AttributeReference|" & (40 + i) & "|Owner=20|Pos=200," & (20 + 4 * i) & ",0|AttTag=" & a.Replace("=", "|Text="))).ToArray)
+                           Concat(atts.Select(Function(a, i) "AttributeReference|" & (40 + i) & "|Owner=20|Pos=200," & (20 + 4 * i) & ",0|AttTag=" & a.Replace("=", "|Text="))).Concat(extra).ToArray)
     End Function
 
     ''' <summary>等标题以 title 开头的消息框出现，返回它显示的文字。</summary>
