@@ -18,6 +18,7 @@ Namespace Autodesk.AutoCAD.EditorInput
     Public Class Keyword
         Public Property GlobalName As String
         Public Property LocalName As String
+        Friend Property DisplayName As String
     End Class
 
     Public Class KeywordCollection
@@ -30,7 +31,7 @@ Namespace Autodesk.AutoCAD.EditorInput
             MyBase.Add(New Keyword With {.GlobalName = globalName, .LocalName = localName})
         End Sub
         Public Overloads Sub Add(globalName As String, localName As String, displayName As String)
-            Add(globalName, localName)
+            MyBase.Add(New Keyword With {.GlobalName = globalName, .LocalName = localName, .DisplayName = displayName})
         End Sub
         ''' <summary>按全局名或本地名找关键字：先全名，再唯一的前缀；不分大小写。</summary>
         Friend Function Match(s As String) As String
@@ -43,7 +44,7 @@ Namespace Autodesk.AutoCAD.EditorInput
         End Function
         Friend ReadOnly Property Display As String
             Get
-                Return If(Count = 0, "", " [" & String.Join("/", Me.Select(Function(x) x.LocalName)) & "]" & If([Default] Is Nothing, "", " <" & [Default] & ">"))
+                Return If(Count = 0, "", " [" & String.Join("/", Me.Select(Function(x) If(x.DisplayName, x.LocalName))) & "]" & If([Default] Is Nothing, "", " <" & [Default] & ">"))
             End Get
         End Property
     End Class

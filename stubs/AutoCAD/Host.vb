@@ -106,7 +106,7 @@ Namespace Autodesk.AutoCAD.ApplicationServices
 
         ''' <summary>提示：显示后等下一行，等待时照常处理窗口消息（非模态窗体仍可操作）。ESC 或输入结束返回 Nothing。</summary>
         Friend Function ReadInput(prompt As String) As String
-            Write(prompt.TrimStart(ChrW(10), ChrW(13)))
+            Write(vbLf & prompt.TrimStart(ChrW(10), ChrW(13)))   ' 提示总从新的一行开始（同 AutoCAD）
             Dim l As String = Nothing
             Do
                 If Lines.TryTake(l, 20) Then Exit Do

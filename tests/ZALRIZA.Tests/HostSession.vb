@@ -4,7 +4,6 @@ Imports System.Collections.Concurrent
 Imports System.Threading
 Imports System.Windows.Forms
 Imports Autodesk.AutoCAD.ApplicationServices
-<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 ' 宿主是进程内唯一的一个（同 AutoCAD），测试不能并行。
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
