@@ -360,8 +360,8 @@ Public Class 计算重量
                     If Not acBlkRef.Hyperlinks(0).Name = "" Then
                         MD1 = acBlkRef.Hyperlinks(0).Name
                         ' The densities are compared as numbers, so 2.7 and 2.70 do not raise the
-                        ' warning.
-                        If Not CDbl(MD1) = CDbl(MD) Then
+                        ' warning, and the leading minus of a layer-8 density is ignored.
+                        If Not Math.Abs(CDbl(MD1)) = CDbl(MD) Then
                             CAD_MSG(vbCr & vbLf & "密度和上次不一样！")
                         End If
                     End If
@@ -374,7 +374,7 @@ Public Class 计算重量
                 Dim oLink As HyperLink = New HyperLink()
 
                 ' Layer 8 stores the density with a leading minus.
-                If Not LayerName = 8 Then
+                If Not LayerName = "8" Then
                     oLink.Name = MD
                 Else
                     oLink.Name = "-" & MD

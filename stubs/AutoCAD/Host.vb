@@ -21,6 +21,7 @@ Namespace Autodesk.AutoCAD.ApplicationServices
         Private ReadOnly Instances As New Dictionary(Of String, Object)
         Private Busy As Boolean
         Private Running As Boolean
+        Private PromptedIdle As Boolean
 
         ''' <summary>宿主的安装目录：acad.exe 所在目录（其中有 acad.lin、acad.dwt、Plotters、PrinterStyleSheets）。</summary>
         Public ReadOnly Property InstallFolder As String
@@ -103,6 +104,8 @@ Namespace Autodesk.AutoCAD.ApplicationServices
 
         ''' <summary>提示：显示后等下一行，等待时照常处理窗口消息（非模态窗体仍可操作）。ESC 或输入结束返回 Nothing。</summary>
         Friend Function ReadInput(prompt As String) As String
+            ' 没有命令在运行时（非模态窗体提示），提示另起一行，之后再显示“命令: ”。
+            If Not Busy Then PromptedIdle = True : If Not AtLineStart Then Write(vbLf)
             Write(prompt.TrimStart(ChrW(10), ChrW(13)))
             Dim l As String = Nothing
             Do
@@ -124,6 +127,7 @@ Namespace Autodesk.AutoCAD.ApplicationServices
         ''' <summary>消息循环每轮取一行命令执行（SendStringToExecute 排的命令优先）。</summary>
         Private Sub Tick()
             If Busy OrElse Not Running Then Return
+            If PromptedIdle Then PromptedIdle = False : Write(If(AtLineStart, "", vbLf) & "命令: ")
             Busy = True
             Try
                 Dim l As String = Nothing

@@ -80,6 +80,10 @@ Public Class HostSession
     Public Sub Press(f As Form, caption As String)
         OnForm(f, Sub(x) FindButton(x, caption).PerformClick())
     End Sub
+    ''' <summary>按下按钮而不等其处理完（按钮的处理在命令行上提示时用，随后 Send 应答）。</summary>
+    Public Sub PressLater(f As Form, caption As String)
+        f.BeginInvoke(New Action(Sub() FindButton(f, caption).PerformClick()))
+    End Sub
     Private Shared Function FindButton(c As Control, caption As String) As Button
         For Each k As Control In c.Controls
             If TypeOf k Is Button AndAlso k.Text.Replace(" ", "").Replace("&", "") = caption Then Return k
