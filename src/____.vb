@@ -41,7 +41,7 @@ Public Class 合并图纸
                     ' C:\Temp\ is created before the dialog and deleted with all of its contents
                     ' afterwards. The split branch below also uses this folder as its output
                     ' fallback.
-                    If My.Computer.FileSystem.DirectoryExists("C:\Temp\") = False Then My.Computer.FileSystem.CreateDirectory("C:\Temp\")
+                    If My.Computer.FileSystem.DirectoryExists(Environ("SystemDrive") & "\Temp\") = False Then My.Computer.FileSystem.CreateDirectory(Environ("SystemDrive") & "\Temp\")
                     If IsNothing(InsertData) = True Then
                         InsertData = New Collection
                     Else
@@ -119,7 +119,7 @@ Public Class 合并图纸
                     Else
                         CAD_MSG("*取消*" & vbCr)
                     End If
-                    If My.Computer.FileSystem.DirectoryExists("C:\Temp\") = True Then My.Computer.FileSystem.DeleteDirectory("C:\Temp\", FileIO.DeleteDirectoryOption.DeleteAllContents)
+                    If My.Computer.FileSystem.DirectoryExists(Environ("SystemDrive") & "\Temp\") = True Then My.Computer.FileSystem.DeleteDirectory(Environ("SystemDrive") & "\Temp\", FileIO.DeleteDirectoryOption.DeleteAllContents)
                 ElseIf Keyword = "E" Then
                     Keyword = "分解"
                     Dim FileIdCol As New Collection
@@ -149,8 +149,8 @@ Public Class 合并图纸
                         If FilePath = "" Then
                             ' Used when the current drawing has no path, for example when it has
                             ' never been saved.
-                            If My.Computer.FileSystem.DirectoryExists("C:\Temp\") = False Then My.Computer.FileSystem.CreateDirectory("C:\Temp\")
-                            FilePath = "C:\Temp\"
+                            If My.Computer.FileSystem.DirectoryExists(Environ("SystemDrive") & "\Temp\") = False Then My.Computer.FileSystem.CreateDirectory(Environ("SystemDrive") & "\Temp\")
+                            FilePath = Environ("SystemDrive") & "\Temp\"
                         End If
                         Dim MSG As String = ""
                         Dim SucceedCount As Integer

@@ -141,7 +141,7 @@ Public Class 提取数据窗体
                         .cells(1, 10).value = "模具费用"
                         .cells(1, 11).value = "机台"
                         .cells(1, 12).value = "模具规格"
-                        .cells(1, 12).value = "备注"
+                        .cells(1, 13).value = "备注"
                     End With
                     Dim nowrow As Integer = 1
                     Do While ListBox2.Items.Count > 0
@@ -155,7 +155,7 @@ Public Class 提取数据窗体
                         ' call does not overwrite, so a name already in C:\CAD\ raises an error,
                         ' and the Catch below then ends the whole run.
                         If TextBox1.Text.Contains("\\") Then
-                            Path = "C:\CAD\" & DrawingName & ".dwg"
+                            Path = Environ("SystemDrive") & "\CAD\" & DrawingName & ".dwg"
                             My.Computer.FileSystem.CopyFile(FilePath, Path)  '局域网文件必须复制到本地文件读取
                         End If
                         ' nowrow is passed ByRef. Each call moves it down one row per title block
@@ -179,8 +179,8 @@ Public Class 提取数据窗体
             EscThread.Abort()
             ' The local copy folder is removed after every run, including one that ended in the
             ' Catch.
-            If My.Computer.FileSystem.DirectoryExists("C:\CAD\") Then
-                My.Computer.FileSystem.DeleteDirectory("C:\CAD\", FileIO.DeleteDirectoryOption.DeleteAllContents)
+            If My.Computer.FileSystem.DirectoryExists(Environ("SystemDrive") & "\CAD\") Then
+                My.Computer.FileSystem.DeleteDirectory(Environ("SystemDrive") & "\CAD\", FileIO.DeleteDirectoryOption.DeleteAllContents)
             End If
             Me.Close()
         Else
@@ -285,11 +285,11 @@ Public Class 提取数据窗体
                             If Ef.CADName = "" Then
                                 xlSheet.cells(NowRow, 1).value = DrawingName
                                 xlSheet.cells(NowRow, 5).value = ReadZY_CAD_ZL(Ef, "穿胶后")
-                                xlSheet.cells(NowRow, 12).value = "隔热料主型号,本司图号读取消失败"
+                                xlSheet.cells(NowRow, 13).value = "隔热料主型号,本司图号读取消失败"
                             Else
                                 xlSheet.cells(NowRow, 1).value = Ef.CADName
                                 xlSheet.cells(NowRow, 5).value = ReadZY_CAD_ZL(Ef, "穿胶后")
-                                xlSheet.cells(NowRow, 12).value = "隔热料主型号"
+                                xlSheet.cells(NowRow, 13).value = "隔热料主型号"
                             End If
                         Else
                             xlSheet.cells(NowRow, 1).value = Ef.CADName
@@ -313,9 +313,9 @@ Public Class 提取数据窗体
                             xlSheet.cells(NowRow, 9).value = ZSMJ
                             Dim 模具费用 As String
                             Dim 报价按类别 As String
-                            ' "出错" means the mould type could not be found. The price fields are
+                            ' "错误" means the mould type could not be found. The price fields are
                             ' cleared so this row does not show values left from an earlier block.
-                            If 模具类别 <> "出错" Then
+                            If 模具类别 <> "错误" Then
                                 Dim 模具长宽 As Double = ListMinH(Ef.CheckEnt, 1)
                                 Dim 模具齿长 As Double = ListLH(Ef.CheckEnt)
                                 Dim 报价类别 As String
@@ -329,7 +329,7 @@ Public Class 提取数据窗体
                             模具费用 = Read_CAD_MouldPrice(Ef)
                             报价按类别 = ""
                             ' The price written on the drawing wins. The computed price is used
-                            ' only when no single value was found or the value held "*". Column 12
+                            ' only when no single value was found or the value held "*". Column 13
                             ' then notes which price list was used.
                             If 模具费用 = "获取失败" OrElse 模具费用 = "" Then
                                 模具费用 = MouldPrice
@@ -337,7 +337,7 @@ Public Class 提取数据窗体
                             End If
                             xlSheet.cells(NowRow, 10).value = 模具费用
                             xlSheet.cells(NowRow, 11).value = MouldJT
-                            xlSheet.cells(NowRow, 11).value = MouldGG
+                            xlSheet.cells(NowRow, 12).value = MouldGG
                             ' With no number read, the file name fills column 1 and the remark is
                             ' extended. For example, "报价按A" becomes "报价按A,本司图号读取失败".
                             If Ef.CADName = "" Then
@@ -348,19 +348,19 @@ Public Class 提取数据窗体
                                     报价按类别 = 报价按类别 & ",本司图号读取失败"
                                 End If
                             End If
-                            xlSheet.cells(NowRow, 12).value = 报价按类别
+                            xlSheet.cells(NowRow, 13).value = 报价按类别
                         End If
                     Next
                 Else
                     NowRow = NowRow + 1
                     xlSheet.cells(NowRow, 1).value = DrawingName
-                    xlSheet.cells(NowRow, 12).value = "未检测到有效图框"
+                    xlSheet.cells(NowRow, 13).value = "未检测到有效图框"
                 End If
             End Using
         Catch ex As Exception
             NowRow = NowRow + 1
             xlSheet.cells(NowRow, 1).value = DrawingName
-            xlSheet.cells(NowRow, 12).value = "图形文件无效"
+            xlSheet.cells(NowRow, 13).value = "图形文件无效"
         End Try
     End Sub
     '获取所有的实体参与计算

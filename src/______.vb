@@ -124,7 +124,7 @@ Public Class 合并图纸窗体
                     ' A network folder is copied to C:\CAD\ first. That folder is deleted after
                     ' the loop.
                     If TextBox1.Text.Contains("\\") Then
-                        cPath = "C:\CAD\" & jcz & ".dwg"
+                        cPath = Environ("SystemDrive") & "\CAD\" & jcz & ".dwg"
                         My.Computer.FileSystem.CopyFile(myPath, cPath)
                     End If
                     ' xh counts only files that succeed, so a failed file does not leave a gap in
@@ -139,7 +139,7 @@ Public Class 合并图纸窗体
                     If Esc Then Exit While
                 End While
             End Using
-            If My.Computer.FileSystem.DirectoryExists("C:\CAD\") Then My.Computer.FileSystem.DeleteDirectory("C:\CAD\", FileIO.DeleteDirectoryOption.DeleteAllContents)
+            If My.Computer.FileSystem.DirectoryExists(Environ("SystemDrive") & "\CAD\") Then My.Computer.FileSystem.DeleteDirectory(Environ("SystemDrive") & "\CAD\", FileIO.DeleteDirectoryOption.DeleteAllContents)
             escThread.Abort()
             Close()
         Else
@@ -279,14 +279,14 @@ Public Class 合并图纸窗体
                                 If NewDwgTxt = "" Then
                                     ' The fallback name is the source name plus the frame index,
                                     ' e.g. the second frame of A.dwg is saved as C:\Temp\A2.dwg.
-                                    myPath = "C:\Temp\" & System.IO.Path.GetFileNameWithoutExtension(FilePath) & iC & ".dwg"
+                                    myPath = Environ("SystemDrive") & "\Temp\" & System.IO.Path.GetFileNameWithoutExtension(FilePath) & iC & ".dwg"
                                 Else
-                                    myPath = "C:\Temp\" & NewDwgTxt & ".dwg"
-                                    Dim tempDir As String = System.IO.Path.GetFullPath("C:\Temp\")
+                                    myPath = Environ("SystemDrive") & "\Temp\" & NewDwgTxt & ".dwg"
+                                    Dim tempDir As String = System.IO.Path.GetFullPath(Environ("SystemDrive") & "\Temp\")
                                     ' The BSTH text may contain path parts; the resolved path must
                                     ' stay inside C:\Temp\ or the fallback name is used.
                                     If Not System.IO.Path.GetFullPath(myPath).StartsWith(tempDir, StringComparison.OrdinalIgnoreCase) Then
-                                        myPath = "C:\Temp\" & System.IO.Path.GetFileNameWithoutExtension(FilePath) & iC & ".dwg"
+                                        myPath = Environ("SystemDrive") & "\Temp\" & System.IO.Path.GetFileNameWithoutExtension(FilePath) & iC & ".dwg"
                                     End If
                                 End If
                                 tarDB.SaveAs(myPath, DwgVersion.Current)

@@ -62,7 +62,7 @@ Public Class HostSession
         Dim t = DateTime.Now.AddSeconds(seconds)
         While DateTime.Now < t
             Try
-                Dim f = System.Windows.Forms.Application.OpenForms.Cast(Of Form).FirstOrDefault(Function(x) x.Visible AndAlso x.Text = title)
+                Dim f = System.Windows.Forms.Application.OpenForms.Cast(Of Form).FirstOrDefault(Function(x) x.Visible AndAlso x.InvokeRequired AndAlso x.Text = title)
                 If f IsNot Nothing Then Return f
             Catch ex As InvalidOperationException
             End Try
