@@ -72,7 +72,7 @@ Public Class BatchCommandTests
                                  s.OnForm(f, Sub(x) Assert.Equal("a", CType(x.Controls.Find("ListBox1", True)(0), ListBox).SelectedItem))
                                  s.Press(f, ">>")
                                  s.Press(f, "开始")
-                                 Return s.Finish(False)
+                                 Return s.Finish(False, True)
                              End Using
                          End Function)
         Dim rows = ExcelRows(out.ToString)
@@ -101,7 +101,7 @@ Public Class BatchCommandTests
             QueueAllAndStart(s, "合并图纸")
             Assert.True(s.WaitFor("图纸合并已完成！"), s.Text)
             s.Send("SAVEAS " & merged)
-            s.Finish(False)
+            s.Finish(False, True)
         End Using
         Assert.False(Directory.Exists(Environ("SystemDrive") & "\Temp\"))
         ' 模型空间中的图框：各文件的框依次排成一行（同一文件的框相接，文件之间隔 50），且带着属性
@@ -118,7 +118,7 @@ Public Class BatchCommandTests
         Dim text As String
         Using s As New HostSession(Path.Combine(dir, "c.dwg"))
             s.Send("JOINFILE", "E", "100 200")
-            text = s.Finish(False)
+            text = s.Finish(False, True)
         End Using
         Assert.Contains("CAD文件保存在" & dir & "/下！", text)
         For Each f In {New With {.Name = "A-003", .Base = "-10,-5,0"}, New With {.Name = "A-004", .Base = "390,-5,0"}}
@@ -139,7 +139,7 @@ Public Class BatchCommandTests
             s.Send("JOINDRAWINGNEW")
             QueueAllAndStart(s, "整理图册")
             s.Send("SAVEAS " & book)
-            text = s.Finish(False)
+            text = s.Finish(False, True)
         End Using
         Assert.DoesNotContain("出错", text)
         Assert.Contains("已关闭 " & a.Path, text)
@@ -164,7 +164,7 @@ Public Class BatchCommandTests
                                                      xdotool("keydown Escape")
                                                      x.Controls.OfType(Of Button).First(Function(b) b.Text.Replace(" ", "") = "开始").PerformClick()
                                                  End Sub)
-                                     Return s.Finish(False)
+                                     Return s.Finish(False, True)
                                  End Using
                              End Function)
         Finally

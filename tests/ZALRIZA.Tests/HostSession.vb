@@ -57,19 +57,24 @@ Public Class HostSession
         Return False
     End Function
 
-    ''' <summary>等标题为 title 的窗体出现。</summary>
+    ''' <summary>等标题以 title 开头的窗体出现。</summary>
     Public Function WaitForForm(title As String, Optional seconds As Integer = 30) As Form
         Dim t = DateTime.Now.AddSeconds(seconds)
         While DateTime.Now < t
             Try
-                Dim f = System.Windows.Forms.Application.OpenForms.Cast(Of Form).FirstOrDefault(Function(x) x.Visible AndAlso x.InvokeRequired AndAlso x.Text = title)
+                Dim f = System.Windows.Forms.Application.OpenForms.Cast(Of Form).FirstOrDefault(Function(x) x.Visible AndAlso x.InvokeRequired AndAlso x.Text.StartsWith(title))
                 ' Mono 先置 Visible、建好窗口（此后 InvokeRequired）再运行 Load：等界面线程处理完 Load，窗体才算显示好。
                 If f IsNot Nothing Then f.Invoke(New MethodInvoker(Sub() Exit Sub)) : Return f
             Catch ex As InvalidOperationException
             End Try
             Thread.Sleep(50)
         End While
-        Throw New TimeoutException("窗体未出现: " & title & "，已打开: " & String.Join("、", System.Windows.Forms.Application.OpenForms.Cast(Of Form).Select(Function(x) x.Text)) & vbLf & Text)
+        Throw New TimeoutException("窗体未出现: " & title & "，已打开: " & String.Join("、", System.Windows.Forms.Application.OpenForms.Cast(Of Form).Select(Function(x) x.Text & "(" & MessageText(x) & ")")) & vbLf & Text)
+    End Function
+
+    ''' <summary>Mono 消息框显示的文字（画在窗体上，不在控件里）；别的窗体为 Nothing。</summary>
+    Public Shared Function MessageText(f As Form) As String
+        Return f.GetType.GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)?.GetValue(f)
     End Function
 
     ''' <summary>在窗体的界面线程上操作它。</summary>
@@ -95,11 +100,19 @@ Public Class HostSession
     End Function
 
     ''' <summary>存盘、退出并等宿主结束；返回全部命令行输出。</summary>
-    Public Function Finish(Optional save As Boolean = True) As String
+    ''' <summary>closeAnyway：关闭时图纸检测问“请确认是否关闭?”，一律答“是”。</summary>
+    Public Function Finish(Optional save As Boolean = True, Optional closeAnyway As Boolean = False) As String
         If save Then Send("QSAVE")
         Send("QUIT")
         Input.Lines.CompleteAdding()
-        If Not Worker.Join(60000) Then Throw New TimeoutException("宿主未结束:" & vbLf & Text)
+        Dim t = DateTime.Now.AddSeconds(60)
+        While Not Worker.Join(100) AndAlso DateTime.Now < t
+            If closeAnyway Then
+                Dim box = System.Windows.Forms.Application.OpenForms.Cast(Of Form).FirstOrDefault(Function(x) x.Visible AndAlso x.InvokeRequired AndAlso x.Text.StartsWith("请确认是否关闭?"))
+                If box IsNot Nothing Then Press(box, "Yes")
+            End If
+        End While
+        If Worker.IsAlive Then Throw New TimeoutException("宿主未结束:" & vbLf & Text)
         Return Text
     End Function
 

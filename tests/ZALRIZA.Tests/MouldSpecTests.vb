@@ -30,11 +30,14 @@ Public Class MouldSpecTests
         Dim d = StartClassTests.Frame("A-001", "0.542", "Region|301|LayerName=1|Verts=150,100;160,100;160,110;150,110|Bulges=0;0;0;0")
         Using s As New HostSession(d.Path)
             s.Send("MJNEW", "20")
+            Dim found = s.WaitForForm("提示")
+            Assert.Equal("A-001面积不对!A-001重量不对(重量应为:0.271kg/m,检测到2个截面)!", HostSession.MessageText(found))
+            s.Press(found, "OK")
             Dim ask = s.WaitForForm("请选择模具类别")
             s.OnForm(ask, Sub(x) CType(x.Controls.Find("RadioButton2", True)(0), RadioButton).Checked = True)
             s.Press(ask, "确定")
             Assert.StartsWith("分流模,", Spec(s))
-            s.Finish(False)
+            s.Finish(False, True)
         End Using
     End Sub
 

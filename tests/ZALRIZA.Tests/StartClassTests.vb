@@ -1,7 +1,5 @@
 ' 启动类的工作经宿主运行：关闭图形时的图纸检测（普通图框；组合图主编号对 SQL 替身的胶条和穿胶前重量）、UPDATE、载入时的自动更新。
 ' SQL 替身须在运行（.ci/run 在测试前启动 mono bin/SqlServer.exe）。
-Imports System.Reflection
-Imports System.Windows.Forms
 
 Public Class StartClassTests
     Private Shared ReadOnly Share As String = "/fileserver.example/软件/软件设置/CAD扩展工具/"   ' 即 \\fileserver.example\软件\软件设置\CAD扩展工具\
@@ -17,20 +15,6 @@ Public Class StartClassTests
                            "RotatedDimension|35|X1=100,100,0|X2=120,100,0|DimLine=110,95,0|TextPos=110,95,0",
                            "RotatedDimension|36|X1=120,100,0|X2=120,110,0|DimLine=125,105,0|TextPos=125,105,0|Rot=1.5707963267948966"}.
                            Concat(atts.Select(Function(a, i) "AttributeReference|" & (40 + i) & "|Owner=20|Pos=200," & (20 + 4 * i) & ",0|AttTag=" & a.Replace("=", "|Text="))).Concat(extra).ToArray)
-    End Function
-
-    ''' <summary>等标题以 title 开头的消息框出现，返回它显示的文字。</summary>
-    Private Shared Function WaitForMessage(title As String, ByRef box As Form) As String
-        Dim t = DateTime.Now.AddSeconds(30)
-        While box Is Nothing AndAlso DateTime.Now < t
-            Threading.Thread.Sleep(50)
-            Try
-                box = System.Windows.Forms.Application.OpenForms.Cast(Of Form).FirstOrDefault(Function(x) x.Visible AndAlso x.Text.StartsWith(title))
-            Catch ex As InvalidOperationException
-            End Try
-        End While
-        Assert.NotNull(box)
-        Return CStr(box.GetType.GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(box))
     End Function
 
     Private Shared Function LogCount() As Integer
@@ -76,14 +60,12 @@ Public Class StartClassTests
     Public Sub Close_WrongWeightAsks_NoKeepsOpen_YesCloses()
         Using s As New HostSession(Frame("A-001", "0.543").Path)
             s.Send("CLOSE")
-            Dim box As Form = Nothing
-            Assert.Equal("A-001重量不对(重量应为:0.542kg/m,检测到1个截面)!", WaitForMessage("请确认是否关闭?", box))
+            Dim box = s.WaitForForm("请确认是否关闭?")
+            Assert.Equal("A-001重量不对(重量应为:0.542kg/m,检测到1个截面)!", HostSession.MessageText(box))
             s.Press(box, "No")
             Assert.True(s.WaitFor("关闭已取消。"), s.Text)
             s.Send("CLOSE")
-            box = Nothing
-            WaitForMessage("请确认是否关闭?", box)
-            s.Press(box, "Yes")
+            s.Press(s.WaitForForm("请确认是否关闭?"), "Yes")
             Assert.True(s.WaitFor("已关闭 "), s.Text)
             s.Finish(False)
         End Using
@@ -100,8 +82,8 @@ Public Class StartClassTests
                              "DBText|39|Pos=47,36,0|Text=+ZY1002", "DBText|3A|Pos=30,20,0|Text=ZALRIZA-JT201")
         Using s As New HostSession(d.Path)
             s.Send("CLOSE")
-            Dim box As Form = Nothing
-            Assert.Equal("A-002胶条重量应该为0.21KG/M!A-002穿胶前重量应该为2.09KG/M!", WaitForMessage("请确认是否关闭?", box))
+            Dim box = s.WaitForForm("请确认是否关闭?")
+            Assert.Equal("A-002胶条重量应该为0.21KG/M!A-002穿胶前重量应该为2.09KG/M!", HostSession.MessageText(box))
             s.Press(box, "Yes")
             Assert.True(s.WaitFor("已关闭 "), s.Text)
             s.Finish(False)
@@ -120,8 +102,8 @@ Public Class StartClassTests
             Using s As New HostSession(Frame("A-001", "0.542").Path)
                 WaitForLog(n)                     ' 载入时的更新先做完
                 s.Send("UPDATE")
-                Dim box As Form = Nothing
-                Assert.Equal("CAD辅助绘图插件主程序已更新,请关闭CAD以完成更新!", WaitForMessage("更新提示(是否查看更新说明?)", box))
+                Dim box = s.WaitForForm("更新提示(是否查看更新说明?)")
+                Assert.Equal("CAD辅助绘图插件主程序已更新,请关闭CAD以完成更新!", HostSession.MessageText(box))
                 s.Press(box, "No")
                 WaitForLog(n + 1)
                 s.Finish(False)
