@@ -140,27 +140,11 @@ Namespace Autodesk.AutoCAD.DatabaseServices
                 Touch() : Loc = value
             End Set
         End Property
-        Public Property Contents As String
-            Get
-                Return Raw
-            End Get
-            Set(value As String)
-                Touch() : Raw = value
-            End Set
-        End Property
         ''' <summary>去掉 {\..;} 格式码后的文字。</summary>
         Public ReadOnly Property Text As String
             Get
                 Return System.Text.RegularExpressions.Regex.Replace(Raw.Replace("\P", vbLf), "\\[A-Za-z][^;\\{}]*;|[{}]", "")
             End Get
-        End Property
-        Public Property TextHeight As Double
-            Get
-                Return H
-            End Get
-            Set(value As Double)
-                Touch() : H = value
-            End Set
         End Property
         Public Property Width As Double
             Get
@@ -232,10 +216,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
                 Return Ids(i)
             End Get
         End Property
-        Public Function AppendAttribute(a As AttributeReference) As ObjectId
-            Owner.Db.AddObject(a, Owner)
-            Return a.ObjectId
-        End Function
         Public Function GetEnumerator() As IEnumerator(Of ObjectId) Implements IEnumerable(Of ObjectId).GetEnumerator
             Return Ids.GetEnumerator
         End Function

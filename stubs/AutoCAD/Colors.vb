@@ -15,11 +15,6 @@ Namespace Autodesk.AutoCAD.Colors
         Public Shared Function FromColorIndex(method As ColorMethod, index As Short) As Color
             Return New Color(If(method = ColorMethod.ByLayer, 256S, If(method = ColorMethod.ByBlock, 0S, index)))
         End Function
-        Public ReadOnly Property IsByLayer As Boolean
-            Get
-                Return ColorIndex = 256
-            End Get
-        End Property
         Public Overrides Function ToString() As String
             Return ColorIndex.ToString
         End Function

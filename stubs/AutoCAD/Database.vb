@@ -240,11 +240,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
                 Return Stack.LastOrDefault
             End Get
         End Property
-        Public ReadOnly Property NumberOfActiveTransactions As Integer
-            Get
-                Return Stack.Count
-            End Get
-        End Property
         Public Function GetObject(id As ObjectId, mode As OpenMode) As DBObject
             Return id.GetObject(mode)
         End Function
@@ -399,16 +394,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
                 BaseOrigin = value
             End Set
         End Property
-        Public ReadOnly Property IsLayout As Boolean
-            Get
-                Return Name.StartsWith("*")
-            End Get
-        End Property
-        Public ReadOnly Property HasAttributeDefinitions As Boolean
-            Get
-                Return KidIds.Any(Function(i) TypeOf i.Target Is AttributeDefinition)
-            End Get
-        End Property
         Public Function AppendEntity(e As Entity) As ObjectId
             Db.TransactionManager.Track(Me)
             Db.AddObject(e, Me)
@@ -466,14 +451,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         Inherits SymbolTableRecord
         Friend Description As String = ""
         Friend Pattern As New List(Of Double)
-        Public Property AsciiDescription As String
-            Get
-                Return Description
-            End Get
-            Set(value As String)
-                Description = value
-            End Set
-        End Property
     End Class
 
     Public Class TextStyleTableRecord
@@ -588,11 +565,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         Public ReadOnly Property DimStyleTableId As ObjectId
             Get
                 Return TableId(Of DimStyleTable)()
-            End Get
-        End Property
-        Public ReadOnly Property CurrentSpaceId As ObjectId
-            Get
-                Return ModelSpaceRecord.ObjectId
             End Get
         End Property
 

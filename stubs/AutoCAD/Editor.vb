@@ -115,9 +115,6 @@ Namespace Autodesk.AutoCAD.EditorInput
 
     Public Class SelectionSet
         Inherits List(Of SelectedObject)
-        Public Function GetObjectIds() As ObjectId()
-            Return Me.Select(Function(s) s.ObjectId).ToArray
-        End Function
     End Class
 
     Public Class SelectionFilter
@@ -159,10 +156,6 @@ Namespace Autodesk.AutoCAD.EditorInput
         End Function
         Public Sub SetCurrentView(v As ViewTableRecord)
             Doc.Database.ActiveViewport.SetView(v.CenterPoint, v.Width, v.Height)
-        End Sub
-        Public Sub Regen()
-        End Sub
-        Public Sub UpdateScreen()
         End Sub
 
         ' ---------- 提示 ----------

@@ -134,12 +134,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
                 Touch() : LayerName = value
             End Set
         End Property
-        Public ReadOnly Property LayerId As ObjectId
-            Get
-                Dim r = Db.Table(Of LayerTable).Find(LayerName)
-                Return If(r Is Nothing, ObjectId.Null, r.ObjectId)
-            End Get
-        End Property
         Public Property Color As Colors.Color
             Get
                 Return Colors.Color.FromColorIndex(Colors.ColorMethod.ByAci, ColorIdx)
@@ -183,11 +177,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         Public ReadOnly Property Hyperlinks As HyperLinkCollection
             Get
                 Return New HyperLinkCollection(Me)
-            End Get
-        End Property
-        Public ReadOnly Property BlockId As ObjectId
-            Get
-                Return OwnerId
             End Get
         End Property
         Public ReadOnly Property GeometricExtents As Extents3d
@@ -314,11 +303,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
                 Return If(a < 0, a + 2 * Math.PI, a)
             End Get
         End Property
-        Public ReadOnly Property Delta As Vector3d
-            Get
-                Return P2 - P1
-            End Get
-        End Property
         Friend Overrides Sub Transform(m As Matrix3d)
             P1 = P1.TransformBy(m) : P2 = P2.TransformBy(m)
         End Sub
@@ -351,11 +335,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             Set(value As Double)
                 Touch() : R = value
             End Set
-        End Property
-        Public ReadOnly Property Diameter As Double
-            Get
-                Return 2 * R
-            End Get
         End Property
         Public Overrides Property StartPoint As Point3d
             Get
@@ -512,11 +491,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
                 Return C
             End Get
         End Property
-        Public ReadOnly Property MajorAxis As Vector3d
-            Get
-                Return Major
-            End Get
-        End Property
         Public ReadOnly Property MinorAxis As Vector3d
             Get
                 Return New Vector3d(-Major.Y, Major.X, 0) * Ratio
@@ -530,11 +504,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         Public ReadOnly Property MinorRadius As Double
             Get
                 Return Major.Length * Ratio
-            End Get
-        End Property
-        Public ReadOnly Property RadiusRatio As Double
-            Get
-                Return Ratio
             End Get
         End Property
         Public ReadOnly Property StartAngle As Double

@@ -11,9 +11,6 @@ Namespace Autodesk.AutoCAD.Geometry
         Public Sub New(x As Double, y As Double)
             Me.X = x : Me.Y = y
         End Sub
-        Public Function GetDistanceTo(p As Point2d) As Double
-            Return Math.Sqrt((p.X - X) ^ 2 + (p.Y - Y) ^ 2)
-        End Function
         Public Overrides Function ToString() As String
             Return "(" & X & "," & Y & ")"
         End Function

@@ -165,19 +165,8 @@ Namespace Autodesk.AutoCAD.DatabaseServices
                 Touch() : IsClosed = value
             End Set
         End Property
-        Public Property Elevation As Double
-            Get
-                Return Elev
-            End Get
-            Set(value As Double)
-                Touch() : Elev = value
-            End Set
-        End Property
         Public Sub AddVertexAt(index As Integer, pt As Point2d, bulge As Double, startWidth As Double, endWidth As Double)
             Touch() : Verts.Insert(index, pt) : Bulges.Insert(index, bulge)
-        End Sub
-        Public Sub RemoveVertexAt(index As Integer)
-            Touch() : Verts.RemoveAt(index) : Bulges.RemoveAt(index)
         End Sub
         Public Sub SetBulgeAt(index As Integer, bulge As Double)
             Touch() : Bulges(index) = bulge
@@ -187,9 +176,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         End Sub
         Public Function GetBulgeAt(index As Integer) As Double
             Return Bulges(index)
-        End Function
-        Public Function GetPoint2dAt(index As Integer) As Point2d
-            Return Verts(index)
         End Function
         Public Function GetPoint3dAt(index As Integer) As Point3d
             Return New Point3d(Verts(index).X, Verts(index).Y, Elev)
