@@ -223,6 +223,7 @@ Namespace Autodesk.AutoCAD.ApplicationServices
         ''' <summary>关闭文档：先发关闭事件，被否决则保留；force 时（输入结束）不理会否决。</summary>
         Private Function CloseDocument(doc As Document, force As Boolean) As Boolean
             If doc Is Nothing Then Return True
+            CoreApp.Docs.MdiActiveDocument = doc   ' 关闭的文档先成为当前文档（同 AutoCAD）
             If Not doc.FireBeginClose() AndAlso Not force Then
                 Write("关闭已取消。" & vbLf)
                 Return False

@@ -17,8 +17,12 @@ Public Class StartClassTests
                            Concat(atts.Select(Function(a, i) "AttributeReference|" & (40 + i) & "|Owner=20|Pos=200," & (20 + 4 * i) & ",0|AttTag=" & a.Replace("=", "|Text="))).Concat(extra).ToArray)
     End Function
 
+    ' 读日志时允许插件同时写它（插件以 FileShare.Read 打开写入）。
     Private Shared Function LogCount() As Integer
-        Return If(File.Exists(LogFile), Split(File.ReadAllText(LogFile, Text.Encoding.Default), "更新成功").Length - 1, 0)
+        If Not File.Exists(LogFile) Then Return 0
+        Using r As New StreamReader(New FileStream(LogFile, FileMode.Open, FileAccess.Read, FileShare.ReadWrite), Text.Encoding.Default)
+            Return Split(r.ReadToEnd, "更新成功").Length - 1
+        End Using
     End Function
     Private Shared Sub WaitForLog(count As Integer)
         Dim t = DateTime.Now.AddSeconds(30)
