@@ -43,7 +43,14 @@ Public Class MouldSpecTests
 
     <Fact>
     Public Sub MJNEW_RejectsWrongPicks()
-        Dim text = StartClassTests.Frame("A-001", "0.542", "Line|300|P2=10,0,0").Run("MJNEW", "300")
-        Assert.Contains("你选择的图框不对!", text)
+        ' 300 不是图框；400 是没有 BSTH 属性的图框。
+        Dim d = StartClassTests.Frame("A-001", "0.542", "Line|300|P2=10,0,0", "BlockReference|400|Block=10|Pos=400,0,0", "AttributeReference|401|Owner=400|AttTag=WD|Text=1|Pos=600,20,0")
+        Using s As New HostSession(d.Path)
+            s.Send("MJNEW", "300", "MJNEW", "400")
+            Dim box = s.WaitForForm("提示")
+            Assert.Equal("图框未包含本司图号!", HostSession.MessageText(box))
+            s.Press(box, "OK")
+            Assert.Contains("你选择的图框不对!", s.Finish(False))
+        End Using
     End Sub
 End Class

@@ -61,6 +61,20 @@ Public Class StartClassTests
     End Sub
 
     <Fact>
+    Public Sub Close_DrawingNumberMustMatchFileName()
+        Dim d = Frame("A-001", "0.542")
+        Dim other = Path.Combine(Path.GetDirectoryName(d.Path), "A-009.dwg")
+        File.Move(d.Path, other)
+        Using s As New HostSession(other)
+            s.Send("CLOSE")
+            Dim box = s.WaitForForm("请确认是否关闭?")
+            Assert.Contains("图号错误！", HostSession.MessageText(box))
+            s.Press(box, "Yes")
+            s.Finish(False)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub Close_WrongWeightAsks_NoKeepsOpen_YesCloses()
         Using s As New HostSession(Frame("A-001", "0.543").Path)
             s.Send("CLOSE")
