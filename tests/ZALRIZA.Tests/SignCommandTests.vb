@@ -65,6 +65,27 @@ Public Class SignCommandTests
     End Sub
 
     <Fact>
+    Public Sub N_WithoutNameFolderOrChoice_InsertsNothing()
+        Dim nameDir = Path.Combine(HostSession.PluginFolder, "Name")
+        Using s As New HostSession(New Drawing("a.dwg").Path)
+            s.Send("N")
+            Dim box = s.WaitForForm("提示")
+            Assert.Equal("路径：" & HostSession.PluginFolder & "/下未检测到Name文件夹！", HostSession.MessageText(box))
+            s.Press(box, "OK")
+            Directory.CreateDirectory(nameDir)
+            Try
+                File.WriteAllLines(Path.Combine(nameDir, "张三.dwg"), {"AUTOCAD-STAND-IN DRAWING 1"})
+                s.Send("N")
+                s.Press(s.WaitForForm("请选择你的名字"), "取消")
+                Assert.True(s.WaitFor("*取消*"), s.Text)
+            Finally
+                Directory.Delete(nameDir, True)
+            End Try
+            s.Finish(False)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub AT_AddsDateOnlyA3WhenShortestCrossingLineIs50To60()
         ' 炸开的 A3 图框：过 (100,10) 的两条线中最短的长 56。
         Dim d As New Drawing("a.dwg", "Line|100|P1=100,0,0|P2=100,56,0", "Line|101|P1=50,10,0|P2=200,10,0")
