@@ -166,11 +166,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
                 Return Db
             End Get
         End Property
-        Public ReadOnly Property OwnerId As ObjectId
-            Get
-                Return New ObjectId(Db, Owner)
-            End Get
-        End Property
         Public ReadOnly Property IsErased As Boolean
             Get
                 Return Erased

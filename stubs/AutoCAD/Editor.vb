@@ -99,7 +99,6 @@ Namespace Autodesk.AutoCAD.EditorInput
     Public Class PromptEntityResult
         Inherits PromptResult
         Public Property ObjectId As ObjectId
-        Public Property PickedPoint As Point3d
     End Class
     Public Class PromptSelectionResult
         Public Property Status As PromptStatus
@@ -197,10 +196,7 @@ Namespace Autodesk.AutoCAD.EditorInput
                 Dim k = o.Keywords.Match(s)
                 If k IsNot Nothing Then Return New PromptEntityResult With {.Status = PromptStatus.Keyword, .StringResult = k}
                 Dim id = FindEntity(s)
-                If Not id.IsNull Then
-                    Dim e = CType(id.Target, Entity).Extents
-                    Return New PromptEntityResult With {.Status = PromptStatus.OK, .ObjectId = id, .PickedPoint = New Point3d((e.MinPoint.X + e.MaxPoint.X) / 2, (e.MinPoint.Y + e.MaxPoint.Y) / 2, 0)}
-                End If
+                If Not id.IsNull Then Return New PromptEntityResult With {.Status = PromptStatus.OK, .ObjectId = id}
                 WriteMessage(vbLf & "未选择对象。" & vbLf)
             Loop
         End Function

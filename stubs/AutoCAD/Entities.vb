@@ -142,14 +142,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
                 Touch() : ColorIdx = value.ColorIndex
             End Set
         End Property
-        Public Property ColorIndex As Integer
-            Get
-                Return ColorIdx
-            End Get
-            Set(value As Integer)
-                Touch() : ColorIdx = CShort(value)
-            End Set
-        End Property
         Public Property Linetype As String
             Get
                 Return LinetypeName
