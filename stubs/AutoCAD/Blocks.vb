@@ -398,6 +398,15 @@ Namespace Autodesk.AutoCAD.DatabaseServices
                 Return If(o.IsValid, CType(o.Target, DimStyleTableRecord).Name, "Standard")
             End Get
         End Property
+        ''' <summary>线性比例 DIMLFAC：线性、半径和直径标注的测量值是长度乘以样式的这个值；未设样式时取 Standard 的。</summary>
+        Friend ReadOnly Property Dimlfac As Double
+            Get
+                Dim o = DimensionStyle
+                If o.IsValid Then Return CType(o.Target, DimStyleTableRecord).Dimlfac
+                Dim r = If(Db Is Nothing, Nothing, CType(Db.Table(Of DimStyleTable)().Find("Standard"), DimStyleTableRecord))
+                Return If(r Is Nothing, 1, r.Dimlfac)
+            End Get
+        End Property
         Public Property Dimtmove As Integer
             Get
                 Return Tmove
@@ -480,7 +489,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         End Property
         Public Overrides ReadOnly Property Measurement As Double
             Get
-                Return Math.Abs((X2.X - X1.X) * Math.Cos(Rot) + (X2.Y - X1.Y) * Math.Sin(Rot))
+                Return Math.Abs((X2.X - X1.X) * Math.Cos(Rot) + (X2.Y - X1.Y) * Math.Sin(Rot)) * Dimlfac
             End Get
         End Property
     End Class
@@ -490,7 +499,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         Friend Overrides ReadOnly Property DxfName As String = "DIMENSION"
         Public Overrides ReadOnly Property Measurement As Double
             Get
-                Return X1.DistanceTo(X2)
+                Return X1.DistanceTo(X2) * Dimlfac
             End Get
         End Property
     End Class
@@ -502,7 +511,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         Friend Overrides ReadOnly Property DxfName As String = "DIMENSION"
         Public Overrides ReadOnly Property Measurement As Double
             Get
-                Return C.DistanceTo(Chord)
+                Return C.DistanceTo(Chord) * Dimlfac
             End Get
         End Property
         Friend Overrides ReadOnly Property Points As Point3d()
@@ -521,7 +530,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         Friend Overrides ReadOnly Property DxfName As String = "DIMENSION"
         Public Overrides ReadOnly Property Measurement As Double
             Get
-                Return Chord.DistanceTo(FarChord)
+                Return Chord.DistanceTo(FarChord) * Dimlfac
             End Get
         End Property
         Friend Overrides ReadOnly Property Points As Point3d()

@@ -456,6 +456,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
 
     Public Class DimStyleTableRecord
         Inherits SymbolTableRecord
+        Friend Dimlfac As Double = 1
     End Class
 
     ' ---------------- 数据库 ----------------

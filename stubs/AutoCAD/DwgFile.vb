@@ -6,7 +6,8 @@
 '
 ' 类名是 Autodesk.AutoCAD.DatabaseServices 中的类（Line、Polyline、BlockReference、LayerTableRecord …），字段是该类的
 ' Friend 字段（如 Line 的 P1、P2，Entity 的 LayerName、ColorIdx，Polyline 的 Verts、Bulges、IsClosed，符号表记录的
-' RecordName，块参照的 Block(块表记录句柄)、Pos，属性的 AttTag、Text，Owner 为拥有者句柄）。值：数字照写；点写 x,y,z；
+' RecordName，块参照的 Block(块表记录句柄)、Pos，属性的 AttTag、Text，标注的 StyleH(标注样式句柄)，标注样式的 Dimlfac，
+' Owner 为拥有者句柄）。值：数字照写；点写 x,y,z；
 ' 列表用 ; 分隔；字符串中 \ Tab 换行 ; 写作 \\ \t \n \s。没写的字段取默认值。Owner 不写时，图元归模型空间，
 ' 符号表记录归其表；缺少的符号表、模型空间、图层 0、线型 Continuous 和样式 Standard 读入时补上。
 Imports System.Globalization

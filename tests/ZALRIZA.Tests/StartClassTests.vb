@@ -61,6 +61,25 @@ Public Class StartClassTests
     End Sub
 
     <Fact>
+    Public Sub Close_HalfScaleFrameWithDimlfac2ClosesSilently()
+        ' 1:2 的 A4 图框：40×30 截面内有 10×4 的孔，总宽总高标注用 DIMLFAC 为 2 的样式 1-2，测量值 80、60 即实际尺寸。
+        Dim atts = {"BSTH=A-014", "BL=1:2", "MJ=4640", "WD=100", "ZC=280", "ZL=12.62", "LB=型材", "ZHD=2", "KHD=2"}
+        Dim d As New Drawing("A-014.dwg", {"BlockTableRecord|10|RecordName=ZALRIZA_TK4", "Polyline|11|Owner=10|Verts=0,0;297,0;297,210;0,210|Bulges=0;0;0;0|IsClosed=True",
+                             "BlockReference|20|Block=10|Links=2.72;1;2", "Polyline|30|LayerName=1|Verts=100,100;140,100;140,130;100,130|Bulges=0;0;0;0|IsClosed=True",
+                             "Polyline|37|LayerName=1|Verts=110,110;120,110;120,114;110,114|Bulges=0;0;0;0|IsClosed=True",
+                             "DBText|31|Pos=30,60,0|Text=1.表面处理是:", "DBText|32|Pos=55,60,0|Text=阳极氧化银白", "DBText|33|Pos=30,50,0|Text=装饰面计价面积:", "DBText|34|Pos=51,50,0|Text=0",
+                             "DBText|38|Pos=30,40,0|Text=计算密度:2.72", "DimStyleTableRecord|39|RecordName=1-2|Dimlfac=2",
+                             "RotatedDimension|35|X1=100,100,0|X2=140,100,0|DimLine=120,95,0|TextPos=120,95,0|StyleH=39",
+                             "RotatedDimension|36|X1=140,100,0|X2=140,130,0|DimLine=145,115,0|TextPos=145,115,0|Rot=1.5707963267948966|StyleH=39"}.
+                             Concat(atts.Select(Function(a, i) "AttributeReference|" & (40 + i) & "|Owner=20|Pos=200," & (20 + 4 * i) & ",0|AttTag=" & a.Replace("=", "|Text="))).ToArray)
+        Using s As New HostSession(d.Path)
+            s.Send("CLOSE")
+            Assert.True(s.WaitFor("已关闭 "), s.Text)
+            Assert.DoesNotContain("关闭已取消", s.Finish(False))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub Close_DrawingNumberMustMatchFileName()
         Dim d = Frame("A-001", "0.542")
         Dim other = Path.Combine(Path.GetDirectoryName(d.Path), "A-009.dwg")
