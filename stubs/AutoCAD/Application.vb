@@ -58,13 +58,7 @@ Namespace Autodesk.AutoCAD.ApplicationServices
         Public Shared Sub ShowModalDialog(owner As IntPtr, form As Form, persist As Boolean)
             form.ShowDialog()
         End Sub
-        Public Shared Sub ShowModalDialog(form As Form)
-            form.ShowDialog()
-        End Sub
         Public Shared Sub ShowModelessDialog(owner As IntPtr, form As Form, persist As Boolean)
-            form.Show()
-        End Sub
-        Public Shared Sub ShowModelessDialog(form As Form)
             form.Show()
         End Sub
         Public Shared ReadOnly Property Preferences As Object = New Preferences
@@ -154,11 +148,6 @@ Namespace Autodesk.AutoCAD.ApplicationServices
                 Active = value
                 HostApplicationServices.WorkingDatabase = value?.Database
             End Set
-        End Property
-        Public ReadOnly Property Count As Integer
-            Get
-                Return List.Count
-            End Get
         End Property
         ''' <summary>以模板（宿主目录下的 .dwt）新建文档并使之成为当前文档。</summary>
         Public Function Add(templateFileName As String) As Document

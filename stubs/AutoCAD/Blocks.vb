@@ -9,14 +9,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         Inherits Entity
         Friend P As Point3d
         Friend Overrides ReadOnly Property DxfName As String = "POINT"
-        Public Property Position As Point3d
-            Get
-                Return P
-            End Get
-            Set(value As Point3d)
-                Touch() : P = value
-            End Set
-        End Property
         Friend Overrides Sub Transform(m As Matrix3d)
             P = P.TransformBy(m)
         End Sub
@@ -169,17 +161,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         End Function
     End Class
 
-    Public Class AttributeDefinition
-        Inherits DBText
-        Friend AttTag As String = ""
-        Friend Overrides ReadOnly Property DxfName As String = "ATTDEF"
-        Public ReadOnly Property Tag As String
-            Get
-                Return AttTag
-            End Get
-        End Property
-    End Class
-
     Public Class AttributeReference
         Inherits DBText
         Friend AttTag As String = ""
@@ -306,7 +287,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             Dim e = Extents3d.Empty, m = BlockTransform
             For Each kid In Definition.KidIds
                 Dim ent = CType(kid.Target, Entity)
-                If TypeOf ent Is AttributeDefinition Then Continue For
                 Dim x = ent.GetTransformedCopy(m).Extents
                 If x.MinPoint.X <= x.MaxPoint.X Then e.AddExtents(x)
             Next
@@ -398,13 +378,11 @@ Namespace Autodesk.AutoCAD.DatabaseServices
                 Return If(o.IsValid, CType(o.Target, DimStyleTableRecord).Name, "Standard")
             End Get
         End Property
-        ''' <summary>线性比例 DIMLFAC：线性、半径和直径标注的测量值是长度乘以样式的这个值；未设样式时取 Standard 的。</summary>
+        ''' <summary>线性比例 DIMLFAC：线性、半径和直径标注的测量值是长度乘以样式的这个值；未设样式时为 1。</summary>
         Friend ReadOnly Property Dimlfac As Double
             Get
                 Dim o = DimensionStyle
-                If o.IsValid Then Return CType(o.Target, DimStyleTableRecord).Dimlfac
-                Dim r = If(Db Is Nothing, Nothing, CType(Db.Table(Of DimStyleTable)().Find("Standard"), DimStyleTableRecord))
-                Return If(r Is Nothing, 1, r.Dimlfac)
+                Return If(o.IsValid, CType(o.Target, DimStyleTableRecord).Dimlfac, 1)
             End Get
         End Property
         Public Property Dimtmove As Integer

@@ -83,11 +83,8 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             End Get
         End Property
         Public Function GetObject(mode As OpenMode) As DBObject
-            Return GetObject(mode, False)
-        End Function
-        Public Function GetObject(mode As OpenMode, openErased As Boolean) As DBObject
             Dim tr = If(Db Is Nothing, Nothing, Db.TransactionManager.TopTransaction)
-            If tr IsNot Nothing Then Return tr.GetObject(Me, mode, openErased)
+            If tr IsNot Nothing Then Return tr.GetObject(Me, mode)
             Return Target
         End Function
         Public Shared Operator =(a As ObjectId, b As ObjectId) As Boolean
@@ -265,11 +262,8 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             If Not Saved.ContainsKey(o) AndAlso Not Created.Contains(o) Then Saved(o) = o.CopyState
         End Sub
         Public Function GetObject(id As ObjectId, mode As OpenMode) As DBObject
-            Return GetObject(id, mode, False)
-        End Function
-        Public Function GetObject(id As ObjectId, mode As OpenMode, openErased As Boolean) As DBObject
             Dim o = id.Target
-            If o.Erased AndAlso Not openErased Then Throw New Runtime.Exception(ErrorStatus.WasErased, "eWasErased")
+            If o.Erased Then Throw New Runtime.Exception(ErrorStatus.WasErased, "eWasErased")
             If id.Db IsNot Manager.Db Then
                 id.Db.TransactionManager.Track(o)
             Else
@@ -313,9 +307,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         Implements IEnumerable(Of ObjectId)
         Public Function Has(name As String) As Boolean
             Return Find(name) IsNot Nothing
-        End Function
-        Public Function Has(id As ObjectId) As Boolean
-            Return Kids.Contains(id.H)
         End Function
         Friend Function Find(name As String) As SymbolTableRecord
             For Each k In Kids
@@ -469,9 +460,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         Private ReadOnly Manager As TransactionManager
         Friend FilePath As String = ""
 
-        Public Sub New()
-            Me.New(True, False)
-        End Sub
         Public Sub New(buildDefaultDrawing As Boolean, noDocument As Boolean)
             Manager = New TransactionManager(Me)
             If buildDefaultDrawing Then AddDefaults()

@@ -25,10 +25,7 @@ Namespace Autodesk.AutoCAD.EditorInput
         Inherits List(Of Keyword)
         Public Property [Default] As String
         Public Overloads Sub Add(globalName As String)
-            Add(globalName, globalName)
-        End Sub
-        Public Overloads Sub Add(globalName As String, localName As String)
-            MyBase.Add(New Keyword With {.GlobalName = globalName, .LocalName = localName})
+            MyBase.Add(New Keyword With {.GlobalName = globalName, .LocalName = globalName})
         End Sub
         Public Overloads Sub Add(globalName As String, localName As String, displayName As String)
             MyBase.Add(New Keyword With {.GlobalName = globalName, .LocalName = localName, .DisplayName = displayName})
@@ -164,9 +161,6 @@ Namespace Autodesk.AutoCAD.EditorInput
             Return Host.ReadInput(message & If(keywords Is Nothing, "", keywords.Display) & If(message.TrimEnd.EndsWith(":") OrElse message.TrimEnd.EndsWith("："), "", ": "))
         End Function
 
-        Public Function GetPoint(message As String) As PromptPointResult
-            Return GetPoint(New PromptPointOptions(message))
-        End Function
         Public Function GetPoint(o As PromptPointOptions) As PromptPointResult
             Do
                 Dim s = Ask(o.Message, o.Keywords)
@@ -185,9 +179,6 @@ Namespace Autodesk.AutoCAD.EditorInput
             Return New Point3d(Val(a(0)), Val(a(1)), If(a.Length = 3, Val(a(2)), 0))
         End Function
 
-        Public Function GetEntity(message As String) As PromptEntityResult
-            Return GetEntity(New PromptEntityOptions(message))
-        End Function
         Public Function GetEntity(o As PromptEntityOptions) As PromptEntityResult
             Do
                 Dim s = Ask(o.Message, o.Keywords)
@@ -212,9 +203,6 @@ Namespace Autodesk.AutoCAD.EditorInput
             End Get
         End Property
 
-        Public Function GetString(message As String) As PromptResult
-            Return GetString(New PromptStringOptions(message))
-        End Function
         Public Function GetString(o As PromptStringOptions) As PromptResult
             Dim s = Ask(o.Message)
             If s Is Nothing Then Return New PromptResult With {.Status = PromptStatus.Cancel}
@@ -222,13 +210,6 @@ Namespace Autodesk.AutoCAD.EditorInput
             Return New PromptResult With {.Status = PromptStatus.OK, .StringResult = s}
         End Function
 
-        Public Function GetKeywords(message As String, ParamArray globalKeywords As String()) As PromptResult
-            Dim o As New PromptKeywordOptions(message)
-            For Each k In globalKeywords
-                o.Keywords.Add(k)
-            Next
-            Return GetKeywords(o)
-        End Function
         Public Function GetKeywords(o As PromptKeywordOptions) As PromptResult
             Do
                 Dim s = Ask(o.Message, o.Keywords)
@@ -259,9 +240,6 @@ Namespace Autodesk.AutoCAD.EditorInput
         End Function
         Public Function GetSelection(f As SelectionFilter) As PromptSelectionResult
             Return GetSelection(New PromptSelectionOptions, f)
-        End Function
-        Public Function GetSelection(o As PromptSelectionOptions) As PromptSelectionResult
-            Return GetSelection(o, Nothing)
         End Function
         Public Function GetSelection(o As PromptSelectionOptions, f As SelectionFilter) As PromptSelectionResult
             Do
@@ -301,9 +279,6 @@ Namespace Autodesk.AutoCAD.EditorInput
         End Function
         Public Function SelectWindow(p1 As Point3d, p2 As Point3d, f As SelectionFilter) As PromptSelectionResult
             Return Result(Filtered(Picked(p1, p2, False), f))
-        End Function
-        Public Function SelectCrossingWindow(p1 As Point3d, p2 As Point3d) As PromptSelectionResult
-            Return SelectCrossingWindow(p1, p2, Nothing)
         End Function
         Public Function SelectCrossingWindow(p1 As Point3d, p2 As Point3d, f As SelectionFilter) As PromptSelectionResult
             Return Result(Filtered(Picked(p1, p2, True), f))
@@ -397,7 +372,6 @@ Namespace Autodesk.AutoCAD.EditorInput
                 If t.TypeCode = -4 Then
                     Dim op = CStr(t.Value).ToUpper
                     If op.EndsWith(">") Then Exit While
-                    Dim inner As New List(Of Boolean)
                     Dim r = AllOf(e, v, i, op)
                     results.Add(r)
                 Else
@@ -407,7 +381,6 @@ Namespace Autodesk.AutoCAD.EditorInput
             Select Case closing
                 Case "<OR" : Return results.Any(Function(x) x)
                 Case "<NOT" : Return Not results.All(Function(x) x)
-                Case "<XOR" : Return results.Where(Function(x) x).Count = 1
                 Case Else : Return results.All(Function(x) x)
             End Select
         End Function

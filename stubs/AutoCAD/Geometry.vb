@@ -41,12 +41,6 @@ Namespace Autodesk.AutoCAD.Geometry
         Public Function GetAngleTo(v As Vector3d) As Double
             Return Math.Atan2(CrossProduct(v).Length, DotProduct(v))
         End Function
-        ''' <summary>从 X 轴逆时针量到本向量的角度（绕 normal），0 到 2π。</summary>
-        Public Function GetAngleTo(v As Vector3d, normal As Vector3d) As Double
-            Dim a = GetAngleTo(v)
-            If CrossProduct(v).DotProduct(normal) < 0 Then a = 2 * Math.PI - a
-            Return a
-        End Function
         Public Function TransformBy(m As Matrix3d) As Vector3d
             Return m.Apply(X, Y, Z, 0).ToVector
         End Function

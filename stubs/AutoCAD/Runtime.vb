@@ -3,9 +3,6 @@ Namespace Autodesk.AutoCAD.Runtime
 
     <Flags>
     Public Enum CommandFlags
-        Modal = 0
-        Transparent = 1
-        UsePickSet = 2
         Redraw = 4
         Session = &H200000
     End Enum
@@ -29,7 +26,6 @@ Namespace Autodesk.AutoCAD.Runtime
     End Interface
 
     Public Enum ErrorStatus
-        OK = 0
         InvalidInput = 5
         KeyNotFound = 54
         DuplicateRecordName = 79
@@ -37,7 +33,6 @@ Namespace Autodesk.AutoCAD.Runtime
         FileNotFound = 97
         NotApplicable = 104
         InvalidDwgVersion = 136
-        UserBreak = 145
     End Enum
 
     Public Class Exception

@@ -7,7 +7,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
     Public Enum DxfCode
         [Operator] = -4
         Start = 0
-        Text = 1
         BlockName = 2
         LayerName = 8
     End Enum

@@ -1,6 +1,6 @@
 ' Stand-in for the SQL Server that holds database ZYDATA. It speaks the part of TDS 7.2+ that a
 ' System.Data.SqlClient connection uses: PRELOGIN (no encryption), LOGIN7 (user sa, any password,
-' database ZYDATA), SQL batches and RPC sp_executesql (a SqlCommand with parameters). Each request is
+' database ZYDATA) and RPC sp_executesql (a SqlCommand with parameters). Each request is
 ' evaluated by Tables.vb against the tab-separated table files in the data folder.
 ' Start: mono SqlServer.exe [--port 1433] [--data <folder>]   (data folder default: ZYDATA beside the exe)
 Imports System.Net
@@ -61,15 +61,9 @@ Namespace SqlServer
                             reply = PreloginReply()
                         Case &H10 ' LOGIN7
                             reply = Login(payload, packetSize, loggedIn)
-                        Case &H1 ' SQL batch: ALL_HEADERS, then the text
-                            If Not loggedIn Then Exit Do
-                            Dim skip As Integer = BitConverter.ToInt32(payload, 0)
-                            reply = Answer(Encoding.Unicode.GetString(payload, skip, payload.Length - skip), Nothing, False)
                         Case &H3 ' RPC
                             If Not loggedIn Then Exit Do
                             reply = Rpc(payload)
-                        Case &H6 ' attention: nothing runs long here, so only acknowledge it
-                            reply = Done(&HFD, &H20, 0, 0)
                         Case Else
                             reply = Failure(New SqlFault(4002, 16, "The incoming tabular data stream (TDS) protocol stream is incorrect (packet type " & type & ")."), &HFD)
                     End Select
@@ -189,7 +183,7 @@ Namespace SqlServer
                 For i As Integer = 2 To values.Count - 1
                     variables(names(i)) = values(i)
                 Next
-                Return Answer(CStr(values(0)), variables, True)
+                Return Answer(CStr(values(0)), variables)
             Catch ex As SqlFault
                 Return Failure(ex, &HFE)
             Catch ex As EndOfStreamException
@@ -197,66 +191,26 @@ Namespace SqlServer
             End Try
         End Function
 
-        ' One RPC parameter value: TYPE_INFO, then the value, for the types a SqlParameter of a string
-        ' or number is sent as.
+        ' One RPC parameter value: TYPE_INFO, then the value, for NVARCHAR, the type a SqlParameter of a string is sent as:
+        ' maximum length, collation, length, UCS-2 bytes.
         Function ReadValue(r As BinaryReader, index As Integer) As Object
             Dim type As Byte = r.ReadByte()
-            Select Case type
-                Case &H1F : Return DBNull.Value
-                Case &H30 : Return r.ReadByte()
-                Case &H32 : Return r.ReadByte() <> 0
-                Case &H34 : Return r.ReadInt16()
-                Case &H38 : Return r.ReadInt32()
-                Case &H7F : Return r.ReadInt64()
-                Case &H3B : Return r.ReadSingle()
-                Case &H3E : Return r.ReadDouble()
-                Case &H26, &H68, &H6D ' INTN, BITN, FLTN: maximum length, length, bytes
-                    r.ReadByte()
-                    Dim v As Byte() = r.ReadBytes(r.ReadByte())
-                    If v.Length = 0 Then Return DBNull.Value
-                    If type = &H68 Then Return v(0) <> 0
-                    If type = &H6D Then Return If(v.Length = 4, CDbl(BitConverter.ToSingle(v, 0)), BitConverter.ToDouble(v, 0))
-                    Select Case v.Length
-                        Case 1 : Return v(0)
-                        Case 2 : Return BitConverter.ToInt16(v, 0)
-                        Case 4 : Return BitConverter.ToInt32(v, 0)
-                        Case Else : Return BitConverter.ToInt64(v, 0)
-                    End Select
-                Case &HE7, &HEF, &HA7, &HAF ' NVARCHAR, NCHAR, VARCHAR, CHAR: maximum length, collation
-                    Dim max As Integer = r.ReadUInt16(), coll As Byte() = r.ReadBytes(5), data As Byte()
-                    If max = &HFFFF Then ' (max): total length, then chunks up to a zero-length one
-                        If r.ReadUInt64() = &HFFFFFFFFFFFFFFFFUL Then Return DBNull.Value
-                        Dim chunks As New MemoryStream()
-                        Do
-                            Dim n As Integer = CInt(r.ReadUInt32())
-                            If n = 0 Then Exit Do
-                            chunks.Write(r.ReadBytes(n), 0, n)
-                        Loop
-                        data = chunks.ToArray()
-                    Else
-                        Dim n As Integer = r.ReadUInt16()
-                        If n = &HFFFF Then Return DBNull.Value
-                        data = r.ReadBytes(n)
-                    End If
-                    If type = &HE7 OrElse type = &HEF Then Return Encoding.Unicode.GetString(data)
-                    Dim lcid As Integer = coll(0) Or (coll(1) << 8) Or ((coll(2) And &HF) << 16), codePage As Integer = 1252
-                    Try
-                        codePage = New Globalization.CultureInfo(lcid).TextInfo.ANSICodePage
-                    Catch ex As Exception
-                    End Try
-                    Return Encoding.GetEncoding(codePage).GetString(data)
-                Case Else
-                    Throw New SqlFault(8009, 16, String.Format("The incoming tabular data stream (TDS) remote procedure call (RPC) protocol stream is incorrect. Parameter {0}: Data type 0x{1:X2} is not handled by this stand-in.", index, type))
-            End Select
+            If type <> &HE7 Then
+                Throw New SqlFault(8009, 16, String.Format("The incoming tabular data stream (TDS) remote procedure call (RPC) protocol stream is incorrect. Parameter {0}: Data type 0x{1:X2} is not handled by this stand-in.", index, type))
+            End If
+            r.ReadUInt16() : r.ReadBytes(5)
+            Dim n As Integer = r.ReadUInt16()
+            If n = &HFFFF Then Return DBNull.Value
+            Return Encoding.Unicode.GetString(r.ReadBytes(n))
         End Function
 
-        ' The answer to one statement: column metadata (every column NVARCHAR(4000)), rows, and DONE;
-        ' inside sp_executesql, DONEINPROC, RETURNSTATUS 0 and DONEPROC.
-        Function Answer(sql As String, variables As Dictionary(Of String, Object), inProc As Boolean) As Byte()
+        ' The answer to one statement run by sp_executesql: column metadata (every column NVARCHAR(4000)),
+        ' rows, DONEINPROC, RETURNSTATUS 0 and DONEPROC.
+        Function Answer(sql As String, variables As Dictionary(Of String, Object)) As Byte()
             Try
                 Dim result As Tables.Result = Tables.Run(sql, variables)
                 Console.WriteLine("SqlServer: {0}{1} -> {2} row(s)", sql.Trim(),
-                                  If(variables Is Nothing, "", String.Concat(variables.Select(Function(v) String.Format("  {0}={1}", v.Key, Left(CStr(v.Value), 60))))), result.Rows.Count)
+                                  String.Concat(variables.Select(Function(v) String.Format("  {0}={1}", v.Key, Left(CStr(v.Value), 60)))), result.Rows.Count)
                 Dim tokens As New List(Of Byte()) From {Bytes(CByte(&H81), CUShort(result.Columns.Count))}
                 For Each c As String In result.Columns
                     tokens.Add(Bytes(0, CUShort(1), CByte(&HE7), CUShort(8000), Collation, BVarChar(c)))
@@ -267,17 +221,13 @@ Namespace SqlServer
                         tokens.Add(If(v Is Nothing, Bytes(CUShort(&HFFFF)), Bytes(CUShort(Math.Min(v.Length, 4000) * 2), Left(v, 4000))))
                     Next
                 Next
-                If inProc Then
-                    tokens.Add(Done(&HFF, &H11, &HC1, result.Rows.Count))
-                    tokens.Add(Bytes(CByte(&H79), 0))
-                    tokens.Add(Done(&HFE, 0, &HE0, 0))
-                Else
-                    tokens.Add(Done(&HFD, &H10, &HC1, result.Rows.Count))
-                End If
+                tokens.Add(Done(&HFF, &H11, &HC1, result.Rows.Count))
+                tokens.Add(Bytes(CByte(&H79), 0))
+                tokens.Add(Done(&HFE, 0, &HE0, 0))
                 Return tokens.SelectMany(Function(b) b).ToArray()
             Catch ex As SqlFault
                 Console.WriteLine("SqlServer: {0} -> error {1}: {2}", sql.Trim(), ex.Number, ex.Message)
-                Return Failure(ex, If(inProc, &HFE, &HFD))
+                Return Failure(ex, &HFE)
             End Try
         End Function
 

@@ -2,11 +2,9 @@
 ' A table is a UTF-8 file <TABLE>.tsv in the data folder: lines starting with # are comments, the first
 ' other line names the columns, every further line is a row of tab-separated text values; a cell that
 ' is exactly NULL is SQL NULL. The files are read for each statement, so they may be edited at any time.
-' Statements: SELECT * | column[, column...] FROM [database.][schema.]table
-'             [WHERE column = @variable | 'text' | N'text' | number] [;]
+' Statements: SELECT * | column[, column...] FROM [database.][schema.]table [WHERE column = @variable] [;]
 ' Names are plain or [bracketed] and case-insensitive; text is compared ignoring case and trailing
 ' spaces, as under SQL_Latin1_General_CP1_CI_AS.
-Imports System.Globalization
 Imports System.Text.RegularExpressions
 
 Namespace SqlServer
@@ -22,14 +20,14 @@ Namespace SqlServer
         Const Ident As String = "(?:\[[^\]]+\]|[\p{L}_#@][\w@#$]*)"
         Const Dotted As String = Ident & "(?:\s*\.\s*" & Ident & ")*"
         ReadOnly Statement As New Regex("^\s*SELECT\s+(?<cols>.+?)\s+FROM\s+(?<table>" & Dotted & ")" &
-                                        "(?:\s+WHERE\s+(?<col>" & Dotted & ")\s*=\s*(?<value>@\w+|N?'(?:[^']|'')*'|[-+]?\d+(?:\.\d+)?))?\s*;?\s*$",
+                                        "(?:\s+WHERE\s+(?<col>" & Dotted & ")\s*=\s*(?<value>@\w+))?\s*;?\s*$",
                                         RegexOptions.IgnoreCase Or RegexOptions.Singleline)
         ReadOnly Column As New Regex("^\s*(?:\*|" & Dotted & ")\s*$")
 
         Public Function Run(sql As String, variables As Dictionary(Of String, Object)) As Result
             Dim m As Match = Statement.Match(sql)
             If Not m.Success Then
-                Throw New SqlFault(102, 15, "Incorrect syntax: this stand-in evaluates only SELECT * | column[, column...] FROM table [WHERE column = @variable | 'text' | number].")
+                Throw New SqlFault(102, 15, "Incorrect syntax: this stand-in evaluates only SELECT * | column[, column...] FROM table [WHERE column = @variable].")
             End If
             Dim lines As String() = ReadTable(m.Groups("table").Value)
             Dim header As String() = lines(0).Split(ControlChars.Tab).Select(Function(h) h.Trim()).ToArray()
@@ -49,17 +47,8 @@ Namespace SqlServer
             If m.Groups("col").Success Then
                 whereAt = ColumnIndex(header, m.Groups("col").Value)
                 Dim v As String = m.Groups("value").Value
-                If v.StartsWith("@") Then
-                    If variables Is Nothing OrElse Not variables.ContainsKey(v) Then
-                        Throw New SqlFault(137, 15, "Must declare the scalar variable """ & v & """.")
-                    End If
-                    wanted = variables(v)
-                ElseIf v.EndsWith("'") Then
-                    Dim start As Integer = v.IndexOf("'"c) + 1
-                    wanted = v.Substring(start, v.Length - start - 1).Replace("''", "'")
-                Else
-                    wanted = Double.Parse(v, CultureInfo.InvariantCulture)
-                End If
+                If Not variables.ContainsKey(v) Then Throw New SqlFault(137, 15, "Must declare the scalar variable """ & v & """.")
+                wanted = variables(v)
             End If
 
             For Each line As String In lines.Skip(1)
@@ -102,18 +91,10 @@ Namespace SqlServer
             Return cells(i)
         End Function
 
-        ' column = value: NULL on either side matches nothing; text as under a _CI_AS collation; a number
-        ' converts the text, as SQL Server converts an nvarchar compared with a number.
+        ' column = value: NULL on either side matches nothing; text as under a _CI_AS collation.
         Function Matches(text As String, wanted As Object) As Boolean
-            If text Is Nothing OrElse wanted Is Nothing OrElse TypeOf wanted Is DBNull Then Return False
-            If TypeOf wanted Is String Then
-                Return String.Equals(text.TrimEnd(" "c), CStr(wanted).TrimEnd(" "c), StringComparison.OrdinalIgnoreCase)
-            End If
-            Dim number As Double
-            If Not Double.TryParse(text.Trim(), NumberStyles.Float, CultureInfo.InvariantCulture, number) Then
-                Throw New SqlFault(245, 16, "Conversion failed when converting the nvarchar value '" & text & "' to a number.")
-            End If
-            Return number = Convert.ToDouble(wanted, CultureInfo.InvariantCulture)
+            If text Is Nothing OrElse TypeOf wanted Is DBNull Then Return False
+            Return String.Equals(text.TrimEnd(" "c), CStr(wanted).TrimEnd(" "c), StringComparison.OrdinalIgnoreCase)
         End Function
     End Module
 End Namespace
