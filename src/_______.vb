@@ -579,8 +579,8 @@ notone:
     Public Sub CheckUpDatePath()
         If System.IO.File.Exists("\\fileserver.example\软件\软件设置\CAD扩展工具\ZALRIZA.dll") Then
             UpDatePath = "\\fileserver.example\软件\软件设置\CAD扩展工具\ZALRIZA.dll"
-        ElseIf System.IO.File.Exists("\\203.0.113.28\软件\软件设置\CAD扩展工具\ZALRIZA.dll") Then
-            UpDatePath = "\\203.0.113.28\软件\软件设置\CAD扩展工具\ZALRIZA.dll"
+        ElseIf System.IO.File.Exists("\\" & My.Settings.更新服务器 & "\软件\软件设置\CAD扩展工具\ZALRIZA.dll") Then
+            UpDatePath = "\\" & My.Settings.更新服务器 & "\软件\软件设置\CAD扩展工具\ZALRIZA.dll"
         End If
     End Sub
     Public Sub AutoUpDate(Optional Mode As Integer = 0)

@@ -159,6 +159,17 @@ Namespace My
                 Me("PDF服务器") = Value
             End Set
         End Property
+
+        <Global.System.Configuration.UserScopedSettingAttribute(),
+         Global.System.Configuration.DefaultSettingValueAttribute("127.0.0.1")>
+        Public Property 更新服务器() As String
+            Get
+                Return CType(Me("更新服务器"), String)
+            End Get
+            Set
+                Me("更新服务器") = Value
+            End Set
+        End Property
     End Class
 End Namespace
 
