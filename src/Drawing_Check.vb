@@ -100,7 +100,7 @@ Module 图纸检测
             Dim SubNumberLittleString As String = Read_CAD_Subnumber(ZYDrawing(ZHPartDrawingCountIndex))
             If SubNumberLittleString <> "" Then
                 Dim SubNumberStringArray() As String = Split(SubNumberLittleString, "+")
-                For i As Integer = 1 To ZYDrawing.Count - 1
+                For i As Integer = 0 To ZYDrawing.Count - 1
                     If i <> ZHPartDrawingCountIndex Then
                         ' Each other frame's name must appear in the main frame's subnumber
                         ' string, compared case-insensitively as a substring.
@@ -362,7 +362,7 @@ Module 图纸检测
             Else
 
             End If
-            If CZHZL <> "获取失败" Then
+            If CZHZL <> "获取失败" AndAlso JTZL <> "获取失败" AndAlso CZQZL <> "获取失败" Then
                 If CDbl(CZHZL) <> 0 Or IsKh = False Then
                     ' The post-strip weight must be the strip weight plus the pre-strip weight,
                     ' rounded to 3 decimals. For example, 0.150 + 1.234 gives 1.384.
@@ -406,6 +406,7 @@ Module 图纸检测
                 Loop
             End If
             SRED01.Close()
+            myConnection.Close()
         Catch ex As Exception
             RSTRING = "获取失败"
         End Try
@@ -436,6 +437,7 @@ Module 图纸检测
                 Loop
             End If
             SRED01.Close()
+            myConnection.Close()
         Catch ex As Exception
             RSTRING = "获取失败"
         End Try
@@ -725,7 +727,7 @@ Module 图纸检测
                 If CheckSEntity.DimensionText <> "" Then
                     If Not CheckSEntity.DimensionText.Contains("<>") Then
                         Dim MeaureString As Double = CheckSEntity.Measurement
-                        If Not CheckSEntity.DimensionText.Contains(Math.Round(MeaureString, 2)) OrElse Not CheckSEntity.DimensionText.Contains(Math.Round(MeaureString, 1)) Then
+                        If Not CheckSEntity.DimensionText.Contains(Math.Round(MeaureString, 2)) AndAlso Not CheckSEntity.DimensionText.Contains(Math.Round(MeaureString, 1)) Then
                             ResultString += "旋转标注尺寸" & CheckSEntity.DimensionText & "与实际尺寸不符!"
                         End If
                     End If
@@ -735,7 +737,7 @@ Module 图纸检测
                 If CheckSEntity.DimensionText <> "" Then
                     If Not CheckSEntity.DimensionText.Contains("<>") Then
                         Dim MeaureString As Double = CheckSEntity.Measurement
-                        If Not CheckSEntity.DimensionText.Contains(Math.Round(MeaureString, 2)) OrElse Not CheckSEntity.DimensionText.Contains(Math.Round(MeaureString, 1)) Then
+                        If Not CheckSEntity.DimensionText.Contains(Math.Round(MeaureString, 2)) AndAlso Not CheckSEntity.DimensionText.Contains(Math.Round(MeaureString, 1)) Then
                             ResultString += "线性标注尺寸" & CheckSEntity.DimensionText & "与实际尺寸不符!"
                         End If
                     End If

@@ -108,22 +108,53 @@ Public Class StartClassTests
         End Using
     End Sub
 
-    <Fact>
-    Public Sub Close_MainFrameWeightsComparedWithSql()
-        ' 主编号 A-002：胶条 ZALRIZA-JT201 在 EPDMDATA 中为 0.210；分编号 ZY1001、ZY1002 在 DRAWINGDATA 中为 0.856、1.234。
-        Dim d As New Drawing("A-002.dwg", "BlockTableRecord|10|RecordName=ZALRIZA_A4", "Polyline|11|Owner=10|Verts=0,0;297,0;297,210;0,210|Bulges=0;0;0;0|IsClosed=True",
+    ''' <summary>主编号 A-002 的图框（胶条 ZALRIZA-JT201 在 EPDMDATA 中为 0.210；分编号 ZY1001、ZY1002 在 DRAWINGDATA 中为 0.856、1.234），
+    ''' 不写 without 中的句柄；first 中的图元写在它之前。</summary>
+    Private Shared Function MainFrame(without As String(), ParamArray first As String()) As Drawing
+        Return New Drawing("A-002.dwg", {"BlockTableRecord|10|RecordName=ZALRIZA_A4", "Polyline|11|Owner=10|Verts=0,0;297,0;297,210;0,210|Bulges=0;0;0;0|IsClosed=True"}.Concat(first).Concat({
                              "BlockReference|20|Block=10", "AttributeReference|21|Owner=20|Pos=200,20,0|AttTag=BSTH|Text=A-002",
                              "Polyline|30|LayerName=1|Verts=100,100;120,100;120,110;100,110|Bulges=0;0;0;0|IsClosed=True",
                              "DBText|31|Pos=30,80,0|Text=胶条米重", "DBText|32|Pos=42,80,0|Text=0.2", "DBText|33|Pos=30,70,0|Text=穿胶前米重", "DBText|34|Pos=44,70,0|Text=2.0",
                              "DBText|35|Pos=30,60,0|Text=穿胶后米重", "DBText|36|Pos=44,60,0|Text=2.3", "DBText|37|Pos=30,40,0|Text=A-002=", "DBText|38|Pos=47,40,0|Text=ZY1001",
-                             "DBText|39|Pos=47,36,0|Text=+ZY1002", "DBText|3A|Pos=30,20,0|Text=ZALRIZA-JT201")
+                             "DBText|39|Pos=47,36,0|Text=+ZY1002", "DBText|3A|Pos=30,20,0|Text=ZALRIZA-JT201"}.Where(Function(r) Not without.Contains(r.Split("|"c)(1)))).ToArray)
+    End Function
+    Private Shared Sub AssertCloseAsks(d As Drawing, message As String)
         Using s As New HostSession(d.Path)
             s.Send("CLOSE")
             Dim box = s.WaitForForm("请确认是否关闭?")
-            Assert.Equal("A-002胶条重量应该为0.21KG/M!A-002穿胶前重量应该为2.09KG/M!", HostSession.MessageText(box))
+            Assert.Equal(message, HostSession.MessageText(box))
             s.Press(box, "Yes")
             Assert.True(s.WaitFor("已关闭 "), s.Text)
             s.Finish(False)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Close_MainFrameWeightsComparedWithSql()
+        AssertCloseAsks(MainFrame({}), "A-002胶条重量应该为0.21KG/M!A-002穿胶前重量应该为2.09KG/M!")
+    End Sub
+
+    <Fact>
+    Public Sub Close_MainFrameStripWeightUnreadableIsReported()
+        ' 胶条米重旁没有数值：报获取失败，穿胶后重量无从核对。
+        AssertCloseAsks(MainFrame({"32"}), "A-002胶条重量获取失败!A-002穿胶前重量应该为2.09KG/M!")
+    End Sub
+
+    <Fact>
+    Public Sub Close_FrameBeforeMainFrameCheckedAgainstSubnumbers()
+        ' 图中第一个图框 ZY9999 不在主编号 A-002 注明的分编号里。
+        AssertCloseAsks(MainFrame({}, "BlockReference|12|Block=10|Pos=400,0,0", "AttributeReference|13|Owner=12|Pos=600,20,0|AttTag=BSTH|Text=ZY9999",
+                                  "Polyline|14|LayerName=1|Verts=500,100;520,100;520,110;500,110|Bulges=0;0;0;0|IsClosed=True"),
+                        "分编号ZY9999与主合图里注明的分编号不一致！")
+    End Sub
+
+    <Fact>
+    Public Sub Close_DimensionTextWithTwoDecimalsClosesSilently()
+        ' 改写的标注文字 12.36 即测量值（保留一位是 12.4）。
+        Using s As New HostSession(Frame("A-001", "0.542", "RotatedDimension|3B|X1=100,120,0|X2=112.36,120,0|DimLine=106,125,0|TextPos=106,125,0|DimText=12.36").Path)
+            s.Send("CLOSE")
+            Assert.True(s.WaitFor("已关闭 "), s.Text)
+            Assert.DoesNotContain("关闭已取消", s.Finish(False))
         End Using
     End Sub
 
