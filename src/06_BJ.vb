@@ -122,10 +122,10 @@ Public Class 报价
                                                                     If IsNumeric(MouldText1.TextString) OrElse MouldText1.TextString.Contains("*") Then
                                                                         If BC = 0 Then
                                                                             ' OrElse short-circuits, so CDbl only sees text
-                                                                            ' without "*". The comparison is numeric, so
-                                                                            ' "1500.0" against a price of 1500 is left
-                                                                            ' unchanged.
-                                                                            If MouldText1.TextString.Contains("*") OrElse CDbl(MouldText1.TextString) <> CDbl(MouldPrice) Then
+                                                                            ' without "*" and a numeric price; others are written.
+                                                                            ' The comparison is numeric, so "1500.0" against a
+                                                                            ' price of 1500 is left unchanged.
+                                                                            If MouldText1.TextString.Contains("*") OrElse Not IsNumeric(MouldPrice) OrElse CDbl(MouldText1.TextString) <> CDbl(MouldPrice) Then
                                                                                 ChangeMouldPrice(MouldText1, MouldPrice)
                                                                             End If
                                                                         ElseIf BC > 0 Then
@@ -367,7 +367,7 @@ Public Class 报价
                     mode = "取消"
                 End If
             Loop
-        Catch ex As Exception
+        Catch ex As System.Exception
             MsgBox(ex.Message, MsgBoxStyle.OkOnly, "提示")
         End Try
     End Sub

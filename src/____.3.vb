@@ -91,10 +91,10 @@ Public Class 壁厚窗体
         ' the user picks title blocks.
         Me.Hide()
         Dim WD As Double, WD2 As Double, MODE As Integer
-        ' An empty box leaves the thickness at 0, which later produces the "**" placeholder.
-        ' Otherwise the text is converted to a Double implicitly.
-        If TextBox1.Text <> "" Then WD = TextBox1.Text
-        If TextBox2.Text <> "" Then WD2 = TextBox2.Text
+        ' An empty or non-numeric box (".", "1..5") leaves the thickness at 0, which later produces
+        ' the "**" placeholder. Otherwise the text is converted to a Double implicitly.
+        If IsNumeric(TextBox1.Text) Then WD = TextBox1.Text
+        If IsNumeric(TextBox2.Text) Then WD2 = TextBox2.Text
         ' If no radio button is checked, MODE keeps its default of 0.
         If RadioButton1.Checked = True Then
             MODE = 0
@@ -125,7 +125,7 @@ Public Class 壁厚窗体
                             ' WDD is the circumscribed size read from the block. WD and WD2 are
                             ' the thicknesses the user typed, and each one is looked up against
                             ' the same size.
-                            Dim WDD As Double = DIC("WD"), WD1GC As Double, WD2GC As Double, CZ As String
+                            Dim WDD As Double = DIC("WD"), WD1GC As Double, WD2GC As Double, CZ As String = ""
                             WD1GC = RETolerance(WDD, WD, 1, MODE)
                             WD2GC = RETolerance(WDD, WD2, 2, MODE)
 
@@ -387,12 +387,16 @@ Public Class 壁厚窗体
                     ZZGC = 0.9
                 ElseIf H > 10 And H <= 15 Then
                     ZGC = 0.41
+                    ZZGC = 0.9
                 ElseIf H > 15 And H <= 20 Then
                     ZGC = 0.43
+                    ZZGC = 0.9
                 ElseIf H > 20 And H <= 30 Then
                     ZGC = 0.46
+                    ZZGC = 0.9
                 ElseIf H > 30 Then
                     ZGC = 0.48
+                    ZZGC = 0.9
                 End If
             End If
         ElseIf Mode = 2 Then 'YS:2超高精指标

@@ -15,7 +15,7 @@ Public Class 计算重量
     Public Sub AS1()
         Try
             Call CalculateWeight()
-        Catch ex As Exception
+        Catch ex As System.Exception
             MsgBox(ex.Message, 0, "提示")
         End Try
     End Sub

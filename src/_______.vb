@@ -79,6 +79,8 @@ Module 常用未封装函数
                 RowXX = ExcelDataset.Tables(MJLB).Rows.Item(j).Item(2) 
                 If Not IsDBNull(ExcelDataset.Tables(MJLB).Rows.Item(j).Item(3)) Then
                     RowZL1 = ExcelDataset.Tables(MJLB).Rows.Item(j).Item(3)
+                Else
+                    RowZL1 = 0
                 End If
                 If Not IsDBNull(ExcelDataset.Tables(MJLB).Rows.Item(j).Item(4)) Then
                     RowZL2 = ExcelDataset.Tables(MJLB).Rows.Item(j).Item(4)

@@ -42,6 +42,29 @@ Public Class QuoteCommandTests
     End Sub
 
     <Fact>
+    Public Sub BJ1_PriceNotInTable_MasksFeeInBox()
+        Dim d = Frames()
+        d.Run("BJ", "1", "70")
+        ' 框已在，WD 改为 5000（超出价格表）：BC 0 的框里 800 改为 ****。
+        File.WriteAllText(d.Path, File.ReadAllText(d.Path).Replace("Pos=200,20,0" & vbTab & "Text=50", "Pos=200,20,0" & vbTab & "Text=5000"))
+        d.Run("BJ", "1", "70")
+        Assert.Equal({"模具费", "￥", "****"}, d.OfType("DBText").Take(3).Select(Function(r) r("Text")))
+    End Sub
+
+    <Fact>
+    Public Sub BJ1_FrameWithoutBC_ShowsMessage()
+        Dim d = Frames()
+        File.WriteAllLines(d.Path, File.ReadAllLines(d.Path).Where(Function(l) Not l.StartsWith("AttributeReference" & vbTab & "74" & vbTab)))
+        Using s As New HostSession(d.Path)
+            s.Send("BJ", "1", "70")
+            Dim box = s.WaitForForm("提示")
+            Assert.Contains("BC", HostSession.MessageText(box))
+            s.Press(box, "OK")
+            s.Finish()
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub BJ2_WritesFourTextsAtPoint_AskingAgainForNonNumericHeight()
         Dim d = Frames()
         Dim text = d.Run("BJ", "2", "80", "abc", "", "400,100")

@@ -57,6 +57,18 @@ Public Class WeightCommandTests
     End Sub
 
     <Fact>
+    Public Sub AS_FrameWithOtherHyperlink_ShowsMessage()
+        Dim d As New Drawing("as.dwg", Frame({}, Rect).Select(Function(r) If(r.StartsWith("BlockReference|30|"), r & "|Links=www.example.com;网站;", r)).ToArray)
+        Using s As New HostSession(d.Path)
+            s.Send("AS", "101", "", "")
+            ChooseCategory(s, "门窗型材")
+            s.Send("30")
+            s.Press(s.WaitForForm("提示"), "OK")
+            s.Finish()
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub TS_MarksOpenEndsAndSharpJoin()
         Dim d As New Drawing("ts.dwg", "Polyline|100|Verts=10,10;110,10;110,60;10,60;10,15|Bulges=0;0;0;0;0",
                              "Polyline|101|Verts=200,0;300,0;300,100|Bulges=0;1;0|IsClosed=True", "Circle|102|C=500,0,0|R=5")
@@ -104,5 +116,39 @@ Public Class WeightCommandTests
             s.Finish()
         End Using
         Assert.Equal({"2.5", "%%P", "0.15", "4.0", "%%P", "0.3"}, Tags.Skip(6).Select(Function(t) Att(d, t)).ToArray)
+    End Sub
+
+    ''' <summary>HH：选公差等级 radio，可在 TextBox1 敲入 keys，确定后选图框 30；返回写入的 ZHD…KGC。</summary>
+    Private Shared Function RunHH(d As Drawing, radio As String, Optional keys As String = Nothing) As String()
+        Using s As New HostSession(d.Path)
+            s.Send("HH")
+            Dim f = s.WaitForForm("壁厚")
+            s.OnForm(f, Sub(x) CType(x.Controls(radio), RadioButton).Checked = True)
+            If keys IsNot Nothing Then TypeInto(s, f, "TextBox1", keys, keys)
+            s.PressLater(f, "确定")
+            Assert.True(s.WaitFor("请选择中亚图框"))
+            s.Send("30")
+            Assert.True(s.WaitFor("壁厚填入成功！"))
+            s.Finish()
+        End Using
+        Return Tags.Skip(6).Select(Function(t) Att(d, t)).ToArray
+    End Function
+
+    <Fact>
+    Public Sub HH_FrameWithoutCZ_WritesTolerances()
+        Dim d As New Drawing("hh.dwg", Frame({"", "%%C111.80", "", "", "", "", "1.5", "", "", "2"}).Where(Function(r) Not r.Contains("AttTag=CZ")).ToArray)
+        Assert.Equal({"1.5", "%%P", "0.15", "2.0", "%%P", "0.2"}, RunHH(d, "RadioButton1"))
+    End Sub
+
+    <Fact>
+    Public Sub HH_HighPrecisionOver250_ThickHollowGetsTolerance()
+        Dim d As New Drawing("hh.dwg", Frame({"", "%%C300", "", "", "", "6063-T5", "12", "", "", "12"}))
+        Assert.Equal({"12.0", "%%P", "0.41", "12.0", "%%P", "0.9"}, RunHH(d, "RadioButton2"))
+    End Sub
+
+    <Fact>
+    Public Sub HH_ThicknessWithTwoDots_WritesPlaceholder()
+        Dim d As New Drawing("hh.dwg", Frame({"", "%%C111.80", "", "", "", "6063-T5", "1.5", "", "", "2"}))
+        Assert.Equal({"**", "%%P", "**", "2.0", "%%P", "0.2"}, RunHH(d, "RadioButton1", "1..5"))
     End Sub
 End Class
