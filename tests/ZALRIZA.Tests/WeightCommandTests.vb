@@ -58,6 +58,7 @@ Public Class WeightCommandTests
 
     <Fact>
     Public Sub AS_FrameWithOtherHyperlink_ShowsMessage()
+        ' 图框的第一个超链接不是密度：出错以消息框提示。
         Dim d As New Drawing("as.dwg", Frame({}, Rect).Select(Function(r) If(r.StartsWith("BlockReference|30|"), r & "|Links=www.example.com;网站;", r)).ToArray)
         Using s As New HostSession(d.Path)
             s.Send("AS", "101", "", "")
@@ -136,18 +137,21 @@ Public Class WeightCommandTests
 
     <Fact>
     Public Sub HH_FrameWithoutCZ_WritesTolerances()
+        ' 图框没有 CZ（材质）属性。
         Dim d As New Drawing("hh.dwg", Frame({"", "%%C111.80", "", "", "", "", "1.5", "", "", "2"}).Where(Function(r) Not r.Contains("AttTag=CZ")).ToArray)
         Assert.Equal({"1.5", "%%P", "0.15", "2.0", "%%P", "0.2"}, RunHH(d, "RadioButton1"))
     End Sub
 
     <Fact>
     Public Sub HH_HighPrecisionOver250_ThickHollowGetsTolerance()
+        ' 高精、外接圆 300、空心壁厚 12：KGC 与 6~10 一档相同。
         Dim d As New Drawing("hh.dwg", Frame({"", "%%C300", "", "", "", "6063-T5", "12", "", "", "12"}))
         Assert.Equal({"12.0", "%%P", "0.41", "12.0", "%%P", "0.9"}, RunHH(d, "RadioButton2"))
     End Sub
 
     <Fact>
     Public Sub HH_ThicknessWithTwoDots_WritesPlaceholder()
+        ' 键入 1..5（按键过滤放行）：按空处理，写 **。
         Dim d As New Drawing("hh.dwg", Frame({"", "%%C111.80", "", "", "", "6063-T5", "1.5", "", "", "2"}))
         Assert.Equal({"**", "%%P", "**", "2.0", "%%P", "0.2"}, RunHH(d, "RadioButton1", "1..5"))
     End Sub
