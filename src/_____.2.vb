@@ -72,6 +72,7 @@ Public Class 最小外接圆
             Dim Tempell As Ellipse = Ent
             ' A closed ellipse has equal start and end points, so this difference is 0.
             Dim TotalAngle As Double = GetRealAngle(Tempell.Center, Tempell.EndPoint) - GetRealAngle(Tempell.Center, Tempell.StartPoint)
+            If TotalAngle < 0 Then TotalAngle += 360
             ' Only spans of 270° or more, or 0, are treated as the major-radius circle.
             If TotalAngle >= 270# Then
                 If (AddEnt = True) Then AddCircleToModelspace(Tempell.Center, Tempell.MajorRadius)
@@ -121,7 +122,8 @@ Public Class 最小外接圆
             If Dbc.Count = 1 Then
                 '如果炸开的只有一个实体
                 If TypeOf Dbc(0) Is Circle Or TypeOf Dbc(0) Is Ellipse Then
-                    RegionMinR = Entity_MinR(Dbc(0), AddEnt)
+                    RegionMinR = Entity_MinR(Dbc(0))
+                    If TypeOf Dbc(0) Is Circle Then Center = CType(Dbc(0), Circle).Center Else Center = CType(Dbc(0), Ellipse).Center
                 End If
             ElseIf Dbc.Count > 1 Then
                 Dim IsCircleNum As Boolean = True
@@ -145,7 +147,8 @@ Public Class 最小外接圆
                             index = i
                         End If
                     Next
-                    RegionMinR = Entity_MinR(Dbc(index), AddEnt)
+                    RegionMinR = Entity_MinR(Dbc(index))
+                    Center = CType(Dbc(index), Circle).Center
                 ElseIf IsCurve = True Then
                     '只有直线和圆弧整体的算法
                     Dim ArcLineEntTemp(0) As CADEnt
@@ -762,9 +765,9 @@ Public Class 最小外接圆
                     EPT = points(i + 1)
                 End If
                 Dim chordLength As Double = GetDistance(SPT, EPT)
-                ' A segment shorter than 1E-09 ends the conversion. That segment and every later
-                ' one keep an empty Name.
-                If chordLength < 1E-09 Then Exit For
+                ' A segment shorter than 1E-09 is skipped and keeps an empty Name, like a straight
+                ' one.
+                If chordLength < 1E-09 Then Continue For
                 Dim Arcr, Arccr As Double
                 Dim bu As Double = Angle(i)
                 ' A bulge b is tan(θ/4), so the radius is chord·(1+b²)/(4b). For chord 2 and bulge
@@ -874,9 +877,12 @@ Public Class 最小外接圆
                             PNewList.Add(Tempallen.EndPoint)
                         ElseIf TypeOf oneent Is Arc Then
                             Dim Temparc As Arc = oneent
+                            PNewList.Add(Temparc.StartPoint) '加圆弧的两个端点
+                            PNewList.Add(Temparc.EndPoint)
                             PNewList = PNewList.Union(ArcFourPoits(Temparc.Center, Temparc.StartAngle * 180 / Math.PI, Temparc.EndAngle * 180 / Math.PI, Temparc.Radius)).ToList()
                         End If
                     Next
+                    Return OutPoits(PNewList.ToArray, MinPoint(ent), MaxPoint(ent)).ToList
                 End If
             End Using
         End If
@@ -888,9 +894,9 @@ Public Class 最小外接圆
     Private Function ArcFourPoits(Pc As Autodesk.AutoCAD.Geometry.Point3d, AngleStart As Double, AngleEnd As Double, ArcR As Double) As List(Of Autodesk.AutoCAD.Geometry.Point3d)
         Dim PNewList As New List(Of Autodesk.AutoCAD.Geometry.Point3d) '获取1,2,3,4 象现的四个点
         If AngleEnd > AngleStart Then
-            If AngleEnd >= 90 Then PNewList.Add(New Autodesk.AutoCAD.Geometry.Point3d(Pc.X, Pc.Y + ArcR, 0))
-            If AngleEnd >= 180 Then PNewList.Add(New Autodesk.AutoCAD.Geometry.Point3d(Pc.X - ArcR, Pc.Y, 0))
-            If AngleEnd >= 270 Then PNewList.Add(New Autodesk.AutoCAD.Geometry.Point3d(Pc.X, Pc.Y - ArcR, 0))
+            If AngleStart <= 90 And AngleEnd >= 90 Then PNewList.Add(New Autodesk.AutoCAD.Geometry.Point3d(Pc.X, Pc.Y + ArcR, 0))
+            If AngleStart <= 180 And AngleEnd >= 180 Then PNewList.Add(New Autodesk.AutoCAD.Geometry.Point3d(Pc.X - ArcR, Pc.Y, 0))
+            If AngleStart <= 270 And AngleEnd >= 270 Then PNewList.Add(New Autodesk.AutoCAD.Geometry.Point3d(Pc.X, Pc.Y - ArcR, 0))
             If AngleEnd = 360 Then PNewList.Add(New Autodesk.AutoCAD.Geometry.Point3d(Pc.X + ArcR, Pc.Y, 0))
         Else
             ' An arc that crosses 0° always passes the rightmost point of its circle.

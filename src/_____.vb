@@ -92,7 +92,7 @@ Public Class 删除重复线
                             ' downward normal go through MirrorEntity, and the arc it returns is
                             ' the one put in the list.
                             If ArcNormal.Z < 0.0 Then
-                                Dim DrewPoint As New Point3d(Arc.StartPoint.X, Arc.StartPoint.Y + Arc.Radius, 0.0)
+                                Dim DrewPoint As New Point3d(Arc.Center.X, Arc.Center.Y + Arc.Radius, 0.0)
                                 Arc = MirrorEntity(Arc, Arc.Center, DrewPoint, True)
                             End If
                             LineList.Add(Arc)

@@ -79,9 +79,9 @@ Module 图形特征识别
             End If
             If bulges(i) <> 0 Then
                 Dim len1 = GetDistance(P1, P2)
-                ' A near-zero chord would divide by zero in the formulas below. The loop stops
-                ' here, so no later segment is added either.
-                If len1 < 0.000000001 Then Exit For
+                ' A near-zero chord would divide by zero in the formulas below. The segment is
+                ' dropped like a zero-length line, and the later ones are still added.
+                If len1 < 0.000000001 Then Continue For
                 ' Bulge is tan(θ/4), so the included angle is 4*Atan(bulge). R and xr keep the
                 ' bulge's sign. xr is the offset from the chord midpoint to the centre.
                 Dim R = 1 / 4 * len1 * (1 + bulge ^ 2) / bulge

@@ -35,13 +35,15 @@ Public Class GeometryCommandTests
     <Fact>
     Public Sub DDR_GivesSmallestEnclosingCircle()
         Dim d As New Drawing("ddr.dwg", "Circle|100|C=5,5,0|R=10", "Polyline|101|Verts=100,0;130,0;130,40;100,40|Bulges=0;0;0;0|IsClosed=True",
-                             "Line|102|P1=200,0,0|P2=230,0,0")
-        Dim text = d.Run("DDR", "100", "DDR", "101", "DDR", "102")
+                             "Line|102|P1=200,0,0|P2=230,0,0", "Polyline|103|Verts=300,10;300,10;300,-10|Bulges=0.5;0;2|IsClosed=True")
+        Dim text = d.Run("DDR", "100", "DDR", "101", "DDR", "102", "DDR", "103")
         Assert.Contains("图元最小外接圆20MM,", text)
         Assert.Contains("图元最小外接圆50MM,", text)
         Assert.Contains("图元最小外接圆30MM,", text)
+        ' 重复顶点上的零长度凸度段之后，约 254° 的圆弧（半径 12.5）仍计入。
+        Assert.Contains("图元最小外接圆25MM,", text)
         Dim marks = d.OfType("Circle").Where(Function(r) r("Handle") <> "100").Select(Function(r) r("C") & " " & r("R")).ToList
-        Assert.Equal({"5,5,0 10", "115,20,0 25", "215,0,0 15"}, marks)
+        Assert.Equal({"5,5,0 10", "115,20,0 25", "215,0,0 15", "307.5,0,0 12.5"}, marks)
     End Sub
 
     <Fact>
@@ -51,7 +53,31 @@ Public Class GeometryCommandTests
                              "Polyline|101|Verts=0,10;0,-10|Bulges=0;1|IsClosed=True")
         Dim text = d.Run("DDR", "103", "DDR", "101")
         Assert.Equal(2, text.Split({"图元最小外接圆20MM,"}, StringSplitOptions.None).Length - 1)
+        Assert.Equal({"300,0,0 10", "0,0,0 10"}, d.OfType("Circle").Select(Function(r) If(r.ContainsKey("C"), r("C"), "0,0,0") & " " & r("R")).ToArray)
     End Sub
+
+    <Fact>
+    Public Sub DDR_OutlinePointsOfRegion()
+        ' 四分之一圆盘：(0,0)-(0,-10) 直线、圆心 (0,0) 的 180°–270° 圆弧、(-10,0)-(0,0) 直线。
+        Dim quarter = OutlinePoints({New Point2d(0, 0), New Point2d(0, -10), New Point2d(-10, 0)}, {0, -Math.Tan(Math.PI / 8), 0})
+        Assert.Contains(quarter, Function(p) p.DistanceTo(New Point3d(-10, 0, 0)) < 0.000001)
+        Assert.DoesNotContain(quarter, Function(p) p.Y > 0.000001)
+        ' 两段 90° 圆弧围成的透镜形，两个尖点在 (0,0) 和 (10,0)。
+        Dim lens = OutlinePoints({New Point2d(0, 0), New Point2d(10, 0)}, {Math.Tan(Math.PI / 8), Math.Tan(Math.PI / 8)})
+        Assert.Contains(lens, Function(p) p.DistanceTo(New Point3d(0, 0, 0)) < 0.000001)
+    End Sub
+
+    ' 由闭合多段线生成面域，取 最小外接圆.EntityOutPoints 的轮廓点。
+    Private Shared Function OutlinePoints(verts As Point2d(), bulges As Double()) As List(Of Point3d)
+        Dim pl As New Polyline
+        For i = 0 To verts.Length - 1
+            pl.AddVertexAt(i, verts(i), bulges(i), 0, 0)
+        Next
+        pl.Closed = True
+        Using c As New DBObjectCollection From {pl}
+            Return New 最小外接圆().EntityOutPoints(CType(Region.CreateFromCurves(c)(0), Region))
+        End Using
+    End Function
 
     <Fact>
     Public Sub QW_DeletesDuplicatesAndJoinsTouchingLines()
