@@ -153,7 +153,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             Next
             db.AddDefaults()
             For Each o In order.Where(Function(x) x.Owner = 0)
-                If TypeOf o Is SymbolTableRecord Then o.Owner = TableOf(db, o).H
+                If TypeOf o Is SymbolTableRecord AndAlso Not TypeOf o Is ViewportTableRecord Then o.Owner = TableOf(db, o).H
                 If TypeOf o Is Entity Then o.Owner = db.ModelSpaceRecord.H
                 If o.Owner <> 0 Then db.Objects(o.Owner).Kids.Add(o.H)
             Next
