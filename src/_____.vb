@@ -46,6 +46,7 @@ Public Class 删除重复线
             Dim Minpt As Point3d
             Dim Maxpt As Point3d
             Dim Ext As New Extents3d
+            Dim OldView As ViewTableRecord = ed.GetCurrentView()
             Using tr As Transaction = db.TransactionManager.StartTransaction
                 ' Only lines, arcs and circles that survive go into LineList; polylines are
                 ' selected but only add to the extents.
@@ -109,6 +110,9 @@ Public Class 删除重复线
                         End If
                     End If
                 Next
+                ' Crossing windows only see what is on screen, so the searches run with the whole
+                ' selection in view; the user's view (OldView) comes back after the last one.
+                Zoom(Ext.MinPoint, Ext.MaxPoint, New Point3d, 1.1, True)
                 For Each ListEnt As Entity In LineList
                     If ListEnt.IsErased = False Then
                         Dim OldNum As Integer = -1
@@ -165,6 +169,7 @@ Public Class 删除重复线
             End If
             CAD_MSG(Str & vbCr)
             Dim PSR_Po As PromptSelectionResult = ed.SelectCrossingWindow(Ext.MinPoint, Ext.MaxPoint, sf)
+            ed.SetCurrentView(OldView)
             Dim IsPoMu As Boolean = False
             ' Conversion is offered only when the original selection held a line or arc;
             ' ObjectClass is read from the id, so entities erased since still count.

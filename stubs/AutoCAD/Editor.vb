@@ -283,8 +283,12 @@ Namespace Autodesk.AutoCAD.EditorInput
         Public Function SelectCrossingWindow(p1 As Point3d, p2 As Point3d, f As SelectionFilter) As PromptSelectionResult
             Return Result(Filtered(Picked(p1, p2, True), f))
         End Function
+        ''' <summary>同 AutoCAD：窗口只看屏幕上的部分，即与当前视口的视图相交的部分。</summary>
         Private Function Picked(p1 As Point3d, p2 As Point3d, crossing As Boolean) As IEnumerable(Of ObjectId)
-            Dim w As New Extents3d(New Point3d(Math.Min(p1.X, p2.X), Math.Min(p1.Y, p2.Y), 0), New Point3d(Math.Max(p1.X, p2.X), Math.Max(p1.Y, p2.Y), 0))
+            Dim v = Doc.Database.ActiveViewport
+            Dim w As New Extents3d(New Point3d(Math.Max(Math.Min(p1.X, p2.X), v.CenterPoint.X - v.Width / 2), Math.Max(Math.Min(p1.Y, p2.Y), v.CenterPoint.Y - v.Height / 2), 0),
+                                   New Point3d(Math.Min(Math.Max(p1.X, p2.X), v.CenterPoint.X + v.Width / 2), Math.Min(Math.Max(p1.Y, p2.Y), v.CenterPoint.Y + v.Height / 2), 0))
+            If w.MinPoint.X > w.MaxPoint.X OrElse w.MinPoint.Y > w.MaxPoint.Y Then Return New List(Of ObjectId)
             Return Space.Where(Function(i) Window.Hits(CType(i.Target, Entity), w, crossing)).ToList
         End Function
     End Class

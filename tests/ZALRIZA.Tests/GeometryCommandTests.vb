@@ -93,6 +93,16 @@ Public Class GeometryCommandTests
     End Sub
 
     <Fact>
+    Public Sub QW_FindsDuplicatesOutsideTheView_AndKeepsTheView()
+        ' 视图只显示 (-5..15, -7.5..7.5)；重复的直线在 x=100 处，屏幕之外。
+        Dim d As New Drawing("qw.dwg", "ViewportTableRecord|50|RecordName=*Active|Zoomed=True|C=5,0|W=20|H=15",
+                             "Line|100|P2=10,0,0", "Line|101|P1=100,0,0|P2=110,0,0", "Line|102|P1=100,0,0|P2=110,0,0")
+        Assert.Contains("删除1个重复图元；", d.Run("QW", "ALL", "N"))
+        Assert.Equal(2, d.OfType("Line").Count)
+        Assert.Equal({"5,0", "20", "15"}, {d.Record("50")("C"), d.Record("50")("W"), d.Record("50")("H")})
+    End Sub
+
+    <Fact>
     Public Sub PolylineArea_SignFollowsDirectionAndCountsBulges()
         ' 逆时针 100×50 矩形，右边换成向外的半圆（半径 25）：面积 5000 + π·25²/2，逆时针为负。
         Dim pl As New Polyline
