@@ -19,9 +19,10 @@ Public Class 签名
             ' Returns focus to the drawing so the point prompt takes input directly.
             Utils.SetFocusToDwgView()
             If InsertNamePath <> "" Then
-                Dim Paper As String = "A4"
+                ' GetPoint sets Paper only on a pick, so an empty Paper means the point prompt was cancelled.
+                Dim Paper As String = ""
                 GetPoint(pt, Paper)
-                InsertSignName(InsertNamePath, pt, Paper)
+                If Paper <> "" Then InsertSignName(InsertNamePath, pt, Paper)
             Else
                 CAD_MSG("*取消*")
             End If
@@ -34,13 +35,13 @@ Public Class 签名
     Public Sub AT()
         Dim Pt As Point3d
         Try
-            Dim Paper As String = "A4"
+            Dim Paper As String = ""
             GetPoint(Pt, Paper)
             If Paper = "A3" Then
                 ' A3 sizes are the A4 sizes times 1.6: height 4 becomes 6.4 and offset scale 1
                 ' becomes 1.6.
                 ZYAddTime(New Point3d(Pt.X, Pt.Y, 0), 6.4, 1.6, 2)
-            Else
+            ElseIf Paper = "A4" Then
                 ZYAddTime(New Point3d(Pt.X, Pt.Y, 0), 4, 1, 2)
             End If
         Catch ex As Exception

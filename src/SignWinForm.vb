@@ -30,7 +30,8 @@ Public Class 签名窗体
         If MyFiles.ToArray.Count > 0 Then
             For Each s As String In MyFiles
                 s = IO.Path.GetFileName(s)
-                s = Replace(s, ".dwg", "")
+                If Not s.EndsWith(".dwg", StringComparison.OrdinalIgnoreCase) Then Continue For
+                s = Replace(s, ".dwg", "", Compare:=CompareMethod.Text)
                 ' This file is never offered as a signature.
                 If s = "基本" Then Continue For
                 ListBox1.Items.Add(s)

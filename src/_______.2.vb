@@ -599,7 +599,7 @@ Module 常用已封装函数
                     H_1 = Math.Round(Math.Abs(C_Ent.Radius - C_Ent1.Radius), 2)
 
                 Else
-                    H_1 = Math.Round(Math.Abs(C_Ent.Radius - C_Ent1.Radius) + Length, 2)
+                    H_1 = Math.Round(Math.Abs(C_Ent.Radius - C_Ent1.Radius) - Length, 2)
                 End If
 
             Else
@@ -1211,8 +1211,8 @@ Module 常用已封装函数
                             ' first digit, separator, second digit. The result is second divided
                             ' by first, so "1:5" gives "5". Anything else gives "1".
                             If Len(Replace(acAttRef.TextString, " ", "")) = 3 Then
-                                Dim BL1 As Double = Mid(acAttRef.TextString, 1, 1)
-                                Dim BL2 As Double = Mid(acAttRef.TextString, 3, 1)
+                                Dim BL1 As Double = Mid(Replace(acAttRef.TextString, " ", ""), 1, 1)
+                                Dim BL2 As Double = Mid(Replace(acAttRef.TextString, " ", ""), 3, 1)
                                 Re = BL2 / BL1
                             Else
                                 Re = "1"
@@ -1586,6 +1586,7 @@ Module 常用已封装函数
                 oMirror = ent.GetTransformedCopy(oMat)
 
             End If
+            trans.Commit()
             Return oMirror
         End Using
     End Function
@@ -1626,6 +1627,7 @@ Module 常用已封装函数
             Dim Ent As Entity = Id.GetObject(OpenMode.ForRead)
             CopyEnt = Ent.Clone
             AddEntityToModelspace(CopyEnt)
+            Trans.Commit()
 
         End Using
     End Function
@@ -1964,7 +1966,7 @@ Module 常用已封装函数
         Dim acCurDb As Database = acDoc.Database
         Using acTrans As Transaction = acCurDb.TransactionManager.StartTransaction
             Dim VPTR As ViewportTableRecord = acTrans.GetObject(acDoc.Editor.ActiveViewportId, OpenMode.ForWrite)
-            If VPTR.Ucs.Xaxis.X <> 0 OrElse VPTR.Ucs.Xaxis.Y <> 0 AndAlso VPTR.Ucs.Xaxis.Z <> 0 Then
+            If VPTR.Ucs.Xaxis.X <> 1 OrElse VPTR.Ucs.Xaxis.Y <> 0 OrElse VPTR.Ucs.Xaxis.Z <> 0 Then
                 VPTR.Target = New Point3d(0, 0, 0)
                 VPTR.ViewDirection = New Vector3d(0, 0, 1)
                 acDoc.Editor.CurrentUserCoordinateSystem = Matrix3d.Identity

@@ -21,7 +21,7 @@ Module 常用未封装函数
     Public UpDatePath As String = ""
     Public ExcelDataset As New DataSet
 
-    Declare Function GetAsyncKeyState Lib "User32" (ByVal vKey As Long) As Long
+    Declare Function GetAsyncKeyState Lib "User32" (ByVal vKey As Integer) As Short
 
     Sub ReadExcelToDataset(ByVal FilePath As String, ByVal MJLB As String)
         Dim MouldType As String = System.IO.Path.GetFileNameWithoutExtension(FilePath)
@@ -250,13 +250,14 @@ Module 常用未封装函数
             Dim jsum As Integer = i + 2
             Dim ksum As Integer = i + 20
             For j As Integer = jsum To ksum
-                If i + 20 <= ListPoint.Count - 1 Then
+                If j <= ListPoint.Count - 1 Then
                     Dim p1 As Point3d = ListPoint(i)
                     Dim p2 As Point3d = ListPoint(i + 1)
                     Dim p3 As Point3d
                     Dim p4 As Point3d
                     If j = ListPoint.Count - 1 Then
-                        If polyline.Closed Then
+                        ' The closing segment meets segment 0 at the first vertex, so it is not tested against it.
+                        If polyline.Closed AndAlso i > 0 Then
                             p3 = ListPoint(j)
                             p4 = ListPoint(0)
                         Else
@@ -266,7 +267,7 @@ Module 常用未封装函数
                         p3 = ListPoint(j)
                         p4 = ListPoint(j + 1)
                     End If
-                    If Abs(p2.X - p1.Y) + Abs(p2.X - p1.X) + Abs(p4.Y - p3.Y) + Abs(p4.X - p3.X) = 0 Then
+                    If Abs(p2.Y - p1.Y) + Abs(p2.X - p1.X) + Abs(p4.Y - p3.Y) + Abs(p4.X - p3.X) = 0 Then
 
                     Else
                         If Abs(p2.Y - p1.Y) + Abs(p2.X - p1.X) = 0 Then
@@ -687,9 +688,14 @@ notone:
         End Try
     End Sub
     Public Sub WriteText(ByVal str As String) '将错误信息写入
-        Dim sw As New System.IO.StreamWriter(Environ("SystemDrive") & "\Program Files\Autodesk\AutoCAD 2018\ZALRIZA.txt", True, System.Text.Encoding.Default)
-        sw.WriteLine(DateString & " " & TimeString & " " & str)
-        sw.Close()
+        ' The log is written where AutoCAD 2018 is installed; a user who may not write there, or
+        ' another version, gets no log line instead of an error out of the update.
+        Try
+            Dim sw As New System.IO.StreamWriter(Environ("SystemDrive") & "\Program Files\Autodesk\AutoCAD 2018\ZALRIZA.txt", True, System.Text.Encoding.Default)
+            sw.WriteLine(DateString & " " & TimeString & " " & str)
+            sw.Close()
+        Catch ex As Exception
+        End Try
     End Sub
 #End Region
 #Region "标注部分方法"
@@ -929,6 +935,8 @@ notone:
                         End If
                     End If
                 Next
+                ' Committed so that the returned dimensions stay open in the caller's transaction.
+                tran.Commit()
             End Using
         End If
         Return ColE
@@ -1006,6 +1014,7 @@ notone:
                     If 常用已封装函数.IsOnOneLine(Pc, Pb1, Pd1) Then
                         If Point_Line_Double(Pb1, Pd1, Pd) * Point_Line_Double(Pb1, Pd1, Pc1) < 0 Then
                             If 常用已封装函数.GetDistance(Pc, Pd1) < ResDist Then
+                                ResDist = 常用已封装函数.GetDistance(Pc, Pd1)
                                 ResEnt = EEnt
                                 DimData = "34"
                             End If
@@ -1013,6 +1022,7 @@ notone:
                     ElseIf 常用已封装函数.IsOnOneLine(Pc, Pa1, Pc1) Then
                         If Point_Line_Double(Pa1, Pc1, Pd) * Point_Line_Double(Pa1, Pc1, Pd1) < 0 Then
                             If 常用已封装函数.GetDistance(Pc, Pc1) < ResDist Then
+                                ResDist = 常用已封装函数.GetDistance(Pc, Pc1)
                                 ResEnt = EEnt
                                 DimData = "33"
                             End If
@@ -1020,6 +1030,7 @@ notone:
                     ElseIf 常用已封装函数.IsOnOneLine(Pd, Pb1, Pd1) Then
                         If Point_Line_Double(Pb1, Pd1, Pc) * Point_Line_Double(Pb1, Pd1, Pc1) < 0 Then
                             If 常用已封装函数.GetDistance(Pd, Pd1) < ResDist Then
+                                ResDist = 常用已封装函数.GetDistance(Pd, Pd1)
                                 ResEnt = EEnt
                                 DimData = "44"
                             End If
@@ -1027,6 +1038,7 @@ notone:
                     ElseIf 常用已封装函数.IsOnOneLine(Pd, Pa1, Pc1) Then
                         If Point_Line_Double(Pa1, Pc1, Pc) * Point_Line_Double(Pa1, Pc1, Pd1) < 0 Then
                             If 常用已封装函数.GetDistance(Pd, Pc1) < ResDist Then
+                                ResDist = 常用已封装函数.GetDistance(Pd, Pc1)
                                 ResEnt = EEnt
                                 DimData = "43"
                             End If
@@ -1089,107 +1101,111 @@ notone:
         End Using
     End Sub
     Public Sub MoveDim(ByVal NewEnt As Entity)
-        Dim DimData As String = ""
-        Dim ResEnt As Entity = FindMinDim(NewEnt, DimData)
-        If ResEnt IsNot Nothing Then
-            Dim DimData1 As String = Mid(DimData, 1, 1)
-            Dim DimData2 As String = Mid(DimData, 2, 1)
-            Dim Pa, Pb, Pc, Pd, Pe, Pf, Pg, Ph As Point3d
-            GetDimFourPoint(NewEnt, Pa, Pb, Pc, Pd)
-            GetDimFourPoint(ResEnt, Pe, Pf, Pg, Ph)
-            Dim NewPt As Point3d
-            If DimData2 = "3" Then
-                NewPt = New Point3d(Pg.X, Pg.Y, 0)
-            ElseIf DimData2 = "4" Then
-                NewPt = New Point3d(Ph.X, Ph.Y, 0)
-            End If
-            Dim FPt As Entity = FindDimOnPoint(NewPt, NewEnt, ResEnt)
-            If FPt Is Nothing Then
-                Dim NewPt1 As Point3d
-                If DimData1 = 4 Then
-                    NewPt1 = New Point3d(NewPt.X, NewPt.Y, 0)
-                ElseIf DimData1 = 3 Then
-                    NewPt1 = GetFootOfTwoPoint(NewPt, Pb, Pd)
+        ' The dimensions FindMinDim returns are read and changed below, so they stay open in this transaction.
+        Using acTrans As Transaction = NewEnt.ObjectId.Database.TransactionManager.StartTransaction
+            Dim DimData As String = ""
+            Dim ResEnt As Entity = FindMinDim(NewEnt, DimData)
+            If ResEnt IsNot Nothing Then
+                Dim DimData1 As String = Mid(DimData, 1, 1)
+                Dim DimData2 As String = Mid(DimData, 2, 1)
+                Dim Pa, Pb, Pc, Pd, Pe, Pf, Pg, Ph As Point3d
+                GetDimFourPoint(NewEnt, Pa, Pb, Pc, Pd)
+                GetDimFourPoint(ResEnt, Pe, Pf, Pg, Ph)
+                Dim NewPt As Point3d
+                If DimData2 = "3" Then
+                    NewPt = New Point3d(Pg.X, Pg.Y, 0)
+                ElseIf DimData2 = "4" Then
+                    NewPt = New Point3d(Ph.X, Ph.Y, 0)
                 End If
-                MoveDimLinePoint(NewEnt, NewPt1)
-                Dim TSName As String = ""
-                Dim BrNum As Integer
-                Dim BR As Autodesk.AutoCAD.DatabaseServices.BlockReference = GetDimBlk(ResEnt, BrNum, TSName)
-                If BrNum = 0 Then
-                    If Not DimDimensionNormal(NewEnt) And Not DimDimensionNormal(ResEnt) Then
-                        Dim P1 As Point3d = GetDimTextPoint(ResEnt)
-                        Dim P2 As Point3d = GetDimTextPoint(NewEnt)
+                Dim FPt As Entity = FindDimOnPoint(NewPt, NewEnt, ResEnt)
+                If FPt Is Nothing Then
+                    Dim NewPt1 As Point3d
+                    If DimData1 = 4 Then
+                        NewPt1 = New Point3d(NewPt.X, NewPt.Y, 0)
+                    ElseIf DimData1 = 3 Then
+                        NewPt1 = GetFootOfTwoPoint(NewPt, Pb, Pd)
+                    End If
+                    MoveDimLinePoint(NewEnt, NewPt1)
+                    Dim TSName As String = ""
+                    Dim BrNum As Integer
+                    Dim BR As Autodesk.AutoCAD.DatabaseServices.BlockReference = GetDimBlk(ResEnt, BrNum, TSName)
+                    If BrNum = 0 Then
+                        If Not DimDimensionNormal(NewEnt) And Not DimDimensionNormal(ResEnt) Then
+                            Dim P1 As Point3d = GetDimTextPoint(ResEnt)
+                            Dim P2 As Point3d = GetDimTextPoint(NewEnt)
 
-                        If DimData1 = "3" Then
-                            SetDimBlk(NewEnt, "_DOTSMALL", ".")
-                        ElseIf DimData1 = "4" Then
-                            SetDimBlk(NewEnt, ".", "_DOTSMALL")
-                        End If
-                        If DimData2 = "3" Then
-                            SetDimBlk(ResEnt, "_DOTSMALL", ".")
-                        ElseIf DimData2 = "4" Then
-                            SetDimBlk(ResEnt, ".", "_DOTSMALL")
-                        End If
-                        Dim P11 As Point3d = GetDimTextPoint(ResEnt)
-                        Dim P22 As Point3d = GetDimTextPoint(NewEnt)
-                        If 常用已封装函数.GetDistance(P1, P11) > 1 OrElse 常用已封装函数.GetDistance(P2, P22) > 1 Then
-                            SetDimBlk(ResEnt, "_OBLIQUE", "_OBLIQUE")
-                            SetDimBlk(NewEnt, "_OBLIQUE", "_OBLIQUE")
-                        End If
-                    End If
-                ElseIf BrNum = 1 Then
-                    GetDimFourPoint(NewEnt, Pa, Pb, Pc, Pd)
-                    If 常用已封装函数.GetDistance(Pc, BR.Position) < 0.1 Then
-                        Dim FBNP1 As Entity = FindDimOnPoint(Pd, NewEnt, ResEnt)
-                        If FBNP1 Is Nothing Then
-                            SetDimBlk(NewEnt, "_DOTSMALL", ".")
-                        Else
-                            DimTextMove(NewEnt, 0)
-                        End If
-                    ElseIf 常用已封装函数.GetDistance(Pd, BR.Position) < 0.1 Then
-                        Dim FBNP1 As Entity = FindDimOnPoint(Pc, NewEnt, ResEnt)
-                        If FBNP1 Is Nothing Then
-                            SetDimBlk(NewEnt, ".", "_DOTSMALL")
-                        Else
-                            DimTextMove(NewEnt, 0)
-                        End If
-                    Else
-                        SetDimBlk(ResEnt, "_DOTSMALL", "_DOTSMALL")
-                        DimTextMove(ResEnt, 0)
-                        If 常用已封装函数.GetDistance(BR.Position, Pc) < 常用已封装函数.GetDistance(BR.Position, Pd) Then
-                            SetDimBlk(NewEnt, "_DOTSMALL", ".")
-                        Else
-                            SetDimBlk(NewEnt, ".", "_DOTSMALL")
-                        End If
-                    End If
-                ElseIf BrNum = 2 Then
-                    DimTextMove(ResEnt, 0)
-                    If TSName = "_Oblique" Then
-                        SetDimBlk(NewEnt, TSName, TSName)
-                        DimTextMove(NewEnt, 0)
-                    ElseIf TSName = "_DotSmall" Then
-                        GetDimFourPoint(NewEnt, Pa, Pb, Pc, Pd)
-                        Dim FBNP1 As Entity = Nothing
-                        If DimData1 = "3" Then
-                            FBNP1 = FindDimOnPoint(Pd, NewEnt, ResEnt)
-                        ElseIf DimData1 = "4" Then
-                            FBNP1 = FindDimOnPoint(Pc, NewEnt, ResEnt)
-                        End If
-                        If FBNP1 Is Nothing Then
                             If DimData1 = "3" Then
-                                SetDimBlk(NewEnt, "_DotSmall", ".")
+                                SetDimBlk(NewEnt, "_DOTSMALL", ".")
                             ElseIf DimData1 = "4" Then
-                                SetDimBlk(NewEnt, ".", "_DotSmall")
+                                SetDimBlk(NewEnt, ".", "_DOTSMALL")
+                            End If
+                            If DimData2 = "3" Then
+                                SetDimBlk(ResEnt, "_DOTSMALL", ".")
+                            ElseIf DimData2 = "4" Then
+                                SetDimBlk(ResEnt, ".", "_DOTSMALL")
+                            End If
+                            Dim P11 As Point3d = GetDimTextPoint(ResEnt)
+                            Dim P22 As Point3d = GetDimTextPoint(NewEnt)
+                            If 常用已封装函数.GetDistance(P1, P11) > 1 OrElse 常用已封装函数.GetDistance(P2, P22) > 1 Then
+                                SetDimBlk(ResEnt, "_OBLIQUE", "_OBLIQUE")
+                                SetDimBlk(NewEnt, "_OBLIQUE", "_OBLIQUE")
+                            End If
+                        End If
+                    ElseIf BrNum = 1 Then
+                        GetDimFourPoint(NewEnt, Pa, Pb, Pc, Pd)
+                        If 常用已封装函数.GetDistance(Pc, BR.Position) < 0.1 Then
+                            Dim FBNP1 As Entity = FindDimOnPoint(Pd, NewEnt, ResEnt)
+                            If FBNP1 Is Nothing Then
+                                SetDimBlk(NewEnt, "_DOTSMALL", ".")
+                            Else
+                                DimTextMove(NewEnt, 0)
+                            End If
+                        ElseIf 常用已封装函数.GetDistance(Pd, BR.Position) < 0.1 Then
+                            Dim FBNP1 As Entity = FindDimOnPoint(Pc, NewEnt, ResEnt)
+                            If FBNP1 Is Nothing Then
+                                SetDimBlk(NewEnt, ".", "_DOTSMALL")
+                            Else
+                                DimTextMove(NewEnt, 0)
                             End If
                         Else
+                            SetDimBlk(ResEnt, "_DOTSMALL", "_DOTSMALL")
+                            DimTextMove(ResEnt, 0)
+                            If 常用已封装函数.GetDistance(BR.Position, Pc) < 常用已封装函数.GetDistance(BR.Position, Pd) Then
+                                SetDimBlk(NewEnt, "_DOTSMALL", ".")
+                            Else
+                                SetDimBlk(NewEnt, ".", "_DOTSMALL")
+                            End If
+                        End If
+                    ElseIf BrNum = 2 Then
+                        DimTextMove(ResEnt, 0)
+                        If TSName = "_Oblique" Then
                             SetDimBlk(NewEnt, TSName, TSName)
                             DimTextMove(NewEnt, 0)
-                            DimTextMove(ResEnt, 0)
+                        ElseIf TSName = "_DotSmall" Then
+                            GetDimFourPoint(NewEnt, Pa, Pb, Pc, Pd)
+                            Dim FBNP1 As Entity = Nothing
+                            If DimData1 = "3" Then
+                                FBNP1 = FindDimOnPoint(Pd, NewEnt, ResEnt)
+                            ElseIf DimData1 = "4" Then
+                                FBNP1 = FindDimOnPoint(Pc, NewEnt, ResEnt)
+                            End If
+                            If FBNP1 Is Nothing Then
+                                If DimData1 = "3" Then
+                                    SetDimBlk(NewEnt, "_DotSmall", ".")
+                                ElseIf DimData1 = "4" Then
+                                    SetDimBlk(NewEnt, ".", "_DotSmall")
+                                End If
+                            Else
+                                SetDimBlk(NewEnt, TSName, TSName)
+                                DimTextMove(NewEnt, 0)
+                                DimTextMove(ResEnt, 0)
+                            End If
                         End If
                     End If
                 End If
             End If
-        End If
+            acTrans.Commit()
+        End Using
     End Sub
     Public Sub DimTextMove(ByVal Ent As Entity, ByVal Num As Integer)
         If TypeOf Ent Is Autodesk.AutoCAD.DatabaseServices.RotatedDimension Then

@@ -81,4 +81,14 @@ Public Class GeometryCommandTests
         pl.SetBulgeAt(1, -1)
         Assert.Equal(-(5000 - Math.PI * 625 / 2), 常用未封装函数.Polyline_Area(pl), 6)
     End Sub
+
+    <Fact>
+    Public Sub QW_KeepsMirrorOfArcWithDownwardNormal()
+        ' 法向朝下、自 90° 到 180° 的弧：QW 把法向改为朝上并关于过圆心的竖线镜像，得 0° 到 90°。
+        Dim d As New Drawing("qw.dwg", "Arc|100|C=0,0,0|R=10|A1=1.5707963267948966|A2=3.141592653589793|Nrm=0,0,-1")
+        d.Run("QW", "100", "N")
+        Dim arc = d.Record("100")
+        Assert.Equal(0, Double.Parse(arc("A1"), Globalization.CultureInfo.InvariantCulture), 6)
+        Assert.Equal(Math.PI / 2, Double.Parse(arc("A2"), Globalization.CultureInfo.InvariantCulture), 6)
+    End Sub
 End Class

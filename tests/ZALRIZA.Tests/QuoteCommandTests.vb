@@ -99,4 +99,25 @@ Public Class QuoteCommandTests
         End Try
         Assert.Equal(3, d.OfType("Line").Count)
     End Sub
+
+    <Fact>
+    Public Sub BJ1_TubeOfEccentricCirclesUsesThinnestWall()
+        ' 型材换成偏心的两个圆（R45、R5，圆心相距 25）：最薄壁 15，不超过 600T 的最大壁厚 60，分流模 1300。
+        Dim d = Frames()
+        File.WriteAllText(d.Path, File.ReadAllText(d.Path).Replace("Polyline" & vbTab & "80" & vbTab & "LayerName=1" & vbTab & "Verts=100,100;140,100;140,120;100,120" & vbTab & "Bulges=0;0;0;0" & vbTab & "IsClosed=True",
+                                                                   "Circle" & vbTab & "80" & vbTab & "LayerName=1" & vbTab & "C=150,100,0" & vbTab & "R=45" & vbLf & "Circle" & vbTab & "81" & vbTab & "LayerName=1" & vbTab & "C=175,100,0" & vbTab & "R=5"))
+        d.Run("BJ", "1", "70")
+        Assert.Equal("1300@271,32.25/3.2", Texts(d)(2))
+    End Sub
+
+    <Fact>
+    Public Sub BJ1_ScaleWithSpacesIsRead()
+        Dim d = Frames()
+        File.WriteAllText(d.Path, File.ReadAllText(d.Path).Replace("Text=1:1" & vbTab & "Pos=200,10,0", "Text=1 : 1" & vbTab & "Pos=200,10,0"))
+        Using s As New HostSession(d.Path)
+            s.Send("BJ", "1", "70")
+            Assert.Contains("报价(常规)成功!", s.Finish(True, True))
+        End Using
+        Assert.Equal("800@271,32.25/3.2", Texts(d)(2))
+    End Sub
 End Class

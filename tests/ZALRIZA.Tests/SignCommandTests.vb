@@ -24,7 +24,8 @@ Public Class SignCommandTests
                 File.WriteAllLines(Path.Combine(nameDir, n & ".dwg"), {"AUTOCAD-STAND-IN DRAWING 1", "Line" & vbTab & "10" & vbTab & "P1=0,0,0" & vbTab & "P2=15,5,0"})
             Next
             Using s As New HostSession(d.Path)
-                For Each pt In {"100,10", "800,10"}
+                ' 第三次在插入点提示处按 ESC：什么也不插入。
+                For Each pt In {"100,10", "800,10", "ESC"}
                     s.Send("N")
                     Dim f = s.WaitForForm("请选择你的名字")
                     Dim items As List(Of String) = Nothing
@@ -89,6 +90,8 @@ Public Class SignCommandTests
     Public Sub AT_AddsDateOnlyA3WhenShortestCrossingLineIs50To60()
         ' 炸开的 A3 图框：过 (100,10) 的两条线中最短的长 56。
         Dim d As New Drawing("a.dwg", "Line|100|P1=100,0,0|P2=100,56,0", "Line|101|P1=50,10,0|P2=200,10,0")
+        d.Run("AT", "ESC")
+        Assert.Empty(d.OfType("DBText"))
         d.Run("AT", "100,10")
         Dim t = d.OfType("DBText").Single
         AssertPoint({102.4, 12.4}, t("Pos"))

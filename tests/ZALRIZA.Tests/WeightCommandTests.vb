@@ -105,4 +105,12 @@ Public Class WeightCommandTests
         End Using
         Assert.Equal({"2.5", "%%P", "0.15", "4.0", "%%P", "0.3"}, Tags.Skip(6).Select(Function(t) Att(d, t)).ToArray)
     End Sub
+
+    <Fact>
+    Public Sub TS_MarksSelfIntersection()
+        ' 闭合的“8”字形：第 1 段与第 3 段交于 (50,50)。
+        Dim d As New Drawing("ts.dwg", "Polyline|100|Verts=0,0;100,100;100,0;0,100|Bulges=0;0;0;0|IsClosed=True")
+        Assert.Contains("多线段存在自相交(绿色小圆圈)!", d.Run("TS", "100"))
+        Assert.Equal({"50,50,0 1 3"}, d.OfType("Circle").Select(Function(r) r("C") & " " & r("R") & " " & r("ColorIdx")).ToArray)
+    End Sub
 End Class
