@@ -104,8 +104,9 @@ Public Class QuoteCommandTests
     Public Sub BJ1_TubeOfEccentricCirclesUsesThinnestWall()
         ' 型材换成偏心的两个圆（R45、R5，圆心相距 25）：最薄壁 15，不超过 600T 的最大壁厚 60，分流模 1300。
         Dim d = Frames()
-        File.WriteAllText(d.Path, File.ReadAllText(d.Path).Replace("Polyline" & vbTab & "80" & vbTab & "LayerName=1" & vbTab & "Verts=100,100;140,100;140,120;100,120" & vbTab & "Bulges=0;0;0;0" & vbTab & "IsClosed=True",
-                                                                   "Circle" & vbTab & "80" & vbTab & "LayerName=1" & vbTab & "C=150,100,0" & vbTab & "R=45" & vbLf & "Circle" & vbTab & "81" & vbTab & "LayerName=1" & vbTab & "C=175,100,0" & vbTab & "R=5"))
+        Dim lines = File.ReadAllLines(d.Path).Where(Function(l) Not l.StartsWith("Polyline" & vbTab & "80" & vbTab)).ToList
+        lines.AddRange({"Circle|80|LayerName=1|C=150,100,0|R=45", "Circle|81|LayerName=1|C=175,100,0|R=5"}.Select(Function(r) r.Replace("|", vbTab)))
+        File.WriteAllLines(d.Path, lines)
         d.Run("BJ", "1", "70")
         Assert.Equal("1300@271,32.25/3.2", Texts(d)(2))
     End Sub
