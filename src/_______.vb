@@ -21,7 +21,7 @@ Module 常用未封装函数
     Public UpDatePath As String = ""
     Public ExcelDataset As New DataSet
 
-    Declare Function GetAsyncKeyState Lib "User32" (ByVal vKey As Long) As Long
+    Declare Function GetAsyncKeyState Lib "User32" (ByVal vKey As Integer) As Short
 
     Sub ReadExcelToDataset(ByVal FilePath As String, ByVal MJLB As String)
         Dim MouldType As String = System.IO.Path.GetFileNameWithoutExtension(FilePath)
@@ -252,13 +252,14 @@ Module 常用未封装函数
             Dim jsum As Integer = i + 2
             Dim ksum As Integer = i + 20
             For j As Integer = jsum To ksum
-                If i + 20 <= ListPoint.Count - 1 Then
+                If j <= ListPoint.Count - 1 Then
                     Dim p1 As Point3d = ListPoint(i)
                     Dim p2 As Point3d = ListPoint(i + 1)
                     Dim p3 As Point3d
                     Dim p4 As Point3d
                     If j = ListPoint.Count - 1 Then
-                        If polyline.Closed Then
+                        ' The closing segment meets segment 0 at the first vertex, so it is not tested against it.
+                        If polyline.Closed AndAlso i > 0 Then
                             p3 = ListPoint(j)
                             p4 = ListPoint(0)
                         Else
@@ -268,7 +269,7 @@ Module 常用未封装函数
                         p3 = ListPoint(j)
                         p4 = ListPoint(j + 1)
                     End If
-                    If Abs(p2.X - p1.Y) + Abs(p2.X - p1.X) + Abs(p4.Y - p3.Y) + Abs(p4.X - p3.X) = 0 Then
+                    If Abs(p2.Y - p1.Y) + Abs(p2.X - p1.X) + Abs(p4.Y - p3.Y) + Abs(p4.X - p3.X) = 0 Then
 
                     Else
                         If Abs(p2.Y - p1.Y) + Abs(p2.X - p1.X) = 0 Then
@@ -689,9 +690,14 @@ notone:
         End Try
     End Sub
     Public Sub WriteText(ByVal str As String) '将错误信息写入
+        ' The log is written where AutoCAD 2018 is installed; a user who may not write there, or
+        ' another version, gets no log line instead of an error out of the update.
+        Try
         Dim sw As New System.IO.StreamWriter(Environ("SystemDrive") & "\Program Files\Autodesk\AutoCAD 2018\ZALRIZA.txt", True, System.Text.Encoding.Default)
         sw.WriteLine(DateString & " " & TimeString & " " & str)
         sw.Close()
+        Catch ex As Exception
+        End Try
     End Sub
 #End Region
 #Region "标注部分方法"
@@ -931,6 +937,8 @@ notone:
                         End If
                     End If
                 Next
+                ' Committed so that the returned dimensions stay open in the caller's transaction.
+                tran.Commit()
             End Using
         End If
         Return ColE
@@ -1008,6 +1016,7 @@ notone:
                     If 常用已封装函数.IsOnOneLine(Pc, Pb1, Pd1) Then
                         If Point_Line_Double(Pb1, Pd1, Pd) * Point_Line_Double(Pb1, Pd1, Pc1) < 0 Then
                             If 常用已封装函数.GetDistance(Pc, Pd1) < ResDist Then
+                                ResDist = 常用已封装函数.GetDistance(Pc, Pd1)
                                 ResEnt = EEnt
                                 DimData = "34"
                             End If
@@ -1015,6 +1024,7 @@ notone:
                     ElseIf 常用已封装函数.IsOnOneLine(Pc, Pa1, Pc1) Then
                         If Point_Line_Double(Pa1, Pc1, Pd) * Point_Line_Double(Pa1, Pc1, Pd1) < 0 Then
                             If 常用已封装函数.GetDistance(Pc, Pc1) < ResDist Then
+                                ResDist = 常用已封装函数.GetDistance(Pc, Pc1)
                                 ResEnt = EEnt
                                 DimData = "33"
                             End If
@@ -1022,6 +1032,7 @@ notone:
                     ElseIf 常用已封装函数.IsOnOneLine(Pd, Pb1, Pd1) Then
                         If Point_Line_Double(Pb1, Pd1, Pc) * Point_Line_Double(Pb1, Pd1, Pc1) < 0 Then
                             If 常用已封装函数.GetDistance(Pd, Pd1) < ResDist Then
+                                ResDist = 常用已封装函数.GetDistance(Pd, Pd1)
                                 ResEnt = EEnt
                                 DimData = "44"
                             End If
@@ -1029,6 +1040,7 @@ notone:
                     ElseIf 常用已封装函数.IsOnOneLine(Pd, Pa1, Pc1) Then
                         If Point_Line_Double(Pa1, Pc1, Pc) * Point_Line_Double(Pa1, Pc1, Pd1) < 0 Then
                             If 常用已封装函数.GetDistance(Pd, Pc1) < ResDist Then
+                                ResDist = 常用已封装函数.GetDistance(Pd, Pc1)
                                 ResEnt = EEnt
                                 DimData = "43"
                             End If
@@ -1091,6 +1103,8 @@ notone:
         End Using
     End Sub
     Public Sub MoveDim(ByVal NewEnt As Entity)
+        ' The dimensions FindMinDim returns are read and changed below, so they stay open in this transaction.
+        Using acTrans As Transaction = NewEnt.ObjectId.Database.TransactionManager.StartTransaction
         Dim DimData As String = ""
         Dim ResEnt As Entity = FindMinDim(NewEnt, DimData)
         If ResEnt IsNot Nothing Then
@@ -1192,6 +1206,8 @@ notone:
                 End If
             End If
         End If
+        acTrans.Commit()
+        End Using
     End Sub
     Public Sub DimTextMove(ByVal Ent As Entity, ByVal Num As Integer)
         If TypeOf Ent Is Autodesk.AutoCAD.DatabaseServices.RotatedDimension Then

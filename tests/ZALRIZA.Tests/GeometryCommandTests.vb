@@ -117,4 +117,14 @@ Public Class GeometryCommandTests
         pl.SetBulgeAt(1, -1)
         Assert.Equal(-(5000 - Math.PI * 625 / 2), 常用未封装函数.Polyline_Area(pl), 6)
     End Sub
+
+    <Fact>
+    Public Sub QW_KeepsMirrorOfArcWithDownwardNormal()
+        ' 法向朝下、OCS 中 0° 到 60° 的弧（世界坐标中 120° 到 180°）：QW 把法向改为朝上并关于过圆心的竖线镜像，弧留在原处。
+        Dim d As New Drawing("qw.dwg", "Arc|100|C=0,0,0|R=10|A2=1.0471975511965976|Nrm=0,0,-1")
+        d.Run("QW", "100", "N")
+        Dim arc = d.Record("100")
+        Assert.Equal(Math.PI * 2 / 3, Double.Parse(arc("A1"), Globalization.CultureInfo.InvariantCulture), 6)
+        Assert.Equal(Math.PI, Double.Parse(arc("A2"), Globalization.CultureInfo.InvariantCulture), 6)
+    End Sub
 End Class
