@@ -9,7 +9,7 @@ Public Class PDF窗体
     Private Sub PDF窗体_Load(sender As Object, e As EventArgs) Handles Me.Load
         ' Docks the window to the bottom-right corner of the primary screen's working area, clear
         ' of the taskbar.
-        Me.Location = New Point(My.Computer.Screen.WorkingArea.Width - Me.Width, My.Computer.Screen.WorkingArea.Bottom - Me.Height)
+        Me.Location = New Point(My.Computer.Screen.WorkingArea.Right - Me.Width, My.Computer.Screen.WorkingArea.Bottom - Me.Height)
         ListBox1.Items.Clear()
         ' Sorting keeps the list alphabetical whatever order the server returns.
         ListBox1.Sorted = True
@@ -39,8 +39,8 @@ Public Class PDF窗体
             array = AddStr.Split(",")
             For Each item In array
                 ' Both sides are upper-cased, so matching ignores case; Like wildcards in the
-                ' search text ("*", "?", "#", "[") still act as patterns.
-                If item.ToUpper Like "*" & FindStr.ToUpper & "*" Then
+                ' search text ("*", "?", "#") still act as patterns, and "[" is matched as itself.
+                If item.ToUpper Like "*" & FindStr.ToUpper.Replace("[", "[[]") & "*" Then
                     If CheckBox1.Checked = False Then
                         ' With the box unchecked, names containing "(" are left out.
                         If item.Contains("(") = False Then ListBox1.Items.Add(item)
@@ -48,7 +48,7 @@ Public Class PDF窗体
                         ListBox1.Items.Add(item)
                     End If
 
-                ElseIf item Like "*" & FindStr & "*" Then
+                ElseIf item Like "*" & FindStr.Replace("[", "[[]") & "*" Then
                     If CheckBox1.Checked = False Then
                         If item.Contains("(") = False Then ListBox1.Items.Add(item)
                     Else

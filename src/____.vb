@@ -134,14 +134,13 @@ Public Class 合并图纸
                     SecValue.SetValue(New TypedValue(DxfCode.Operator, "AND>"), 3)
                     Dim SecFilte As New Autodesk.AutoCAD.EditorInput.SelectionFilter(SecValue)
                     Dim SecRes As PromptSelectionResult = Ed.GetSelection(SecFilte)
+                    Using myt As Transaction = Db.TransactionManager.StartTransaction
                     If SecRes.Status = PromptStatus.OK Then
                         Dim SS As SelectionSet = SecRes.Value
-                        Using myt As Transaction = Db.TransactionManager.StartTransaction
                             For Each Id As SelectedObject In SS
                                 Dim Ent As Entity = myt.GetObject(Id.ObjectId, OpenMode.ForRead)
                                 FileIdCol.Add(Ent)
                             Next
-                        End Using
                     End If
                     If FileIdCol.Count > 0 Then
                         Dim FilePath As String
@@ -154,6 +153,7 @@ Public Class 合并图纸
                         End If
                         Dim MSG As String = ""
                         Dim SucceedCount As Integer
+                        Dim SavedNames As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
                         For Each Br As BlockReference In FileIdCol
                             Dim CadInfo As Dictionary(Of String, String) = ReadBlock(Br)
                             Dim CADName As String = ""
@@ -183,7 +183,7 @@ Public Class 合并图纸
                             ' Blocks that still have no name are skipped and not saved. The skip
                             ' makes SucceedCount fall short, which triggers the failure message
                             ' below.
-                            If CADName <> "" Then
+                            If CADName <> "" AndAlso CADName.IndexOfAny(IO.Path.GetInvalidFileNameChars) < 0 AndAlso SavedNames.Add(CADName) Then
                                 SucceedCount = SucceedCount + 1
                                 Dim ObjCol As ObjectIdCollection = ReturnObjectID(MinPt, MaxPt)
                                 Using acCurDb As Database = New Database(True, True)
@@ -203,6 +203,7 @@ Public Class 合并图纸
                         End If
                         CAD_MSG(MSG)
                     End If
+                    End Using
                 ElseIf Keyword = "" Then
                     Keyword = "取消"
                 End If

@@ -98,7 +98,7 @@ Public Class 提取数据窗体
             ListBox2.Items.Clear()
             For Each FileName In FiList
                 ' The extension is stripped for display and added back when the path is built.
-                ListBox1.Items.Add(Replace(FileName, ".dwg", ""))
+                ListBox1.Items.Add(Replace(FileName, ".dwg", "", , , CompareMethod.Text))
             Next
         Else
         End If

@@ -98,7 +98,7 @@ Public Class 合并图纸窗体
             ListBox1.Items.Clear()
             ListBox2.Items.Clear()
             For Each item As String In collFileName
-                ListBox1.Items.Add(Replace(item, ".dwg", ""))
+                ListBox1.Items.Add(Replace(item, ".dwg", "", , , CompareMethod.Text))
             Next
         Else
             Exit Sub
@@ -186,7 +186,6 @@ Public Class 合并图纸窗体
                             If lin.Length >= 220 Then DBLine.Add(dbo)
                         End If
                     Next
-                End Using
 
                 ' A frame crossed by any long line is dropped. The loop runs backwards so RemoveAt
                 ' keeps the remaining indices valid.
@@ -301,8 +300,10 @@ Public Class 合并图纸窗体
                         InsertName.Add(item)
                     Next
                 End If
+                End Using
             End Using
         Catch ex As Exception
+            WblockZY = False
             Exit Function
         End Try
     End Function

@@ -105,7 +105,7 @@ Public Class 合并图纸到图册窗体
             ListBox2.Items.Clear()
             For Each fname As String In FilesName
                 ' Names are stored without ".dwg" because Button6 appends it again.
-                ListBox1.Items.Add(Replace(fname, ".dwg", ""))
+                ListBox1.Items.Add(Replace(fname, ".dwg", "", , , CompareMethod.Text))
             Next
         Else
             Exit Sub
@@ -118,6 +118,7 @@ Public Class 合并图纸到图册窗体
             常用未封装函数.Esc = False
             Dim checkEscThread As New Thread(AddressOf 常用已封装函数.CheckESC)  ' new一个新线程用来监控Esc Key Event
             checkEscThread.Start()
+            Try
             Dim FileNum As Integer
             If RadioButton1.Checked Then
                 ' A new drawing from acad.dwt becomes the active document, and its lock is held
@@ -150,8 +151,10 @@ Public Class 合并图纸到图册窗体
             ElseIf RadioButton2.Checked Then
             ElseIf RadioButton3.Checked Then
             End If
+            Finally
             ' The Esc watcher is stopped whether the loop ended normally or through Esc.
             checkEscThread.Abort()
+            End Try
             Me.Close()
         Else
             MsgBox("请选择要处理的文件！", , "提示")
@@ -198,7 +201,6 @@ Public Class 合并图纸到图册窗体
                         End If
                     End If
                 Next
-            End Using
             If BlockRefList.Count > 0 Then
                 If LineList.Count > 0 Then
                     ' Walk backwards so RemoveAt(i) does not shift blocks still to be checked.
@@ -219,6 +221,7 @@ Public Class 合并图纸到图册窗体
             End If
             If BlockRefList.Count >= 1 And BlockRefList.Count <= 5 Then
             End If
+            End Using
         End Using
         Return Ov
     End Function

@@ -147,6 +147,32 @@ Public Class BatchCommandTests
         Assert.DoesNotContain(RecordsOf(book), Function(r) r(0) = "BlockReference" OrElse r(0) = "DBText")
     End Sub
 
+    ''' <summary>按“选择文件”，在文件对话框中打开扩展名大写的 D.DWG：全部文件中列出不带扩展名的 D（批处理时再补上“.dwg”）。</summary>
+    <Theory>
+    <InlineData("PICK", "提取图纸数据到EXCEL")>
+    <InlineData("JOINFILE,J", "合并图纸")>
+    <InlineData("JOINDRAWINGNEW", "整理图册")>
+    Public Sub ChosenUpperCaseDwgIsListedWithoutExtension(command As String, title As String)
+        Dim listed As String
+        Using s As New HostSession(Folder().Path)
+            s.Send(command.Split(","c))
+            Dim f = s.WaitForForm(title)
+            s.PressLater(f, "选择文件")
+            Dim dlg = s.WaitForForm("Open")
+            s.OnForm(dlg, Sub(x) x.Controls.OfType(Of ComboBox).First(Function(c) c.Text = "").Text = New Drawing("D.DWG").Path)
+            s.Press(dlg, "Open")
+            Dim names = Function() String.Join(",", CType(f.Controls.Find("ListBox1", True)(0), ListBox).Items.Cast(Of String))
+            Dim t = DateTime.Now.AddSeconds(10)
+            While CStr(f.Invoke(names)).Contains(",") AndAlso DateTime.Now < t
+                Threading.Thread.Sleep(50)
+            End While
+            listed = f.Invoke(names)
+            s.Press(f, "退出")
+            s.Finish(False, True)
+        End Using
+        Assert.Equal("D", listed)
+    End Sub
+
     ''' <summary>Esc 监视（CheckESC → GetAsyncKeyState，stubs/User32 读 X 键盘）：开始时按住 Esc，当前文件做完就停。</summary>
     <Fact>
     Public Sub Pick_EscStopsBatchAfterCurrentFile()

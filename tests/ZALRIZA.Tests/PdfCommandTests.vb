@@ -6,7 +6,7 @@ Public Class PdfCommandTests
     Public Sub Pdf_ListsDrawingPdfAndFinds()
         Dim served = "/127.0.0.1/pdf"
         Directory.CreateDirectory(served)
-        For Each n In {"A-001.pdf", "A-001(1).pdf", "B-002.pdf"}
+        For Each n In {"A-001.pdf", "A-001(1).pdf", "B-002.pdf", "C-003[1].pdf"}
             File.WriteAllText(Path.Combine(served, n), "%PDF-1.4")
         Next
         Using s As New HostSession(New Drawing("A-001.dwg").Path)
@@ -17,6 +17,10 @@ Public Class PdfCommandTests
             s.OnForm(f, Sub(x) x.Controls.OfType(Of TextBox).First.Text = "b-0")
             s.Press(f, "查找")
             Assert.Equal("B-002.pdf", f.Invoke(names))
+            ' 查找文字里的“[”按字面匹配
+            s.OnForm(f, Sub(x) x.Controls.OfType(Of TextBox).First.Text = "003[")
+            s.Press(f, "查找")
+            Assert.Equal("C-003[1].pdf", f.Invoke(names))
             s.Press(f, "退出")
             s.Finish(False)
         End Using
