@@ -61,6 +61,27 @@ Public Class BatchCommandTests
         Return File.ReadAllLines(p).Select(Function(l) l.Split(ChrW(9))).ToList
     End Function
 
+    ''' <summary>在标题为 title 的对话框中按“选择文件”，在文件对话框里打开扩展名大写的 D.DWG，返回随后的全部文件列表（批处理时名字后再补“.dwg”）。</summary>
+    Private Shared Function ChooseUpperCaseDwg(title As String, ParamArray command As String()) As String
+        Using s As New HostSession(Folder().Path)
+            s.Send(command)
+            Dim f = s.WaitForForm(title)
+            s.PressLater(f, "选择文件")
+            Dim dlg = s.WaitForForm("Open")
+            s.OnForm(dlg, Sub(x) x.Controls.OfType(Of ComboBox).First(Function(c) c.Text = "").Text = New Drawing("D.DWG").Path)
+            s.Press(dlg, "Open")
+            Dim names = Function() String.Join(",", CType(f.Controls.Find("ListBox1", True)(0), ListBox).Items.Cast(Of String))
+            Dim t = DateTime.Now.AddSeconds(10)
+            While CStr(f.Invoke(names)).Contains(",") AndAlso DateTime.Now < t
+                Threading.Thread.Sleep(50)
+            End While
+            Dim listed As String = f.Invoke(names)
+            s.Press(f, "退出")
+            s.Finish(False, True)
+            Return listed
+        End Using
+    End Function
+
     <Fact>
     Public Sub Pick_WritesOneRowPerFrame()
         Dim a = Folder()
@@ -82,6 +103,11 @@ Public Class BatchCommandTests
         Assert.Equal("800|600T|Φ150×50|报价按常规", String.Join("|", rows(2).Skip(9)))
         ' 没有型材的框：模具类别为“错误”，不查价，同一文件其余的框照常写出
         Assert.Equal("A-004|KA-004|800|45|1.2|错误|阳极氧化|0|0.15|1500|||", String.Join("|", rows(3)))
+    End Sub
+
+    <Fact>
+    Public Sub Pick_ListsChosenUpperCaseDwgWithoutExtension()
+        Assert.Equal("D", ChooseUpperCaseDwg("提取图纸数据到EXCEL", "PICK"))
     End Sub
 
     ''' <summary>图形文件的记录（HEADER 除外），各字段按 Tab 分开。</summary>
@@ -110,6 +136,11 @@ Public Class BatchCommandTests
         Dim frames = recs.Where(Function(r) r(0) = "BlockReference" AndAlso r.Contains(ms)).ToList
         Assert.Equal({"10.1,5.1,0", "357.1,5.1,0", "704.1,5.1,0", "1001.1,5.1,0"}, frames.Select(Function(r) Field(r, "Pos")))
         Assert.Equal({"A-001", "A-002", "A-003", "A-004"}, frames.Select(Function(f) Field(recs.First(Function(r) r.Contains("Owner=" & f(1)) AndAlso r.Contains("AttTag=BSTH")), "Text")))
+    End Sub
+
+    <Fact>
+    Public Sub JoinFile_J_ListsChosenUpperCaseDwgWithoutExtension()
+        Assert.Equal("D", ChooseUpperCaseDwg("合并图纸", "JOINFILE", "J"))
     End Sub
 
     <Fact>
@@ -147,30 +178,9 @@ Public Class BatchCommandTests
         Assert.DoesNotContain(RecordsOf(book), Function(r) r(0) = "BlockReference" OrElse r(0) = "DBText")
     End Sub
 
-    ''' <summary>按“选择文件”，在文件对话框中打开扩展名大写的 D.DWG：全部文件中列出不带扩展名的 D（批处理时再补上“.dwg”）。</summary>
-    <Theory>
-    <InlineData("PICK", "提取图纸数据到EXCEL")>
-    <InlineData("JOINFILE,J", "合并图纸")>
-    <InlineData("JOINDRAWINGNEW", "整理图册")>
-    Public Sub ChosenUpperCaseDwgIsListedWithoutExtension(command As String, title As String)
-        Dim listed As String
-        Using s As New HostSession(Folder().Path)
-            s.Send(command.Split(","c))
-            Dim f = s.WaitForForm(title)
-            s.PressLater(f, "选择文件")
-            Dim dlg = s.WaitForForm("Open")
-            s.OnForm(dlg, Sub(x) x.Controls.OfType(Of ComboBox).First(Function(c) c.Text = "").Text = New Drawing("D.DWG").Path)
-            s.Press(dlg, "Open")
-            Dim names = Function() String.Join(",", CType(f.Controls.Find("ListBox1", True)(0), ListBox).Items.Cast(Of String))
-            Dim t = DateTime.Now.AddSeconds(10)
-            While CStr(f.Invoke(names)).Contains(",") AndAlso DateTime.Now < t
-                Threading.Thread.Sleep(50)
-            End While
-            listed = f.Invoke(names)
-            s.Press(f, "退出")
-            s.Finish(False, True)
-        End Using
-        Assert.Equal("D", listed)
+    <Fact>
+    Public Sub JoinDrawingNew_ListsChosenUpperCaseDwgWithoutExtension()
+        Assert.Equal("D", ChooseUpperCaseDwg("整理图册", "JOINDRAWINGNEW"))
     End Sub
 
     ''' <summary>Esc 监视（CheckESC → GetAsyncKeyState，stubs/User32 读 X 键盘）：开始时按住 Esc，当前文件做完就停。</summary>
