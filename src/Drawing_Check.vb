@@ -386,7 +386,7 @@ Module 图纸检测
     Public Function Read_SQL_DRAWINGDATA(Name As String, Key As String) As String
         Dim RSTRING As String = ""
         Try
-            Dim myConnection As New SqlClient.SqlConnection("Data Source=" & My.Settings.SQL服务器 & ";Initial Catalog=ZYDATA;Integrated Security=False;User ID=sa;Password=<password>;")
+            Using myConnection As New SqlClient.SqlConnection("Data Source=" & My.Settings.SQL服务器 & ";Initial Catalog=ZYDATA;Integrated Security=False;User ID=sa;Password=<password>;")
             myConnection.Open()
             Dim myCommand As New SqlClient.SqlCommand
             myCommand.Connection = myConnection
@@ -406,7 +406,7 @@ Module 图纸检测
                 Loop
             End If
             SRED01.Close()
-            myConnection.Close()
+            End Using
         Catch ex As Exception
             RSTRING = "获取失败"
         End Try
@@ -418,7 +418,7 @@ Module 图纸检测
     Public Function Read_SQL_EPDMDATA(Name As String, Key As String) As String
         Dim RSTRING As String = ""
         Try
-            Dim myConnection As New SqlClient.SqlConnection("Data Source=" & My.Settings.SQL服务器 & ";Initial Catalog=ZYDATA;Integrated Security=False;User ID=sa;Password=<password>;")
+            Using myConnection As New SqlClient.SqlConnection("Data Source=" & My.Settings.SQL服务器 & ";Initial Catalog=ZYDATA;Integrated Security=False;User ID=sa;Password=<password>;")
             myConnection.Open()
             Dim myCommand As New SqlClient.SqlCommand
             myCommand.Connection = myConnection
@@ -437,7 +437,7 @@ Module 图纸检测
                 Loop
             End If
             SRED01.Close()
-            myConnection.Close()
+            End Using
         Catch ex As Exception
             RSTRING = "获取失败"
         End Try
