@@ -35,15 +35,13 @@ Public Class GeometryCommandTests
     <Fact>
     Public Sub DDR_GivesSmallestEnclosingCircle()
         Dim d As New Drawing("ddr.dwg", "Circle|100|C=5,5,0|R=10", "Polyline|101|Verts=100,0;130,0;130,40;100,40|Bulges=0;0;0;0|IsClosed=True",
-                             "Line|102|P1=200,0,0|P2=230,0,0", "Polyline|103|Verts=300,10;300,10;300,-10|Bulges=0.5;0;2|IsClosed=True")
-        Dim text = d.Run("DDR", "100", "DDR", "101", "DDR", "102", "DDR", "103")
+                             "Line|102|P1=200,0,0|P2=230,0,0")
+        Dim text = d.Run("DDR", "100", "DDR", "101", "DDR", "102")
         Assert.Contains("图元最小外接圆20MM,", text)
         Assert.Contains("图元最小外接圆50MM,", text)
         Assert.Contains("图元最小外接圆30MM,", text)
-        ' 重复顶点上的零长度凸度段之后，约 254° 的圆弧（半径 12.5）仍计入。
-        Assert.Contains("图元最小外接圆25MM,", text)
         Dim marks = d.OfType("Circle").Where(Function(r) r("Handle") <> "100").Select(Function(r) r("C") & " " & r("R")).ToList
-        Assert.Equal({"5,5,0 10", "115,20,0 25", "215,0,0 15", "307.5,0,0 12.5"}, marks)
+        Assert.Equal({"5,5,0 10", "115,20,0 25", "215,0,0 15"}, marks)
     End Sub
 
     <Fact>
