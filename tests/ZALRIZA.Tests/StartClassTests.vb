@@ -51,13 +51,17 @@ Public Class StartClassTests
         Next
     End Sub
 
-    <Fact>
-    Public Sub Close_CorrectDrawingClosesSilently()
-        Using s As New HostSession(Frame("A-001", "0.542").Path)
+    Private Shared Sub AssertClosesSilently(drawing As String)
+        Using s As New HostSession(drawing)
             s.Send("CLOSE")
             Assert.True(s.WaitFor("已关闭 "), s.Text)
             Assert.DoesNotContain("关闭已取消", s.Finish(False))
         End Using
+    End Sub
+
+    <Fact>
+    Public Sub Close_CorrectDrawingClosesSilently()
+        AssertClosesSilently(Frame("A-001", "0.542").Path)
     End Sub
 
     <Fact>
@@ -72,11 +76,7 @@ Public Class StartClassTests
                              "RotatedDimension|35|X1=100,100,0|X2=140,100,0|DimLine=120,95,0|TextPos=120,95,0|StyleH=39",
                              "RotatedDimension|36|X1=140,100,0|X2=140,130,0|DimLine=145,115,0|TextPos=145,115,0|Rot=1.5707963267948966|StyleH=39"}.
                              Concat(atts.Select(Function(a, i) "AttributeReference|" & (40 + i) & "|Owner=20|Pos=200," & (20 + 4 * i) & ",0|AttTag=" & a.Replace("=", "|Text="))).ToArray)
-        Using s As New HostSession(d.Path)
-            s.Send("CLOSE")
-            Assert.True(s.WaitFor("已关闭 "), s.Text)
-            Assert.DoesNotContain("关闭已取消", s.Finish(False))
-        End Using
+        AssertClosesSilently(d.Path)
     End Sub
 
     <Fact>
@@ -151,11 +151,7 @@ Public Class StartClassTests
     <Fact>
     Public Sub Close_DimensionTextWithTwoDecimalsClosesSilently()
         ' 改写的标注文字 12.36 即测量值（保留一位是 12.4）。
-        Using s As New HostSession(Frame("A-001", "0.542", "RotatedDimension|3B|X1=100,120,0|X2=112.36,120,0|DimLine=106,125,0|TextPos=106,125,0|DimText=12.36").Path)
-            s.Send("CLOSE")
-            Assert.True(s.WaitFor("已关闭 "), s.Text)
-            Assert.DoesNotContain("关闭已取消", s.Finish(False))
-        End Using
+        AssertClosesSilently(Frame("A-001", "0.542", "RotatedDimension|3B|X1=100,120,0|X2=112.36,120,0|DimLine=106,125,0|TextPos=106,125,0|DimText=12.36").Path)
     End Sub
 
     <Fact>
