@@ -1,9 +1,9 @@
 /*
  * Stand-in for user32's GetAsyncKeyState (Windows user32.dll), for running ZALRIZA under Mono.
  *
- * src/_______.vb declares
- *     Declare Function GetAsyncKeyState Lib "User32" (ByVal vKey As Long) As Long
- * (VB Long = 64-bit), and CheckESC polls (GetAsyncKeyState(&H1B) And &H8000) = &H8000.
+ * src/常用未封装函数.vb declares
+ *     Declare Function GetAsyncKeyState Lib "User32" (ByVal vKey As Integer) As Short
+ * (VB Integer = 32-bit, Short = 16-bit), and CheckESC polls (GetAsyncKeyState(&H1B) And &H8000) = &H8000.
  * src/ZALRIZA.dll.config maps "User32" to this library (libUser32.so) with a Mono dllmap.
  *
  * For VK_ESCAPE, the only key the plug-in asks about, it reports whether Escape is down now on the
@@ -20,9 +20,9 @@ static pthread_mutex_t lock = PTHREAD_MUTEX_INITIALIZER;
 static Display *display;
 static int tried_open;
 
-int64_t GetAsyncKeyState(int64_t vKey)
+int16_t GetAsyncKeyState(int32_t vKey)
 {
-    int64_t result = 0;
+    int16_t result = 0;
     if (vKey != 0x1B)
         return 0;
     pthread_mutex_lock(&lock);
@@ -36,7 +36,7 @@ int64_t GetAsyncKeyState(int64_t vKey)
         KeyCode kc = XKeysymToKeycode(display, XK_Escape);
         XQueryKeymap(display, keys);
         if (kc != 0 && (keys[kc / 8] & (1 << (kc % 8))))
-            result = 0x8000;
+            result = (int16_t)0x8000;
     }
     pthread_mutex_unlock(&lock);
     return result;
