@@ -311,7 +311,7 @@ Module 常用已封装函数
             If YBX AndAlso YBY Then
                 Ret = True
             End If
-        Catch generatedExceptionName As System.Exception
+        Catch ex As System.Exception
             Return False
         End Try
         Return Ret
@@ -345,7 +345,7 @@ Module 常用已封装函数
             If YBX AndAlso YBY Then
                 Ret = True
             End If
-        Catch generatedExceptionName As System.Exception
+        Catch ex As System.Exception
             Return False
         End Try
         Return Ret
@@ -471,15 +471,15 @@ Module 常用已封装函数
         Dim minPnt As Point3d = MinPoint(Ent)
         Dim maxPnt As Point3d = MaxPoint(Ent)
         Dim Center As Point3d = GetCenter(minPnt, maxPnt)
-        Dim minPnt_1 As Point3d
-        Dim maxPnt_1 As Point3d
+        Dim RotMinPnt As Point3d
+        Dim RotMaxPnt As Point3d
         ' Only a clone is rotated. Clones are new objects, so RotaEntity turns them in memory and
         ' the database is untouched.
         Using CloneEnt As Entity = Ent.Clone
             Dim TempEnt As Entity = CloneEnt
             RotaEntity(TempEnt, Center, 45)
-            minPnt_1 = MinPoint(CloneEnt)
-            maxPnt_1 = MaxPoint(CloneEnt)
+            RotMinPnt = MinPoint(CloneEnt)
+            RotMaxPnt = MaxPoint(CloneEnt)
         End Using
 
         ' The loop runs backwards so RemoveAt leaves the remaining indexes valid.
@@ -489,7 +489,7 @@ Module 常用已封装函数
 
                     Dim TempEnt As Entity = Temp
                     RotaEntity(TempEnt, Center, 45)
-                    If Not EntitySelecWindow(EntityList(i), minPnt, maxPnt) AndAlso Not EntitySelecWindow(Temp, minPnt_1, maxPnt_1) Then
+                    If Not EntitySelecWindow(EntityList(i), minPnt, maxPnt) AndAlso Not EntitySelecWindow(Temp, RotMinPnt, RotMaxPnt) Then
                         EntityList.RemoveAt(i)
                     End If
                 End Using
@@ -677,13 +677,13 @@ Module 常用已封装函数
                 Dim minPnt As Point3d = MinPoint(Ent)
                 Dim maxPnt As Point3d = MaxPoint(Ent)
                 Dim Center As Point3d = GetCenter(minPnt, maxPnt)
-                Dim minPnt_1 As Point3d
-                Dim maxPnt_1 As Point3d
+                Dim RotMinPnt As Point3d
+                Dim RotMaxPnt As Point3d
                 Using CloneEnt As Entity = Ent.Clone
                     Dim TempEnt As Entity = CloneEnt
                     RotaEntity(TempEnt, Center, 45)
-                    minPnt_1 = MinPoint(CloneEnt)
-                    maxPnt_1 = MaxPoint(CloneEnt)
+                    RotMinPnt = MinPoint(CloneEnt)
+                    RotMaxPnt = MaxPoint(CloneEnt)
                 End Using
 
                 List.Add(Ent)
@@ -692,7 +692,7 @@ Module 常用已封装函数
                     Using Temp As Entity = EntityList(i).Clone
                         Dim TempEnt2 As Entity = Temp
                         RotaEntity(TempEnt2, Center, 45)
-                        If EntitySelecWindow(EntityList.Item(i), minPnt, maxPnt) AndAlso EntitySelecWindow(Temp, minPnt_1, maxPnt_1) Then
+                        If EntitySelecWindow(EntityList.Item(i), minPnt, maxPnt) AndAlso EntitySelecWindow(Temp, RotMinPnt, RotMaxPnt) Then
                             List.Add(EntityList.Item(i))
                             EntityList.RemoveAt(i)
                         End If
@@ -733,7 +733,6 @@ Module 常用已封装函数
         End Using
     End Function
     Public Function ContainZYDrawing(acDoc As Document) As Boolean
-        Dim Return_Boolean As Boolean = False
         Dim acCurDb As Database = acDoc.Database
         Dim ed As Editor = acDoc.Editor
         Dim TVs(3) As TypedValue
@@ -765,9 +764,9 @@ Module 常用已封装函数
 
                 Next
             End Using
-            Return 0
+            Return False
         End If
-        Return Return_Boolean
+        Return False
     End Function
     ''' <summary>
     ''' Collects every marked title block (a name matching *ZALRIZA* with at least one attribute).
@@ -839,10 +838,10 @@ Module 常用已封装函数
                 ' tested. Exit For stops a block from being removed twice.
                 For i = BrList.Count - 1 To 0 Step -1
                     Dim Br As BlockReference = BrList(i)
-                    Dim MixPt_Br As Point3d = MinPoint(Br)
+                    Dim MinPt_Br As Point3d = MinPoint(Br)
                     Dim MaxPt_Br As Point3d = MaxPoint(Br)
                     For Each Line As Line In LineList
-                        If EntitySelectCrossingWindow(Line, MixPt_Br, MaxPt_Br) Then
+                        If EntitySelectCrossingWindow(Line, MinPt_Br, MaxPt_Br) Then
                             BrList.RemoveAt(i)
                             Exit For
                         End If
@@ -1157,11 +1156,11 @@ Module 常用已封装函数
     Public Sub GetBox(Br As BlockReference, ByRef MinPt As Point3d, ByRef MaxPt As Point3d)
         MinPt = MinPoint(Br)
         MaxPt = MaxPoint(Br)
-        Dim test As Double = Math.Abs(MaxPt.Y - MinPt.Y)
+        Dim BrHeight As Double = Math.Abs(MaxPt.Y - MinPt.Y)
         ' The Z value is forced to 0, so the box is only meaningful for entities that are flat in
         ' the XY plane.
         MinPt = New Point3d(MaxPt.X - 282, MaxPt.Y - 200, 0)
-        If test > 400 AndAlso test < 410 Then
+        If BrHeight > 400 AndAlso BrHeight < 410 Then
             MinPt = New Point3d(MaxPt.X - 570, MaxPt.Y - 404, 0)
         End If
     End Sub
@@ -1181,10 +1180,8 @@ Module 常用已封装函数
         ReadBlock = New Dictionary(Of String, String)
         If Br.Name.Contains("ZALRIZA") Then
             If Br.AttributeCollection.Count > 0 Then
-                Dim Id = Br.ObjectId
-                Using trans As Transaction = Id.Database.TransactionManager.StartTransaction
-                    Dim br1 As BlockReference = Br
-                    For Each item In br1.AttributeCollection
+                Using trans As Transaction = Br.ObjectId.Database.TransactionManager.StartTransaction
+                    For Each item In Br.AttributeCollection
 
                         Dim attid As ObjectId
                         attid = CType(item, ObjectId)
@@ -1246,10 +1243,8 @@ Module 常用已封装函数
     ''' </summary>
     Public Sub UpdateBlock(Br As BlockReference, ParamArray AttrNameVaLues As Dictionary(Of String, String)())
         If Br.Name.Contains("ZALRIZA") Then
-            Dim Id1 = Br.ObjectId
-            Using trans As Transaction = Id1.Database.TransactionManager.StartTransaction
-                Dim br1 As BlockReference = Br
-                For Each item In br1.AttributeCollection
+            Using trans As Transaction = Br.ObjectId.Database.TransactionManager.StartTransaction
+                For Each item In Br.AttributeCollection
 
                     Dim attid As ObjectId
                     attid = CType(item, ObjectId)
@@ -1294,9 +1289,7 @@ Module 常用已封装函数
     Public Function GetCurrentDocumentPath() As String
         Dim Name As String = Application.DocumentManager.CurrentDocument.Name
 
-        Dim filename As String = IO.Path.GetFileName(Name)
-
-        Return Replace(Name, filename, "")
+        Return Replace(Name, IO.Path.GetFileName(Name), "")
 
     End Function
     ''' <summary>
@@ -1306,9 +1299,7 @@ Module 常用已封装函数
     Public Function GetCADFileName(path As String) As Collection
         GetCADFileName = New Collection
         If path <> "" Then
-            Dim collection As ObjectModel.ReadOnlyCollection(Of String)
-            collection = My.Computer.FileSystem.GetFiles(path, FileIO.SearchOption.SearchTopLevelOnly, "*.dwg")
-            For Each Name As String In collection
+            For Each Name As String In My.Computer.FileSystem.GetFiles(path, FileIO.SearchOption.SearchTopLevelOnly, "*.dwg")
                 GetCADFileName.Add(IO.Path.GetFileNameWithoutExtension(Name))
             Next
 
@@ -1317,11 +1308,11 @@ Module 常用已封装函数
     End Function
     ''' <summary>
     ''' Spins without sleeping until 常用未封装函数.Esc becomes True, which blocks the calling thread. The
-    ''' high bit &amp;H8000 of GetAsyncKeyState means the Escape key (&amp;H1B) is currently down.
+    ''' high bit &amp;H8000 of GetAsyncKeyState means the Escape key is currently down.
     ''' </summary>
     Public Sub CheckESC()
         Do Until 常用未封装函数.Esc
-            If (常用未封装函数.GetAsyncKeyState(&H1B) And &H8000) = &H8000 Then
+            If (常用未封装函数.GetAsyncKeyState(Keys.Escape) And &H8000) = &H8000 Then
                 常用未封装函数.Esc = True
             Else
                 常用未封装函数.Esc = False
@@ -1552,8 +1543,7 @@ Module 常用已封装函数
     ''' <returns>实体的DBObject</returns>
     Public Function GetEntity(entId As ObjectId) As Entity
         Using trans As Transaction = entId.Database.TransactionManager.StartTransaction
-            Dim ent As Entity = entId.GetObject(OpenMode.ForRead)
-            Return ent
+            Return entId.GetObject(OpenMode.ForRead)
         End Using
     End Function
 
@@ -1757,8 +1747,7 @@ Module 常用已封装函数
     ''' <returns>Vector3d对象</returns>
     Public Function Vector3(ByVal x As Double, ByVal y As Double) As Autodesk.AutoCAD.Geometry.Vector3d
         ' The Z component is always 0.
-        Dim vec As New Autodesk.AutoCAD.Geometry.Vector3d(x, y, 0)
-        Return vec
+        Return New Autodesk.AutoCAD.Geometry.Vector3d(x, y, 0)
     End Function
 
     ''' <summary>
@@ -1766,8 +1755,7 @@ Module 常用已封装函数
     ''' </summary>
     ''' <returns>Vector3d对象</returns>
     Public Function Normal() As Autodesk.AutoCAD.Geometry.Vector3d
-        Dim normalVec As New Autodesk.AutoCAD.Geometry.Vector3d(0, 0, 1)
-        Return normalVec
+        Return New Autodesk.AutoCAD.Geometry.Vector3d(0, 0, 1)
     End Function
 
     ''' <summary>
@@ -1864,8 +1852,7 @@ Module 常用已封装函数
     ''' <param name="point2"></param>
     ''' <returns>中点的Point3d对象</returns>
     Public Function GetCenter(ByVal point1 As Autodesk.AutoCAD.Geometry.Point3d, ByVal point2 As Autodesk.AutoCAD.Geometry.Point3d) As Autodesk.AutoCAD.Geometry.Point3d
-        Dim point As New Autodesk.AutoCAD.Geometry.Point3d((point1.X + point2.X) / 2, (point1.Y + point2.Y) / 2, (point1.Z + point2.Z) / 2)
-        Return point
+        Return New Autodesk.AutoCAD.Geometry.Point3d((point1.X + point2.X) / 2, (point1.Y + point2.Y) / 2, (point1.Z + point2.Z) / 2)
     End Function
 
     ''' <summary>
@@ -2023,7 +2010,7 @@ Module 常用已封装函数
 
             acBlkTbl = acTrans.GetObject(acDoc.Database.BlockTableId, OpenMode.ForRead)
             Dim Count As Integer = 0
-            Dim Count_1 As Integer = 0
+            Dim Index As Integer = 0
 
             Using acBlkTblRec As BlockTableRecord = acTrans.GetObject(acBlkTbl(BlockTableRecord.ModelSpace), OpenMode.ForRead)
 
@@ -2032,8 +2019,8 @@ Module 常用已封装函数
                 Next
 
                 For Each acObjID As ObjectId In acBlkTblRec
-                    Count_1 = Count_1 + 1
-                    If Count_1 = Count Then
+                    Index = Index + 1
+                    If Index = Count Then
 
                         LastEntity = acTrans.GetObject(acObjID, OpenMode.ForRead)
                     End If

@@ -3,7 +3,7 @@
  *
  * src/常用未封装函数.vb declares
  *     Declare Function GetAsyncKeyState Lib "User32" (ByVal vKey As Integer) As Short
- * (VB Integer = 32-bit, Short = 16-bit), and CheckESC polls (GetAsyncKeyState(&H1B) And &H8000) = &H8000.
+ * (VB Integer = 32-bit, Short = 16-bit), and CheckESC polls (GetAsyncKeyState(Keys.Escape) And &H8000) = &H8000.
  * src/ZALRIZA.dll.config maps "User32" to this library (libUser32.so) with a Mono dllmap.
  *
  * For VK_ESCAPE, the only key the plug-in asks about, it reports whether Escape is down now on the
