@@ -35,7 +35,7 @@ Module 图纸检测
                     CancelSet = False
                 End If
             Else
-                Dim xx As MsgBoxResult = MsgBox(MainExceptionString, MsgBoxStyle.OkOnly, "提示(耗时" & Math.Round((Now.Ticks - _T) / 10000000, 3) & "秒!)")
+                MsgBox(MainExceptionString, MsgBoxStyle.OkOnly, "提示(耗时" & Math.Round((Now.Ticks - _T) / 10000000, 3) & "秒!)")
             End If
         End If
     End Sub
@@ -74,12 +74,10 @@ Module 图纸检测
         Next
         If ZHPartDrawingCount = 0 Then
             Dim NoneZHPart As Boolean = True
-            Dim EntSign As ZY_CAD
-            For Each EntSign In ZYDrawing
-                Dim sigent As Entity = 常用已封装函数.MaxEntity(EntSign.CheckEnt)
+            For Each GRCAD As ZY_CAD In ZYDrawing
                 ' Several frames are allowed without a main number only when every frame's largest
                 ' outline passes EntityGRSign at scale 1/BL.
-                If Not 图形特征识别.EntityGRSign(sigent, 1 / EntSign.CADDic("BL")) Then
+                If Not 图形特征识别.EntityGRSign(常用已封装函数.MaxEntity(GRCAD.CheckEnt), 1 / GRCAD.CADDic("BL")) Then
                     NoneZHPart = False
                     Exit For
                 End If
@@ -99,7 +97,6 @@ Module 图纸检测
             End If
             Dim SubNumberLittleString As String = Read_CAD_Subnumber(ZYDrawing(ZHPartDrawingCountIndex))
             If SubNumberLittleString <> "" Then
-                Dim SubNumberStringArray() As String = Split(SubNumberLittleString, "+")
                 For i As Integer = 0 To ZYDrawing.Count - 1
                     If i <> ZHPartDrawingCountIndex Then
                         ' Each other frame's name must appear in the main frame's subnumber
@@ -130,7 +127,6 @@ Module 图纸检测
         ' Only the first frame that fails is reported. Once CheckString is non-empty, no further
         ' CheckCAD calls are made.
         For i As Integer = 0 To ZYDrawing.Count - 1
-            Dim CAD As ZY_CAD = ZYDrawing(i)
             If CheckString = "" Then
                 CheckString += CheckCAD(ZYDrawing, False, i)
             End If
@@ -180,17 +176,17 @@ Module 图纸检测
                 Next
                 layertble = trans.GetObject(Doc.Database.LayerTableId, OpenMode.ForRead)
                 For Each layerObjID In layertble
-                    Dim dimStyleTblRcd As LayerTableRecord = trans.GetObject(layerObjID, OpenMode.ForWrite)
-                    Dim dimStyleName As String = dimStyleTblRcd.Name
-                    If dimStyleName = "0" Or dimStyleName = "1" Or dimStyleName = "2" Or dimStyleName = "3" Or dimStyleName = "4" Then
+                    Dim layerTblRcd As LayerTableRecord = trans.GetObject(layerObjID, OpenMode.ForWrite)
+                    Dim layerName As String = layerTblRcd.Name
+                    If layerName = "0" Or layerName = "1" Or layerName = "2" Or layerName = "3" Or layerName = "4" Then
 
-                    ElseIf dimStyleName = "5" Or dimStyleName = "6" Or dimStyleName = "7" Or dimStyleName = "8" Or dimStyleName = "9" Then
+                    ElseIf layerName = "5" Or layerName = "6" Or layerName = "7" Or layerName = "8" Or layerName = "9" Then
 
                     Else
                         ' Layers that cannot be erased, such as the current layer or one still
                         ' referenced, throw. The empty Catch skips them.
                         Try
-                            dimStyleTblRcd.Erase(True)
+                            layerTblRcd.Erase(True)
                         Catch ex As Exception
                         End Try
                     End If
@@ -207,9 +203,7 @@ Module 图纸检测
     Public Function CheckCAD(CadDrawing As List(Of ZY_CAD), Optional CheckKey As Boolean = False, Optional DrawingNum As Integer = 0) As String
         Dim ResultS As String = ""
         Dim CAD As ZY_CAD = CadDrawing(DrawingNum)
-        Dim ReMainEpdm As Boolean = False
-        ReMainEpdm = GeReMainID(CAD)
-        If ReMainEpdm = False Then
+        If GeReMainID(CAD) = False Then
             Dim CADNAME As String = GetCurrentDocumentName()
             Dim DrawingName As String = CAD.CADName
             Dim LB As String = ""
@@ -301,13 +295,13 @@ Module 图纸检测
                     ' document by BSTH, then in the ZYZLDic cache, then in the DRAWINGDATA table.
                     Dim CZQSUBNUMSTING As String = Read_CAD_Subnumber(CAD)
                     If CZQSUBNUMSTING <> "" Then
-                        Dim denbsth() As String = Split(CZQSUBNUMSTING, "+")
+                        Dim SubNumberArray() As String = Split(CZQSUBNUMSTING, "+")
                         Dim CZQZLValue As Double = 0
-                        For Each denbs As String In denbsth
+                        For Each SubNumber As String In SubNumberArray
                             Dim FindSign As Boolean = False
                             For DRI As Integer = 0 To CadDrawing.Count - 1
                                 If DRI <> DrawingNum Then
-                                    If denbs = CadDrawing(DRI).CADDic("BSTH") Then
+                                    If SubNumber = CadDrawing(DRI).CADDic("BSTH") Then
                                         FindSign = True
                                         CZQZLValue += CDbl(CadDrawing(DRI).CADDic("ZL"))
                                         Exit For
@@ -317,15 +311,15 @@ Module 图纸检测
                             If FindSign = False Then
                                 If ZYZLDic IsNot Nothing Then
                                     If ZYZLDic.Count > 0 Then
-                                        If ZYZLDic.ContainsKey(denbs) Then
-                                            CZQZLValue += CDbl(ZYZLDic(denbs))
+                                        If ZYZLDic.ContainsKey(SubNumber) Then
+                                            CZQZLValue += CDbl(ZYZLDic(SubNumber))
                                             FindSign = True
                                         End If
                                     End If
                                 End If
                             End If
                             If FindSign = False Then
-                                Dim CzqzlSQL As String = Read_SQL_DRAWINGDATA(denbs, "ZYWeight")
+                                Dim CzqzlSQL As String = Read_SQL_DRAWINGDATA(SubNumber, "ZYWeight")
                                 If CzqzlSQL <> "获取失败" Then
                                     If CzqzlSQL = "" Then CzqzlSQL = "0"
                                     CZQZLValue += CDbl(CzqzlSQL)
@@ -539,42 +533,42 @@ Module 图纸检测
     End Function
     ''' <summary>
     ''' Checks that an overall width dimension and an overall height dimension exist.
-    ''' MinMaxCheckEntSign marks the width and CheckEntSign marks the height. Outline extents times
+    ''' XDimSign marks the width and YDimSign marks the height. Outline extents times
     ''' BL give real sizes, so an outline 12.5 wide at BL 4 is 50.
     ''' </summary>
     Public Function CheckDim(CAD As ZY_CAD, EntGRSign As Boolean) As String
         Dim ResultString As String = ""
-        Dim MinMaxCheckEntSign As Boolean = False
-        Dim CheckEntSign As Boolean = False
+        Dim XDimSign As Boolean = False
+        Dim YDimSign As Boolean = False
         Dim MinMaxEnt As Entity = 常用已封装函数.MaxEntity(CAD.CheckEnt)
         Dim MinMaxEntMinPoint As Point3d = MinPoint(MinMaxEnt)
         Dim MinMaxEntMaxPoint As Point3d = MaxPoint(MinMaxEnt)
 
 
-        Dim LBValue As Double = CAD.CADDic("BL")
+        Dim BLValue As Double = CAD.CADDic("BL")
         If EntGRSign Then
             Dim EntExt3d As New Extents3d
 
-            图形特征识别.EntityGRBox(MinMaxEnt, EntExt3d, 1 / LBValue)
+            图形特征识别.EntityGRBox(MinMaxEnt, EntExt3d, 1 / BLValue)
             Dim GRMin As Point3d = EntExt3d.MinPoint
             Dim GRMax As Point3d = EntExt3d.MaxPoint
 
             ' For thermal-break outlines, a side counts as covered when the recognised box shares
             ' an edge with the outline bounds within 0.001.
             If Abs(MinMaxEntMinPoint.X - GRMin.X) <= 0.001 OrElse Abs(MinMaxEntMaxPoint.X - GRMax.X) <= 0.001 Then
-                MinMaxCheckEntSign = True
+                XDimSign = True
             End If
             If Abs(MinMaxEntMinPoint.Y - GRMin.Y) <= 0.001 OrElse Abs(MinMaxEntMaxPoint.Y - GRMax.Y) <= 0.001 Then
-                CheckEntSign = True
+                YDimSign = True
             End If
         End If
-        Dim EntLengthINCAD As Double = LBValue * Math.Abs(MinMaxEntMaxPoint(0) - MinMaxEntMinPoint(0))
-        Dim EntWidthINCAD As Double = LBValue * Math.Abs(MinMaxEntMaxPoint(1) - MinMaxEntMinPoint(1))
+        Dim EntLengthINCAD As Double = BLValue * Math.Abs(MinMaxEntMaxPoint(0) - MinMaxEntMinPoint(0))
+        Dim EntWidthINCAD As Double = BLValue * Math.Abs(MinMaxEntMaxPoint(1) - MinMaxEntMinPoint(1))
 
 
-        For Each CheckSevenE As Entity In CAD.DimEnt
-            If TypeOf CheckSevenE Is RotatedDimension Then
-                Dim CheckSEntityRD As RotatedDimension = CheckSevenE
+        For Each DimE As Entity In CAD.DimEnt
+            If TypeOf DimE Is RotatedDimension Then
+                Dim CheckSEntityRD As RotatedDimension = DimE
                 Dim Rlenght As Double = CheckSEntityRD.Measurement
                 ' A linear dimension qualifies when its measurement is within 0.16 of the overall
                 ' length or width. For a circle the tolerance is 0.001 and both sides are set.
@@ -583,90 +577,90 @@ Module 图纸检测
                 If Abs(EntLengthINCAD - Rlenght) <= 0.16 OrElse Abs(EntWidthINCAD - Rlenght) <= 0.16 Then
                     If TypeOf MinMaxEnt Is Circle Then
                         If Abs(EntLengthINCAD - Rlenght) <= 0.001 OrElse Abs(EntWidthINCAD - Rlenght) <= 0.001 Then
-                            MinMaxCheckEntSign = True
-                            CheckEntSign = True
+                            XDimSign = True
+                            YDimSign = True
                         End If
                     Else
                         Dim Label1Point As Point3d = CheckSEntityRD.XLine1Point
                         Dim Label2Point As Point3d = CheckSEntityRD.XLine2Point
-                        If Math.Abs(Math.Abs(Label1Point.X - Label2Point.X) * LBValue - Rlenght) <= 0.01 Then
-                            MinMaxCheckEntSign = True
+                        If Math.Abs(Math.Abs(Label1Point.X - Label2Point.X) * BLValue - Rlenght) <= 0.01 Then
+                            XDimSign = True
                         End If
-                        If Math.Abs(Math.Abs(Label1Point.Y - Label2Point.Y) * LBValue - Rlenght) <= 0.01 Then
-                            CheckEntSign = True
+                        If Math.Abs(Math.Abs(Label1Point.Y - Label2Point.Y) * BLValue - Rlenght) <= 0.01 Then
+                            YDimSign = True
                         End If
                     End If
 
                 End If
 
-            ElseIf TypeOf CheckSevenE Is AlignedDimension Then
-                Dim CheckSEntityRD As AlignedDimension = CheckSevenE
+            ElseIf TypeOf DimE Is AlignedDimension Then
+                Dim CheckSEntityRD As AlignedDimension = DimE
                 Dim Rlenght As Double = CheckSEntityRD.Measurement
                 If Abs(EntLengthINCAD - Rlenght) <= 0.16 OrElse Abs(EntWidthINCAD - Rlenght) <= 0.16 Then
                     If TypeOf MinMaxEnt Is Circle Then
                         If Abs(EntLengthINCAD - Rlenght) <= 0.001 OrElse Abs(EntWidthINCAD - Rlenght) <= 0.001 Then
-                            MinMaxCheckEntSign = True
-                            CheckEntSign = True
+                            XDimSign = True
+                            YDimSign = True
                         End If
                     Else
                         Dim Label1Point As Point3d = CheckSEntityRD.XLine1Point
                         Dim Label2Point As Point3d = CheckSEntityRD.XLine2Point
-                        If Math.Abs(Math.Abs(Label1Point.X - Label2Point.X) * LBValue - Rlenght) <= 0.01 Then
-                            MinMaxCheckEntSign = True
+                        If Math.Abs(Math.Abs(Label1Point.X - Label2Point.X) * BLValue - Rlenght) <= 0.01 Then
+                            XDimSign = True
                         End If
-                        If Math.Abs(Math.Abs(Label1Point.Y - Label2Point.Y) * LBValue - Rlenght) <= 0.01 Then
-                            CheckEntSign = True
+                        If Math.Abs(Math.Abs(Label1Point.Y - Label2Point.Y) * BLValue - Rlenght) <= 0.01 Then
+                            YDimSign = True
                         End If
                     End If
 
                 End If
 
-            ElseIf TypeOf CheckSevenE Is DiametricDimension Then
-                Dim CheckSEntityRD As DiametricDimension = CheckSevenE
+            ElseIf TypeOf DimE Is DiametricDimension Then
+                Dim CheckSEntityRD As DiametricDimension = DimE
                 Dim Rlenght As Double = CheckSEntityRD.Measurement
                 ' A diametric dimension sets both flags from its own match, overwriting what
                 ' earlier dimensions set.
                 If Abs(EntLengthINCAD - Rlenght) <= 0.16 AndAlso Abs(EntWidthINCAD - Rlenght) <= 0.16 Then
-                    MinMaxCheckEntSign = True
-                    CheckEntSign = True
+                    XDimSign = True
+                    YDimSign = True
                 ElseIf Abs(EntLengthINCAD - Rlenght) <= 0.16 AndAlso Abs(EntWidthINCAD - Rlenght) > 0.16 Then
-                    MinMaxCheckEntSign = True
-                    CheckEntSign = False
+                    XDimSign = True
+                    YDimSign = False
                 ElseIf Abs(EntLengthINCAD - Rlenght) > 0.16 AndAlso Abs(EntWidthINCAD - Rlenght) <= 0.16 Then
-                    MinMaxCheckEntSign = False
-                    CheckEntSign = True
+                    XDimSign = False
+                    YDimSign = True
                 End If
             End If
         Next
-        If MinMaxCheckEntSign = False OrElse CheckEntSign = False Then
+        If XDimSign = False OrElse YDimSign = False Then
             ' Fallback for a single section: the side still missing is accepted when it equals ZHD
             ' at 1 decimal. For example, 23.96 and 24.0 both round to 24.0.
             If CAD.CheckEnt.Count = 1 Then
                 Dim DrawingZHD As Double = CAD.CADDic("ZHD")
-                If EntLengthINCAD >= EntWidthINCAD And CheckEntSign = False Then
+                If EntLengthINCAD >= EntWidthINCAD And YDimSign = False Then
                     If Math.Round(EntWidthINCAD, 1) = Math.Round(DrawingZHD, 1) Then
-                        CheckEntSign = True
+                        YDimSign = True
                     End If
                 Else
                     If Math.Round(EntLengthINCAD, 1) = Math.Round(DrawingZHD, 1) Then
-                        MinMaxCheckEntSign = True
+                        XDimSign = True
                     End If
                 End If
             ElseIf CAD.CheckEnt.Count > 1 Then
                 Dim DrawingKHD As Double = CAD.CADDic("KHD")
-                For Each CheckSevenE As Entity In CAD.DimEnt
-                    If TypeOf CheckSevenE Is RotatedDimension Then
-                        Dim CheckSEntityRD As RotatedDimension = CheckSevenE
+                For Each DimE As Entity In CAD.DimEnt
+                    If TypeOf DimE Is RotatedDimension Then
+                        Dim CheckSEntityRD As RotatedDimension = DimE
                         Dim Rlenght As Double = CheckSEntityRD.Measurement
                         If Abs(EntLengthINCAD - Rlenght - (2 * DrawingKHD)) <= 0.16 OrElse Abs(EntWidthINCAD - Rlenght - (2 * DrawingKHD)) <= 0.16 Then
                             If CheckSEntityRD.DimensionText.Contains("\H") Then
                                 Dim Label1Point As Point3d = CheckSEntityRD.XLine1Point
                                 Dim Label2Point As Point3d = CheckSEntityRD.XLine2Point
-                                If Math.Abs(Math.Abs(Label1Point.X - Label2Point.X) * LBValue - Rlenght) <= 0.01 Then
-                                    MinMaxCheckEntSign = True
+                                If Math.Abs(Math.Abs(Label1Point.X - Label2Point.X) * BLValue - Rlenght) <= 0.01 Then
+                                    XDimSign = True
                                 End If
-                                If Math.Abs(Math.Abs(Label1Point.Y - Label2Point.Y) * LBValue - Rlenght) <= 0.01 Then
-                                    CheckEntSign = True
+                                If Math.Abs(Math.Abs(Label1Point.Y - Label2Point.Y) * BLValue - Rlenght) <= 0.01 Then
+                                    YDimSign = True
                                 End If
                             Else
 
@@ -674,18 +668,18 @@ Module 图纸检测
 
                         End If
 
-                    ElseIf TypeOf CheckSevenE Is AlignedDimension Then
-                        Dim CheckSEntityRD As AlignedDimension = CheckSevenE
+                    ElseIf TypeOf DimE Is AlignedDimension Then
+                        Dim CheckSEntityRD As AlignedDimension = DimE
                         Dim Rlenght As Double = CheckSEntityRD.Measurement
                         If Abs(EntLengthINCAD - Rlenght - (2 * DrawingKHD)) <= 0.16 OrElse Abs(EntWidthINCAD - Rlenght - (2 * DrawingKHD)) <= 0.16 Then
                             If CheckSEntityRD.DimensionText.Contains("\H") Then
                                 Dim Label1Point As Point3d = CheckSEntityRD.XLine1Point
                                 Dim Label2Point As Point3d = CheckSEntityRD.XLine2Point
-                                If Math.Abs(Math.Abs(Label1Point.X - Label2Point.X) * LBValue - Rlenght) <= 0.01 Then
-                                    MinMaxCheckEntSign = True
+                                If Math.Abs(Math.Abs(Label1Point.X - Label2Point.X) * BLValue - Rlenght) <= 0.01 Then
+                                    XDimSign = True
                                 End If
-                                If Math.Abs(Math.Abs(Label1Point.Y - Label2Point.Y) * LBValue - Rlenght) <= 0.01 Then
-                                    CheckEntSign = True
+                                If Math.Abs(Math.Abs(Label1Point.Y - Label2Point.Y) * BLValue - Rlenght) <= 0.01 Then
+                                    YDimSign = True
                                 End If
                             Else
 
@@ -693,13 +687,13 @@ Module 图纸检测
 
                         End If
 
-                    ElseIf TypeOf CheckSevenE Is DiametricDimension Then
-                        Dim CheckSEntityRD As DiametricDimension = CheckSevenE
+                    ElseIf TypeOf DimE Is DiametricDimension Then
+                        Dim CheckSEntityRD As DiametricDimension = DimE
                         Dim Rlenght As Double = CheckSEntityRD.Measurement
                         If Abs(EntLengthINCAD - Rlenght - (2 * DrawingKHD)) <= 0.16 AndAlso Abs(EntWidthINCAD - Rlenght - (2 * DrawingKHD)) <= 0.16 Then
                             If CheckSEntityRD.DimensionText.Contains("\H") Then
-                                CheckEntSign = True
-                                MinMaxCheckEntSign = True
+                                YDimSign = True
+                                XDimSign = True
                             Else
 
                             End If
@@ -712,32 +706,32 @@ Module 图纸检测
 
         End If
         ' Reports which of the two overall dimensions is missing.
-        If MinMaxCheckEntSign = False And CheckEntSign = False Then
+        If XDimSign = False And YDimSign = False Then
             ResultString += "未检测到总宽及总高尺寸！"
-        ElseIf MinMaxCheckEntSign = False And CheckEntSign = True Then
+        ElseIf XDimSign = False And YDimSign = True Then
             ResultString += "未检测到总宽尺寸！"
-        ElseIf MinMaxCheckEntSign = True And CheckEntSign = False Then
+        ElseIf XDimSign = True And YDimSign = False Then
             ResultString += "未检测到总高尺寸！"
         End If
         ' Overridden dimension text is compared with the measurement. Empty text, or text that
         ' keeps the "<>" placeholder, shows the measurement itself and is skipped.
-        For Each CheckSevenE As Entity In CAD.DimEnt
-            If TypeOf CheckSevenE Is RotatedDimension Then
-                Dim CheckSEntity As RotatedDimension = CheckSevenE
+        For Each DimE As Entity In CAD.DimEnt
+            If TypeOf DimE Is RotatedDimension Then
+                Dim CheckSEntity As RotatedDimension = DimE
                 If CheckSEntity.DimensionText <> "" Then
                     If Not CheckSEntity.DimensionText.Contains("<>") Then
-                        Dim MeaureString As Double = CheckSEntity.Measurement
-                        If Not CheckSEntity.DimensionText.Contains(Math.Round(MeaureString, 2)) AndAlso Not CheckSEntity.DimensionText.Contains(Math.Round(MeaureString, 1)) Then
+                        Dim MeasureValue As Double = CheckSEntity.Measurement
+                        If Not CheckSEntity.DimensionText.Contains(Math.Round(MeasureValue, 2)) AndAlso Not CheckSEntity.DimensionText.Contains(Math.Round(MeasureValue, 1)) Then
                             ResultString += "旋转标注尺寸" & CheckSEntity.DimensionText & "与实际尺寸不符!"
                         End If
                     End If
                 End If
-            ElseIf TypeOf CheckSevenE Is AlignedDimension Then
-                Dim CheckSEntity As AlignedDimension = CheckSevenE
+            ElseIf TypeOf DimE Is AlignedDimension Then
+                Dim CheckSEntity As AlignedDimension = DimE
                 If CheckSEntity.DimensionText <> "" Then
                     If Not CheckSEntity.DimensionText.Contains("<>") Then
-                        Dim MeaureString As Double = CheckSEntity.Measurement
-                        If Not CheckSEntity.DimensionText.Contains(Math.Round(MeaureString, 2)) AndAlso Not CheckSEntity.DimensionText.Contains(Math.Round(MeaureString, 1)) Then
+                        Dim MeasureValue As Double = CheckSEntity.Measurement
+                        If Not CheckSEntity.DimensionText.Contains(Math.Round(MeasureValue, 2)) AndAlso Not CheckSEntity.DimensionText.Contains(Math.Round(MeasureValue, 1)) Then
                             ResultString += "线性标注尺寸" & CheckSEntity.DimensionText & "与实际尺寸不符!"
                         End If
                     End If
@@ -822,9 +816,8 @@ Module 图纸检测
             ' be nonzero. With none, both must be zero.
             If CAD.CheckSevenEnt.Count > 0 Then
                 If CAD.CheckSevenEnt.Count = 1 Then
-                    Dim E As Entity = CAD.CheckSevenEnt(0)
                     Dim EName As String = ""
-                    If CAD_Entity_Type(E, EName) Then
+                    If CAD_Entity_Type(CAD.CheckSevenEnt(0), EName) Then
                         If IsInfo = False Then
                             If CDbl(SJMJ) <> CDbl(CAD.CADDic("ZC")) / 1000 Then
                                 ResultString += CAD.CADName & "装饰面实际面积应为" & CDbl(CAD.CADDic("ZC")) / 1000 & "!"
@@ -1264,15 +1257,15 @@ Module 图纸检测
     End Function
     '检测单张CAD密度
     Public Function CheckMD(ByVal Cad As ZY_CAD, LB As String, ByRef Msg As String) As Double
-        Dim MderString As Double
+        Dim MDValue As Double
         If Cad.CADEnt.Hyperlinks.Count = 1 Then
             If IsNumeric(Cad.CADEnt.Hyperlinks(0).Name) Then
-                MderString = Math.Abs(CDbl(Cad.CADEnt.Hyperlinks(0).Name))
+                MDValue = Math.Abs(CDbl(Cad.CADEnt.Hyperlinks(0).Name))
                 If Not LB.Contains("胶条") Then
-                    If MderString < 2.7 Then
-                        Msg += Cad.CADName & "线密度(" & MderString & ")低于2.7!"
-                    ElseIf MderString > 2.75 Then
-                        Msg += Cad.CADName & "线密度(" & MderString & ")大于2.75!"
+                    If MDValue < 2.7 Then
+                        Msg += Cad.CADName & "线密度(" & MDValue & ")低于2.7!"
+                    ElseIf MDValue > 2.75 Then
+                        Msg += Cad.CADName & "线密度(" & MDValue & ")大于2.75!"
                     Else
                         Dim CADMDTextEnt As List(Of Entity) = Cad.TextEnt.Where(Function(ByVal value As Entity)
                                                                                     Dim ResultObjectId = ObjectId.Null
@@ -1311,12 +1304,12 @@ Module 图纸检测
                         ' With no single note carrying a nonzero number, only a density of exactly
                         ' 2.71 is accepted. Several matching notes count the same as none.
                         If GetMD = 0 Then
-                            If MderString <> 2.71 Then
-                                Msg += Cad.CADName & "未注明图纸计算密度" & MderString & "!"
+                            If MDValue <> 2.71 Then
+                                Msg += Cad.CADName & "未注明图纸计算密度" & MDValue & "!"
                             End If
                         Else
-                            If MderString <> GetMD Then
-                                Msg += Cad.CADName & "实际密度" & MderString & "与图纸注明密度" & GetMD & "不一样!"
+                            If MDValue <> GetMD Then
+                                Msg += Cad.CADName & "实际密度" & MDValue & "与图纸注明密度" & GetMD & "不一样!"
                             End If
                         End If
                     End If
@@ -1325,7 +1318,7 @@ Module 图纸检测
                 Msg += Cad.CADName & "密度检测失败!"
             End If
         End If
-        Return MderString
+        Return MDValue
     End Function
     ''' <summary>
     ''' Checks area, circumscribed diameter, perimeter and weight. The hyperlink's Name holds the
@@ -1335,30 +1328,30 @@ Module 图纸检测
     ''' </summary>
     Public Function CheckEntdata(CAD As ZY_CAD, MD As Double) As String
         Dim MaxArea As Double
-        Dim AreaValue As Double
-        Dim WddValue As Double
-        Dim LBValue As Double
+        Dim MJJD As Double
+        Dim ZLJD As Double
+        Dim BLValue As Double
         Dim Sring As String = ""
 
         If CAD.CADDic.ContainsKey("BL") Then
-            LBValue = CDbl(CAD.CADDic("BL"))
-            If LBValue = 0 Then
-                Return CAD.CADName & "比列（" & LBValue & ")错误！"
+            BLValue = CDbl(CAD.CADDic("BL"))
+            If BLValue = 0 Then
+                Return CAD.CADName & "比列（" & BLValue & ")错误！"
             End If
         Else
             Return CAD.CADName & "未检测到比列数据!"
         End If
         If CAD.CADEnt.Hyperlinks.Count >= 1 Then
             If CDbl(CAD.CADEnt.Hyperlinks(0).Name) > 0 Then
-                AreaValue = CDbl(CAD.CADEnt.Hyperlinks(0).Description)
-                WddValue = CDbl(CAD.CADEnt.Hyperlinks(0).SubLocation)
+                MJJD = CDbl(CAD.CADEnt.Hyperlinks(0).Description)
+                ZLJD = CDbl(CAD.CADEnt.Hyperlinks(0).SubLocation)
             Else
                 Return ""
             End If
         Else
             Sring = CAD.CADName & "图纸数据为人工计算,需确保数据准确！"
-            AreaValue = My.Settings.面积精度
-            WddValue = My.Settings.重量精度
+            MJJD = My.Settings.面积精度
+            ZLJD = My.Settings.重量精度
         End If
 
         Dim EnTlist As List(Of Entity) = 常用已封装函数.ListRemoveRepeatEntity(CAD.CheckEnt)
@@ -1369,7 +1362,7 @@ Module 图纸检测
             Else
                 ' The drawn area is scaled by BL squared and uses the deduplicated list, so 100
                 ' drawn units at BL 2 gives 400.
-                MaxArea = ZY_Round(ListArea(EnTlist, 1) * LBValue * LBValue, CInt(AreaValue))
+                MaxArea = ZY_Round(ListArea(EnTlist, 1) * BLValue * BLValue, CInt(MJJD))
                 If MaxArea <> CAD.CADDic("MJ") Then
                     Sring += CAD.CADName & "面积不对!"
                 End If
@@ -1384,7 +1377,7 @@ Module 图纸检测
             If CAD.CADDic("WD") = "" Then
                 Sring += CAD.CADName & "未检测到外接圆数据!"
             Else
-                Dim MaxWDD As Double = ZY_Round(EntityMinD(GetMaxEntity, False) * LBValue, My.Settings.直径精度)
+                Dim MaxWDD As Double = ZY_Round(EntityMinD(GetMaxEntity, False) * BLValue, My.Settings.直径精度)
                 If MaxWDD <> CAD.CADDic("WD") Then
                     Sring += CAD.CADName & "外接圆不对!"
                 End If
@@ -1398,7 +1391,7 @@ Module 图纸检测
             If CAD.CADDic("ZC") = "" Then
                 Sring += CAD.CADName & "未检测到外周长数据!"
             Else
-                Dim MAXZC As Double = ZY_Round(EntityLength(GetMaxEntity) * LBValue, My.Settings.周长精度)
+                Dim MAXZC As Double = ZY_Round(EntityLength(GetMaxEntity) * BLValue, My.Settings.周长精度)
                 If MAXZC <> CAD.CADDic("ZC") Then
                     Sring += CAD.CADName & "外周长不对!"
                 End If
@@ -1414,7 +1407,7 @@ Module 图纸检测
             Else
                 ' Weight equals area times density divided by 1000, so area 400 with density 2.71
                 ' gives 1.084. When MJ is missing, MaxArea stays 0.
-                Dim MAXZl As Double = ZY_Round(MaxArea * MD / 1000, CInt(WddValue))
+                Dim MAXZl As Double = ZY_Round(MaxArea * MD / 1000, CInt(ZLJD))
                 If MAXZl <> CAD.CADDic("ZL") Then
                     Sring += CAD.CADName & "重量不对(重量应为:" & MAXZl & "kg/m,检测到" & CAD.CheckEnt.Count & "个截面)!"
                 End If
@@ -1449,9 +1442,9 @@ Module 图纸检测
             End If
         End If
         '验证平模
-        Dim NV As String = ListMouldType(EnTlist)
+        Dim MouldType As String = ListMouldType(EnTlist)
         ' Flat-die shapes must not carry a hollow wall thickness value.
-        If NV = "平模" Then
+        If MouldType = "平模" Then
             If CAD.CADDic.ContainsKey("KHD") AndAlso CAD.CADDic("KHD") <> Nothing Then
                 Sring += CAD.CADName & "平面模无空心壁厚!"
             End If

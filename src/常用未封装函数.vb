@@ -36,14 +36,14 @@ Module 常用未封装函数
             XSheet = xlbooks.Worksheets("Sheet1")
         End If
         xlRows = XSheet.UsedRange.Rows.Count
-        Dim xlSheet1 = XSheet.UsedRange.Columns.Count
-        Dim xlData = xlApp.Range(XSheet.cells(1, 1), XSheet.cells(xlRows, xlSheet1)).value
-        For i = 1 To xlSheet1
+        Dim xlColumns = XSheet.UsedRange.Columns.Count
+        Dim xlData = xlApp.Range(XSheet.cells(1, 1), XSheet.cells(xlRows, xlColumns)).value
+        For i = 1 To xlColumns
             ExcelDataset.Tables(MJLB).Columns.Add()
         Next
         For i = 2 To xlRows
             ExcelDataset.Tables(MJLB).Rows.Add()
-            For j = 1 To xlSheet1
+            For j = 1 To xlColumns
                 If xlData(i, j) IsNot Nothing Then
                     ExcelDataset.Tables(MJLB).Rows.Item(i - 2).Item(j - 1) = xlData(i, j)
                 End If
@@ -58,8 +58,7 @@ Module 常用未封装函数
         MouldJT = ""
         MouldGG = ""
         Dim MouldType As String = System.IO.Path.GetFileNameWithoutExtension(FilePath)
-        Dim ws As Integer
-        Dim ColumnsJLRow As Integer
+        Dim RowCount As Integer
         Dim ColumnsJR As Double
         Dim RowSX, RowXX, RowZL1, RowZL2, RowTED1, RowLH As Double
         Try
@@ -72,9 +71,8 @@ Module 常用未封装函数
                     ReadExcelToDataset(FilePath, MouldType)
                 End If
             End If
-            ws = ExcelDataset.Tables(MJLB).Rows.Count
-            ColumnsJLRow = ws - 1
-            For j As Integer = 0 To ColumnsJLRow
+            RowCount = ExcelDataset.Tables(MJLB).Rows.Count
+            For j As Integer = 0 To RowCount - 1
                 RowSX = ExcelDataset.Tables(MJLB).Rows.Item(j).Item(1) 
                 RowXX = ExcelDataset.Tables(MJLB).Rows.Item(j).Item(2) 
                 If Not IsDBNull(ExcelDataset.Tables(MJLB).Rows.Item(j).Item(3)) Then
@@ -117,9 +115,8 @@ Module 常用未封装函数
                 If Not ExcelDataset.Tables.Contains(MouldType) Then
                     ReadExcelToDataset(FilePath, MouldType)
                 End If
-                ws = ExcelDataset.Tables(MouldType).Rows.Count
-                Dim i As Integer = ws - 1
-                For j As Integer = 0 To i
+                RowCount = ExcelDataset.Tables(MouldType).Rows.Count
+                For j As Integer = 0 To RowCount - 1
                     ColumnsJR = ExcelDataset.Tables(MouldType).Rows.Item(j).Item(0) '起始
                     Dim ColumnsJCCZ As Double = ExcelDataset.Tables(MouldType).Rows.Item(j).Item(1)
                     If MinD >= ColumnsJR Then
@@ -171,15 +168,15 @@ Module 常用未封装函数
         If selectResultEntList.Count = 1 Then
             resultid = selectResultEntList(0).ObjectId
         ElseIf selectResultEntList.Count > 1 Then
-            Dim mainBlockCenter As Point3d = GetCenter(minPt, maxPt)
+            Dim viewCenter As Point3d = GetCenter(minPt, maxPt)
             Dim mindistance As Double = -1
             For Each ent As Autodesk.AutoCAD.DatabaseServices.BlockReference In selectResultEntList
                 Dim centerPt As Point3d = GetCenter(MinPoint(ent), MaxPoint(ent))
                 If mindistance = -1 Then
-                    mindistance = GetDistance(mainBlockCenter, centerPt)
+                    mindistance = GetDistance(viewCenter, centerPt)
                     resultid = ent.ObjectId
                 Else
-                    Dim tempdistance As Double = GetDistance(mainBlockCenter, centerPt)
+                    Dim tempdistance As Double = GetDistance(viewCenter, centerPt)
                     If tempdistance < mindistance Then
                         mindistance = tempdistance
                         resultid = ent.ObjectId
@@ -193,7 +190,6 @@ Module 常用未封装函数
 #Region "优化断裂(闭合)线"
     Public Sub OptimizePolyline(ByVal polyline As Polyline)
         If Not polyline.Closed Then
-            Dim PLAngle As List(Of Double) = 通用材分类.PolyLineToAngle(polyline)
             Dim PLPoints As List(Of Point3d) = 通用材分类.PolyLineToPoints(polyline)
             Using ent1 As Autodesk.AutoCAD.DatabaseServices.Entity = PolyLineToFirstEntity(polyline)
                 Using ent2 As Autodesk.AutoCAD.DatabaseServices.Entity = PolyLineToLastEntity(polyline)
@@ -213,8 +209,7 @@ Module 常用未封装函数
                                 Dim Dist As Double = 常用已封装函数.GetDistance(JDPoint, StartPoint)
                                 If Dist <= 0.000001 Then
                                     If TypeOf (ent2) Is Line Then
-                                        Dim EntID As Autodesk.AutoCAD.DatabaseServices.ObjectId = polyline.ObjectId
-                                        Using acTrans As Transaction = EntID.Database.TransactionManager.StartTransaction
+                                        Using acTrans As Transaction = polyline.ObjectId.Database.TransactionManager.StartTransaction
                                             Dim oldpolyline As Polyline = CType(polyline.ObjectId.GetObject(OpenMode.ForWrite), Polyline)
                                             oldpolyline.SetPointAt(PLPoints.Count - 1, New Point2d(JDPoint.X, JDPoint.Y))
                                             acTrans.Commit()
@@ -225,8 +220,7 @@ Module 常用未封装函数
                                 Dist = 常用已封装函数.GetDistance(JDPoint, EndPoint)
                                 If Dist <= 0.000001 Then
                                     If TypeOf (ent1) Is Line Then
-                                        Dim EntID As Autodesk.AutoCAD.DatabaseServices.ObjectId = polyline.ObjectId
-                                        Using acTrans As Transaction = EntID.Database.TransactionManager.StartTransaction
+                                        Using acTrans As Transaction = polyline.ObjectId.Database.TransactionManager.StartTransaction
                                             Dim oldpolyline As Polyline = CType(polyline.ObjectId.GetObject(OpenMode.ForWrite), Polyline)
                                             oldpolyline.SetPointAt(0, New Point2d(JDPoint.X, JDPoint.Y))
                                             acTrans.Commit()
@@ -249,9 +243,7 @@ Module 常用未封装函数
             Return False
         End If
         For i As Integer = 0 To ListPoint.Count - 3
-            Dim jsum As Integer = i + 2
-            Dim ksum As Integer = i + 20
-            For j As Integer = jsum To ksum
+            For j As Integer = i + 2 To i + 20
                 If j <= ListPoint.Count - 1 Then
                     Dim p1 As Point3d = ListPoint(i)
                     Dim p2 As Point3d = ListPoint(i + 1)
@@ -396,10 +388,7 @@ notone:
     Public Function PolyLineToFirstEntity(ByVal polyline As Polyline) As Entity
         Dim AngList As List(Of Double) = 通用材分类.PolyLineToAngle(polyline)
         Dim PointList As List(Of Point3d) = 通用材分类.PolyLineToPoints(polyline)
-        Dim FromP, ToP As Point3d
-        FromP = PointList(0)
-        ToP = PointList(1)
-        Return PolyLineToEntity(FromP, ToP, AngList(0))
+        Return PolyLineToEntity(PointList(0), PointList(1), AngList(0))
     End Function
     Public Function PolyLineToEntity(ByVal Ps As Point3d, ByVal Pe As Point3d, ByVal ArcBulge As Double) As Entity
         If ArcBulge <> 0 Then
@@ -432,7 +421,6 @@ notone:
 #End Region
 #Region "多段线Polyline_Area"
     Public Function Polyline_Area(ByVal Ent As Entity) As Double 'Polyline面积，异形区域异形线求面积
-        Dim Polyline_AreaShow As Double
         Dim Polyline As Polyline = CType(Ent, Polyline)
         Dim PtCalcs(Polyline.NumberOfVertices - 1) As Point3d
         Dim BulgeCalcs As Double()
@@ -444,7 +432,7 @@ notone:
 
         Dim PolyStartPt As Point3d
         Dim PolyNextPt As Point3d
-        Dim Bulge As Double = 0
+        Dim PolygonArea As Double = 0
         Dim Area As Double
         Dim BulgeRadius As Double
         Dim BulgeChord As Double
@@ -470,9 +458,9 @@ notone:
             Else
                 PolyNextPt = PtCalcs(0)
             End If
-            Bulge += (PolyNextPt.X - PolyStartPt.X) * (PolyNextPt.Y + PolyStartPt.Y) / 2
+            PolygonArea += (PolyNextPt.X - PolyStartPt.X) * (PolyNextPt.Y + PolyStartPt.Y) / 2
         Next count
-        Area = Bulge
+        Area = PolygonArea
         '第三步，求出各个圆弧与相关弦之间有关的面积，加减各面积到第二步的面积中
         For count = 0 To UBound(BulgeCalcs)
             If BulgeCalcs(count) <> 0 Then
@@ -516,8 +504,7 @@ notone:
                 End If
             End If
         Next count
-        Polyline_AreaShow = Area
-        Return Polyline_AreaShow
+        Return Area
     End Function
 #End Region
 #Region "保留小数点位数"
@@ -587,41 +574,41 @@ notone:
         End If
     End Sub
     Public Sub AutoUpDate(Optional Mode As Integer = 0)
-        Dim PDFPath1, PDFPath2, AfPath, DWGPath, FDPath As String
-        Dim MoudPath As Boolean
-        PDFPath1 = ""
-        PDFPath2 = ""
+        Dim SourceDllPath, SourceDir, AfPath, TargetPath, FDPath As String
+        Dim NeedUpdate As Boolean
+        SourceDllPath = ""
+        SourceDir = ""
         Dim AppPrinterConfigPath As String = ""
         Dim AppPrinterDescPath As String = ""
         Dim NeedDelete As Boolean = False
         AppPrinterConfigPath = Autodesk.AutoCAD.ApplicationServices.Application.Preferences.Files.PrinterConfigPath  'C:\ProgramData\Autodesk\AutoCAD 2018\R22.2\chs\Plotters\
         AppPrinterDescPath = Autodesk.AutoCAD.ApplicationServices.Application.Preferences.Files.PrinterDescPath 'C:\ProgramData\Autodesk\AutoCAD 2018\R22.2\chs\PrinterStyleSheets
-        PDFPath1 = UpDatePath
+        SourceDllPath = UpDatePath
         Try
-            If PDFPath1 <> "" AndAlso AppPrinterConfigPath <> "" AndAlso AppPrinterDescPath <> "" Then
-                PDFPath2 = System.IO.Path.GetDirectoryName(PDFPath1) & "\"
+            If SourceDllPath <> "" AndAlso AppPrinterConfigPath <> "" AndAlso AppPrinterDescPath <> "" Then
+                SourceDir = System.IO.Path.GetDirectoryName(SourceDllPath) & "\"
                 AfPath = 常用已封装函数.GetMyDllPath() '软件内部路径
-                For Each FDocument As String In My.Computer.FileSystem.GetFiles(PDFPath2)
+                For Each FDocument As String In My.Computer.FileSystem.GetFiles(SourceDir)
                     Dim DocName As String = System.IO.Path.GetFileName(FDocument)
-                    DWGPath = AfPath & DocName
-                    MoudPath = False
+                    TargetPath = AfPath & DocName
+                    NeedUpdate = False
                     If Mode = 0 Then
-                        If Not System.IO.File.Exists(DWGPath) OrElse DateDiff("n", System.IO.File.GetLastWriteTime(DWGPath), System.IO.File.GetLastWriteTime(FDocument)) > 0 Then
-                            MoudPath = True
+                        If Not System.IO.File.Exists(TargetPath) OrElse DateDiff("n", System.IO.File.GetLastWriteTime(TargetPath), System.IO.File.GetLastWriteTime(FDocument)) > 0 Then
+                            NeedUpdate = True
                         End If
                     ElseIf Mode = 1 Then
-                        MoudPath = True
+                        NeedUpdate = True
                     End If
-                    If MoudPath = True Then
+                    If NeedUpdate = True Then
                         If DocName = "ZALRIZA.dll" OrElse DocName = "ZALRIZA.dvb" Then
                             DocName = Replace(DocName, "ZALRIZA", "ZYtemp")
-                            DWGPath = AfPath & DocName
+                            TargetPath = AfPath & DocName
                             NeedDelete = True
                         End If
-                        System.IO.File.Copy(FDocument, DWGPath, True)
+                        System.IO.File.Copy(FDocument, TargetPath, True)
                     End If
                 Next
-                For Each FolderPath As String In My.Computer.FileSystem.GetDirectories(PDFPath2)
+                For Each FolderPath As String In My.Computer.FileSystem.GetDirectories(SourceDir)
                     Dim FolderName As String = System.IO.Path.GetFileNameWithoutExtension(FolderPath)
                     FDPath = AfPath & FolderName & "\"
                     If Not System.IO.Directory.Exists(FDPath) Then
@@ -629,17 +616,17 @@ notone:
                     End If
                     For Each FDocument As String In My.Computer.FileSystem.GetFiles(FolderPath & "\")
                         Dim DocName As String = System.IO.Path.GetFileName(FDocument)
-                        DWGPath = FDPath & DocName
-                        MoudPath = False
+                        TargetPath = FDPath & DocName
+                        NeedUpdate = False
                         If Mode = 0 Then
-                            If Not System.IO.File.Exists(DWGPath) OrElse DateDiff("n", System.IO.File.GetLastWriteTime(DWGPath), System.IO.File.GetLastWriteTime(FDocument)) > 0 Then
-                                MoudPath = True
+                            If Not System.IO.File.Exists(TargetPath) OrElse DateDiff("n", System.IO.File.GetLastWriteTime(TargetPath), System.IO.File.GetLastWriteTime(FDocument)) > 0 Then
+                                NeedUpdate = True
                             End If
                         ElseIf Mode = 1 Then
-                            MoudPath = True
+                            NeedUpdate = True
                         End If
-                        If MoudPath = True Then
-                            System.IO.File.Copy(FDocument, DWGPath, True)
+                        If NeedUpdate = True Then
+                            System.IO.File.Copy(FDocument, TargetPath, True)
                         End If
                     Next
                 Next
@@ -814,16 +801,15 @@ notone:
         End If
     End Sub
     Public Function GetFootOfTwoPoint(ByVal Pt As Point3d, ByVal SPt As Point3d, ByVal EPt As Point3d) As Point3d
-        Dim Mx As Double = SPt.X - EPt.X
-        Dim My As Double = SPt.Y - EPt.Y
+        Dim Dx As Double = SPt.X - EPt.X
+        Dim Dy As Double = SPt.Y - EPt.Y
 
-        If Math.Abs(Mx) < 0.00000001 AndAlso Math.Abs(My) < 0.00000001 Then
+        If Math.Abs(Dx) < 0.00000001 AndAlso Math.Abs(Dy) < 0.00000001 Then
             Return SPt
         End If
         Dim U As Double = (Pt.X - SPt.X) * (SPt.X - EPt.X) + (Pt.Y - SPt.Y) * (SPt.Y - EPt.Y)
-        U = U / (Mx * Mx + My * My)
-        Dim ResPt As New Point3d(SPt.X + U * Mx, SPt.Y + U * My, 0)
-        Return ResPt
+        U = U / (Dx * Dx + Dy * Dy)
+        Return New Point3d(SPt.X + U * Dx, SPt.Y + U * Dy, 0)
     End Function
     Public Function GetDimTextPoint(ByVal DimEntity As Entity) As Point3d
         Dim TextP As Point3d
@@ -1085,8 +1071,7 @@ notone:
                 If 常用已封装函数.IsOnOneLine(Pc, Pa, Pb) Then
                     Dim Pe, Pf As Point3d
                     GetDimTwoPoint(DimEnt, Pe, Pf)
-                    Dim TextP As Point3d = GetFootOfTwoPoint(Pc, Pe, Pf)
-                    DimEnt.TextPosition = TextP
+                    DimEnt.TextPosition = GetFootOfTwoPoint(Pc, Pe, Pf)
                 End If
             ElseIf TypeOf NewEnt Is Autodesk.AutoCAD.DatabaseServices.AlignedDimension Then
                 Dim DimEnt1 As Autodesk.AutoCAD.DatabaseServices.AlignedDimension = CType(NewEnt.ObjectId.GetObject(OpenMode.ForWrite), Autodesk.AutoCAD.DatabaseServices.AlignedDimension)
@@ -1095,8 +1080,7 @@ notone:
                 If 常用已封装函数.IsOnOneLine(Pc, Pa, Pb) Then
                     Dim Pe, Pf As Point3d
                     GetDimTwoPoint(DimEnt1, Pe, Pf)
-                    Dim TextP As Point3d = GetFootOfTwoPoint(Pc, Pe, Pf)
-                    DimEnt1.TextPosition = TextP
+                    DimEnt1.TextPosition = GetFootOfTwoPoint(Pc, Pe, Pf)
                 End If
             End If
             acTrans.Commit()
@@ -1119,8 +1103,8 @@ notone:
             ElseIf DimData2 = "4" Then
                 NewPt = New Point3d(Ph.X, Ph.Y, 0)
             End If
-            Dim FPt As Entity = FindDimOnPoint(NewPt, NewEnt, ResEnt)
-            If FPt Is Nothing Then
+            Dim FoundDim As Entity = FindDimOnPoint(NewPt, NewEnt, ResEnt)
+            If FoundDim Is Nothing Then
                 Dim NewPt1 As Point3d
                 If DimData1 = 4 Then
                     NewPt1 = New Point3d(NewPt.X, NewPt.Y, 0)
@@ -1156,15 +1140,15 @@ notone:
                 ElseIf BrNum = 1 Then
                     GetDimFourPoint(NewEnt, Pa, Pb, Pc, Pd)
                     If 常用已封装函数.GetDistance(Pc, BR.Position) < 0.1 Then
-                        Dim FBNP1 As Entity = FindDimOnPoint(Pd, NewEnt, ResEnt)
-                        If FBNP1 Is Nothing Then
+                        Dim OtherEndDim As Entity = FindDimOnPoint(Pd, NewEnt, ResEnt)
+                        If OtherEndDim Is Nothing Then
                             SetDimBlk(NewEnt, "_DOTSMALL", ".")
                         Else
                             DimTextMove(NewEnt, 0)
                         End If
                     ElseIf 常用已封装函数.GetDistance(Pd, BR.Position) < 0.1 Then
-                        Dim FBNP1 As Entity = FindDimOnPoint(Pc, NewEnt, ResEnt)
-                        If FBNP1 Is Nothing Then
+                        Dim OtherEndDim As Entity = FindDimOnPoint(Pc, NewEnt, ResEnt)
+                        If OtherEndDim Is Nothing Then
                             SetDimBlk(NewEnt, ".", "_DOTSMALL")
                         Else
                             DimTextMove(NewEnt, 0)
@@ -1185,13 +1169,13 @@ notone:
                         DimTextMove(NewEnt, 0)
                     ElseIf TSName = "_DotSmall" Then
                         GetDimFourPoint(NewEnt, Pa, Pb, Pc, Pd)
-                        Dim FBNP1 As Entity = Nothing
+                        Dim OtherEndDim As Entity = Nothing
                         If DimData1 = "3" Then
-                            FBNP1 = FindDimOnPoint(Pd, NewEnt, ResEnt)
+                            OtherEndDim = FindDimOnPoint(Pd, NewEnt, ResEnt)
                         ElseIf DimData1 = "4" Then
-                            FBNP1 = FindDimOnPoint(Pc, NewEnt, ResEnt)
+                            OtherEndDim = FindDimOnPoint(Pc, NewEnt, ResEnt)
                         End If
-                        If FBNP1 Is Nothing Then
+                        If OtherEndDim Is Nothing Then
                             If DimData1 = "3" Then
                                 SetDimBlk(NewEnt, "_DotSmall", ".")
                             ElseIf DimData1 = "4" Then
@@ -1217,8 +1201,7 @@ notone:
                 acTrans.Commit()
             End Using
         ElseIf TypeOf Ent Is Autodesk.AutoCAD.DatabaseServices.AlignedDimension Then
-            Dim EntID As ObjectId = Ent.ObjectId
-            Using acTrans As Transaction = EntID.Database.TransactionManager.StartTransaction
+            Using acTrans As Transaction = Ent.ObjectId.Database.TransactionManager.StartTransaction
                 Dim DimEnt As Autodesk.AutoCAD.DatabaseServices.AlignedDimension = CType(Ent.ObjectId.GetObject(OpenMode.ForWrite), Autodesk.AutoCAD.DatabaseServices.AlignedDimension)
                 DimEnt.Dimtix = True
                 acTrans.Commit()
