@@ -36,9 +36,9 @@ Public Class 删除重复线
             Dim BeginNum As Long = Now.Ticks
             Dim sset As SelectionSet = PSR.Value
             '分析是否有零长度线段，有多点
-            Dim i As Integer
-            Dim JorIn As Integer
-            Dim JorAn As Integer
+            Dim PassNewNum As Integer
+            Dim PassDeleteCount As Integer
+            Dim PassJoInNum As Integer
             Dim ZeroNum As Integer
             Dim DeleteCount As Integer
             Dim JoInNum As Integer
@@ -99,14 +99,14 @@ Public Class 删除重复线
                             LineList.Add(Arc)
                         End If
                     ElseIf id.ObjectId.ObjectClass.DxfName = "CIRCLE" Then
-                        Dim CirR As Circle = ent
-                        If CirR.Radius() <= 10 ^ -3 Then
-                            CirR.Erase()
+                        Dim Cir As Circle = ent
+                        If Cir.Radius() <= 10 ^ -3 Then
+                            Cir.Erase()
                             ZeroNum = ZeroNum + 1
                         Else
-                            CirR.Center = New Point3d(CirR.Center.X, CirR.Center.Y, 0.0)
-                            CirR.Normal = New Vector3d(0, 0, 1)
-                            LineList.Add(CirR)
+                            Cir.Center = New Point3d(Cir.Center.X, Cir.Center.Y, 0.0)
+                            Cir.Normal = New Vector3d(0, 0, 1)
+                            LineList.Add(Cir)
                         End If
                     End If
                 Next
@@ -120,9 +120,9 @@ Public Class 删除重复线
                         ' one deletes, joins and creates nothing, because a join grows an entity
                         ' and the next window is built from its new bounds.
                         Do While OldNum <> 0
-                            JorIn = 0
-                            JorAn = 0
-                            i = 0
+                            PassDeleteCount = 0
+                            PassJoInNum = 0
+                            PassNewNum = 0
                             ' After a pass that erased this entity (merged away or deleted as a
                             ' duplicate), its bounds can no longer be read, so the previous window
                             ' is reused and pulled in by 0.15 on each side. Example: a line from
@@ -140,14 +140,14 @@ Public Class 删除重复线
                             End If
 
                             ' The counters go in ByRef and were zeroed above, so each pass reports
-                            ' only its own deletions (JorIn), joined inputs (JorAn) and joined
-                            ' results (i). SelectDelete widens the window by a further 0.2, so the
+                            ' only its own deletions (PassDeleteCount), joined inputs (PassJoInNum) and joined
+                            ' results (PassNewNum). SelectDelete widens the window by a further 0.2, so the
                             ' first pass searches 0.3 beyond the entity's box.
-                            SelectDelete(Minpt, Maxpt, 10 ^ -3, JorIn, JorAn, i)
-                            OldNum = JorIn + JorAn + i
-                            DeleteCount = DeleteCount + JorIn
-                            JoInNum = JoInNum + JorAn
-                            NewNum = NewNum + i
+                            SelectDelete(Minpt, Maxpt, 10 ^ -3, PassDeleteCount, PassJoInNum, PassNewNum)
+                            OldNum = PassDeleteCount + PassJoInNum + PassNewNum
+                            DeleteCount = DeleteCount + PassDeleteCount
+                            JoInNum = JoInNum + PassJoInNum
+                            NewNum = NewNum + PassNewNum
                         Loop
                     End If
                 Next
@@ -168,18 +168,18 @@ Public Class 删除重复线
                 Str = Str & "未检测到重复图元！耗时" & Math.Round((Now.Ticks - BeginNum) / (10 ^ 7), 3) & "秒！"
             End If
             CAD_MSG(Str & vbCr)
-            Dim PSR_Po As PromptSelectionResult = ed.SelectCrossingWindow(Ext.MinPoint, Ext.MaxPoint, sf)
+            ed.SelectCrossingWindow(Ext.MinPoint, Ext.MaxPoint, sf)
             ed.SetCurrentView(OldView)
-            Dim IsPoMu As Boolean = False
+            Dim HasLineOrArc As Boolean = False
             ' Conversion is offered only when the original selection held a line or arc;
             ' ObjectClass is read from the id, so entities erased since still count.
             For Each SelId As SelectedObject In sset
                 If SelId.ObjectId.ObjectClass.DxfName = "LINE" OrElse SelId.ObjectId.ObjectClass.DxfName = "ARC" Then
-                    IsPoMu = True
+                    HasLineOrArc = True
                     Exit For
                 End If
             Next
-            If IsPoMu = True Then
+            If HasLineOrArc = True Then
                 Dim DrowStr As String = ""
                 ' Repeats until DrowStr is Y, N or 取消; a non-OK prompt result is stored as 取消.
                 Do Until Not (DrowStr <> "取消" AndAlso DrowStr <> "Y") OrElse DrowStr = "N"
@@ -193,8 +193,8 @@ Public Class 删除重复线
                         DrowStr = prKey.StringResult
                         If DrowStr = "Y" Then
                             ' SendStringToExecute queues LISP_PE to run after this command
-                            ' returns, so the message below prints first; Chr(13) acts as Enter.
-                            doc.SendStringToExecute("LISP_PE" + Chr(13), True, False, False)
+                            ' returns, so the message below prints first; vbCr acts as Enter.
+                            doc.SendStringToExecute("LISP_PE" + vbCr, True, False, False)
                             CAD_MSG("已成功转换为多线段！")
                         Else
                             CAD_MSG("*取消*")
@@ -291,10 +291,10 @@ Public Class 删除重复线
             Next j
         Next i
         '删除已被删除的圆的对象
-        Dim DBoBId As DBObject
-        For Each DBoBId In CircleId
-            If DBoBId.IsErased Then
-                CircleId.Remove(DBoBId)
+        Dim CirObj As DBObject
+        For Each CirObj In CircleId
+            If CirObj.IsErased Then
+                CircleId.Remove(CirObj)
             End If
         Next
         ' An arc with the same center and radius as a circle is erased whatever its angles, since
@@ -313,10 +313,10 @@ Public Class 删除重复线
                 End If
             Next j
         Next i
-        Dim DBoAId As DBObject
-        For Each DBoAId In ArcId
-            If DBoAId.IsErased Then
-                ArcId.Remove(DBoAId)
+        Dim ArcObj As DBObject
+        For Each ArcObj In ArcId
+            If ArcObj.IsErased Then
+                ArcId.Remove(ArcObj)
             End If
         Next
         For i = 0 To ArcId.Count - 2
@@ -342,9 +342,9 @@ Public Class 删除重复线
                 End If
             Next j
         Next i
-        For Each DBoAId In ArcId
-            If DBoAId.IsErased Then
-                ArcId.Remove(DBoAId)
+        For Each ArcObj In ArcId
+            If ArcObj.IsErased Then
+                ArcId.Remove(ArcObj)
             End If
         Next
         ' Repeats the containment check and also merges; Angle2Arc widens A1 and erases A2, so A1
@@ -424,8 +424,6 @@ Public Class 删除重复线
         Dim SAngle As Double
         Dim EAngle As Double
         Dim A3 As Double = TwoArcTotalAngle(Arc1, Arc2, SAngle, EAngle)
-        Dim A1 As Double = Arc1.TotalAngle() * 180 / Math.PI
-        Dim A2 As Double = Arc2.TotalAngle() * 180 / Math.PI
         If (Arc1.TotalAngle() + Arc2.TotalAngle()) * 180 / Math.PI - A3 < -0.001 Then
         Else
             If A3 <= Arc1.TotalAngle() * 180 / Math.PI Then
@@ -663,9 +661,9 @@ Public Class 删除重复线
             Next j
         Next i
         '删除已被删除的直线的对象
-        For Each DBolId As DBObject In LineId
-            If DBolId.IsErased Then
-                LineId.Remove(DBolId)
+        For Each LineObj As DBObject In LineId
+            If LineObj.IsErased Then
+                LineId.Remove(LineObj)
             End If
         Next
 

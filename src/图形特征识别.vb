@@ -174,7 +174,7 @@ Module 图形特征识别
     ''' <param name="Bl">比例</param>
     ''' <returns></returns>
     Public Function EntityGRSign(ByVal Ent As Entity, Optional Bl As Double = 1.0) As Boolean
-        Dim refBoolProperty As Boolean = False
+        Dim HasGRSign As Boolean = False
         If TypeOf Ent Is Polyline Then
             Dim pl As Polyline = Ent
             Dim NewPL As List(Of ZY_Ent_PL) = OptimizationPL(pl)
@@ -186,7 +186,7 @@ Module 图形特征识别
             If NewPL.Count > 60 Then
                 '考虑特殊情况，方向标也分段，遍历所有直线段
                 For i = Num3 + 1 To Num3 * 2 + 1
-                    If refBoolProperty Then Exit For
+                    If HasGRSign Then Exit For
                     If NewPL(i - 1).Name = "LINE" Then
                         '从1/3~2/3判断,中间是圆弧,多段线的倒数第一段
                         If NewPL(i).Name = "ARC" Then
@@ -203,7 +203,7 @@ Module 图形特征识别
                                                 Sn.Endnum = j
                                                 '计算遍历起始方向标, 新增了终点查找方向标 遍历2个方向标
                                                 If GRPos_Check(NewPL, Sn, Bl) Then
-                                                    refBoolProperty = True
+                                                    HasGRSign = True
                                                     Exit For
                                                 End If
                                             End If
@@ -216,7 +216,7 @@ Module 图形特征识别
                 Next
             End If
         End If
-        Return refBoolProperty
+        Return HasGRSign
     End Function
     ''' <summary>
     '''  获取方向标所覆盖的范围框
@@ -224,7 +224,7 @@ Module 图形特征识别
     ''' <param name="Ent">多段线对象</param>
     ''' <param name="Bl">比例</param>
     Public Sub EntityGRBox(ByVal Ent As Entity, ByRef GrBox As Extents3d, Optional Bl As Double = 1.0)
-        Dim refBoolProperty As Boolean = False
+        Dim HasGRSign As Boolean = False
         If TypeOf (Ent) Is Polyline Then
             Dim pl As Polyline = Ent
             Dim NewPL As List(Of ZY_Ent_PL) = OptimizationPL(pl)
@@ -233,7 +233,7 @@ Module 图形特征识别
             If NewPL.Count > 60 Then
                 '考虑特殊情况，方向标也分段，遍历所有直线段
                 For i = Num3 + 1 To Num3 * 2 + 1
-                    If refBoolProperty Then Exit For
+                    If HasGRSign Then Exit For
                     If NewPL(i - 1).Name = "LINE" Then
                         '从1/3~2/3判断,中间是圆弧,多段线的倒数第一段
                         If NewPL(i).Name = "ARC" Then
@@ -443,12 +443,12 @@ Module 图形特征识别
             If ya >= 180 Then ya -= 180
             xa = GetRealAngle(ListLine(2).Spt, ListLine(2).EPt)
             If xa >= 180 Then xa -= 180
-            Dim a101, a102 As Double
-            ' a101 and a102 are the acute angles, 0 to 90, between the middle stroke and each leg.
-            a101 = Math.Abs(ya - za)
-            If a101 > 90 Then a101 = 180 - a101
-            a102 = Math.Abs(ya - xa)
-            If a102 > 90 Then a102 = 180 - a102
+            Dim StartLegAng, EndLegAng As Double
+            ' StartLegAng and EndLegAng are the acute angles, 0 to 90, between the middle stroke and each leg.
+            StartLegAng = Math.Abs(ya - za)
+            If StartLegAng > 90 Then StartLegAng = 180 - StartLegAng
+            EndLegAng = Math.Abs(ya - xa)
+            If EndLegAng > 90 Then EndLegAng = 180 - EndLegAng
 
             Dim L1 As Double = Math.Round(GetdisPt_Line(NewEnt(Sign.MidNum).Spt, NewEnt(Sign.MidNum).EPt, NewEnt(Sign.StartNum).Pc), 1)
             Dim L2 As Double = Math.Round(GetdisPt_Line(NewEnt(Sign.MidNum).Spt, NewEnt(Sign.MidNum).EPt, NewEnt(Sign.Endnum).Pc), 1)
@@ -462,20 +462,20 @@ Module 图形特征识别
                 ' The product is positive only when both centres lie on the same side of the
                 ' middle stroke.
                 If ListLine(0).Length < ListLine(1).Length AndAlso ListLine(2).Length < ListLine(1).Length AndAlso L1S * L2S > 0 Then
-                    If a101 > 50 AndAlso a102 > 50 AndAlso a101 < 85 AndAlso a102 < 85 AndAlso a101 + a102 < 160 AndAlso a101 + a102 > 95.0 Then
+                    If StartLegAng > 50 AndAlso EndLegAng > 50 AndAlso StartLegAng < 85 AndAlso EndLegAng < 85 AndAlso StartLegAng + EndLegAng < 160 AndAlso StartLegAng + EndLegAng > 95.0 Then
                         ' The leg with the larger angle must sit at the end whose arc centre is
                         ' farther out. Equal angles require equal offsets.
-                        If Math.Round(a101, 0) > Math.Round(a102, 0) Then
+                        If Math.Round(StartLegAng, 0) > Math.Round(EndLegAng, 0) Then
                             '顺序
                             If L1 > L2 Then
                                 bln = True
                             End If
-                        ElseIf Math.Round(a101, 0) < Math.Round(a102, 0) Then
+                        ElseIf Math.Round(StartLegAng, 0) < Math.Round(EndLegAng, 0) Then
                             '反序
                             If L1 < L2 Then
                                 bln = True
                             End If
-                        ElseIf Math.Round(a101, 0) = Math.Round(a102, 0) Then
+                        ElseIf Math.Round(StartLegAng, 0) = Math.Round(EndLegAng, 0) Then
                             If L1 = L2 Then
                                 bln = True
                             End If

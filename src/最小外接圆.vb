@@ -126,10 +126,10 @@ Public Class 最小外接圆
                     If TypeOf Dbc(0) Is Circle Then Center = CType(Dbc(0), Circle).Center Else Center = CType(Dbc(0), Ellipse).Center
                 End If
             ElseIf Dbc.Count > 1 Then
-                Dim IsCircleNum As Boolean = True
+                Dim IsAllCircle As Boolean = True
                 Dim IsCurve As Boolean = True
                 For i As Integer = 0 To Dbc.Count - 1
-                    If TypeOf Dbc(i) Is Circle = False Then IsCircleNum = False
+                    If TypeOf Dbc(i) Is Circle = False Then IsAllCircle = False
                     If TypeOf Dbc(i) Is Line Or TypeOf Dbc(i) Is Arc Or TypeOf Dbc(i) Is Circle Then
                         '这里是曲线判断，不包括椭圆
                         Continue For
@@ -137,7 +137,7 @@ Public Class 最小外接圆
                         IsCurve = False
                     End If
                 Next
-                If IsCircleNum = True Then
+                If IsAllCircle = True Then
                     Dim CirR As Double
                     Dim index As Integer
                     For i As Integer = 0 To Dbc.Count - 1
@@ -154,7 +154,7 @@ Public Class 最小外接圆
                     Dim ArcLineEntTemp(0) As CADEnt
                     Dim ArrayNum As Integer
                     Dim Points(0) As Autodesk.AutoCAD.Geometry.Point3d
-                    Dim Indexpt As Integer
+                    Dim indexArc As Integer
                     Dim CircleAry(0) As Circle
                     Dim indexCircle As Integer
                     For i As Integer = 0 To Dbc.Count - 1
@@ -164,7 +164,7 @@ Public Class 最小外接圆
                                 Points(ArrayNum) = TempLine.StartPoint
                                 Points(ArrayNum + 1) = TempLine.EndPoint
                                 ArrayNum += 2
-                                ReDim Preserve ArcLineEntTemp(Indexpt)
+                                ReDim Preserve ArcLineEntTemp(indexArc)
                             End Using
                         ElseIf TypeOf Dbc(i) Is Arc Then
                             Using TempArc As Arc = Dbc(i)
@@ -172,16 +172,16 @@ Public Class 最小外接圆
                                 Points(ArrayNum) = TempArc.StartPoint
                                 Points(ArrayNum + 1) = TempArc.EndPoint
                                 ArrayNum += 2
-                                ReDim Preserve ArcLineEntTemp(Indexpt)
-                                ArcLineEntTemp(Indexpt).Name = "ARC"
-                                ArcLineEntTemp(Indexpt).Spt = TempArc.StartPoint
-                                ArcLineEntTemp(Indexpt).Ept = TempArc.EndPoint
-                                ArcLineEntTemp(Indexpt).R = TempArc.Radius
-                                ArcLineEntTemp(Indexpt).Center = TempArc.Center
-                                ArcLineEntTemp(Indexpt).TotalAngle = TempArc.TotalAngle * 180 / Math.PI
-                                ArcLineEntTemp(Indexpt).Sangle = TempArc.StartAngle * 180 / Math.PI
-                                ArcLineEntTemp(Indexpt).Eangle = TempArc.EndAngle * 180 / Math.PI
-                                Indexpt += 1
+                                ReDim Preserve ArcLineEntTemp(indexArc)
+                                ArcLineEntTemp(indexArc).Name = "ARC"
+                                ArcLineEntTemp(indexArc).Spt = TempArc.StartPoint
+                                ArcLineEntTemp(indexArc).Ept = TempArc.EndPoint
+                                ArcLineEntTemp(indexArc).R = TempArc.Radius
+                                ArcLineEntTemp(indexArc).Center = TempArc.Center
+                                ArcLineEntTemp(indexArc).TotalAngle = TempArc.TotalAngle * 180 / Math.PI
+                                ArcLineEntTemp(indexArc).Sangle = TempArc.StartAngle * 180 / Math.PI
+                                ArcLineEntTemp(indexArc).Eangle = TempArc.EndAngle * 180 / Math.PI
+                                indexArc += 1
                             End Using
                         ElseIf TypeOf Dbc(i) Is Circle Then
                             ReDim Preserve CircleAry(indexCircle)
@@ -669,17 +669,17 @@ Public Class 最小外接圆
         End If
     End Function
     Private Function Max_Point(Order1 As Autodesk.AutoCAD.Geometry.Point3dCollection, Pt1 As Autodesk.AutoCAD.Geometry.Point3d, pt2 As Autodesk.AutoCAD.Geometry.Point3d) As Autodesk.AutoCAD.Geometry.Point3d
-        Dim d, MinD As Double
+        Dim d, MaxD As Double
         Dim pt As Autodesk.AutoCAD.Geometry.Point3d
         If Order1.Count = 1 Then
             pt = Order1(0)
         Else
             For Each TempPt As Autodesk.AutoCAD.Geometry.Point3d In Order1
                 ' This is the same left-side value. The largest one marks the point farthest from
-                ' the line. Since MinD starts at 0, only points on the left side are picked.
+                ' the line. Since MaxD starts at 0, only points on the left side are picked.
                 d = (Pt1.Y - pt2.Y) * TempPt.X + (pt2.X - Pt1.X) * TempPt.Y + Pt1.X * pt2.Y - pt2.X * Pt1.Y
-                If d > MinD Then
-                    MinD = d
+                If d > MaxD Then
+                    MaxD = d
                     pt = TempPt
                 End If
             Next
@@ -872,9 +872,9 @@ Public Class 最小外接圆
                     Dim PNewList As New List(Of Autodesk.AutoCAD.Geometry.Point3d)
                     For Each oneent As Entity In Dbc
                         If TypeOf oneent Is Line Then
-                            Dim Tempallen As Line = oneent
-                            PNewList.Add(Tempallen.StartPoint) '加线段的两个点
-                            PNewList.Add(Tempallen.EndPoint)
+                            Dim TempLine As Line = oneent
+                            PNewList.Add(TempLine.StartPoint) '加线段的两个点
+                            PNewList.Add(TempLine.EndPoint)
                         ElseIf TypeOf oneent Is Arc Then
                             Dim Temparc As Arc = oneent
                             PNewList.Add(Temparc.StartPoint) '加圆弧的两个端点

@@ -23,7 +23,7 @@ Module 通用材分类
                 ' Only concentric circles count as a tube; the 0.001 tolerance is in drawing
                 ' units, before scaling.
                 If GetDistance(Cir1.Center, Cir2.Center) <= 0.001 Then
-                    Dim R, JH As Double
+                    Dim JH As Double
                     ' Outer diameter then wall thickness, two decimals: radii 30 and 27 at BL 1
                     ' give "圆60X3". Equal radii leave the result empty.
                     If Cir1.Radius > Cir2.Radius Then
