@@ -33,7 +33,7 @@ Public Class 偏移
             Using pline As Polyline = 常用已封装函数.GetEntity(poly)
                 ' The sign of this area picks both the offset side and which bulge sign gets
                 ' flattened.
-                Dim dm As Double = 常用未封装函数.Polyline_Area(pline)
+                Dim PlArea As Double = 常用未封装函数.Polyline_Area(pline)
                 Using point3dColl As New Point3dCollection
                     Dim dblColl As New DoubleCollection
                     Dim numOfBulge As Integer = pline.NumberOfVertices - 1
@@ -78,7 +78,7 @@ Public Class 偏移
                             Dim r As Double = 0.25 * distance * (1.0 + Pow(bulge, 2)) / bulge
 
                             '如果多线段的面积大于0.0
-                            If dm > 0.0 Then
+                            If PlArea > 0.0 Then
                                 '凸度大于0且计算出来的半径绝对值小于等于2，此时将凸度转为0.0
                                 If bulge > 0.0 Then
                                     ' Arcs of radius at most 2 bulging this way become straight
@@ -108,7 +108,7 @@ Public Class 偏移
                         Next
                         exPline.Closed = pline.Closed
                         Dim dbc As DBObjectCollection
-                        If dm > 0.0 Then
+                        If PlArea > 0.0 Then
                             ' The offset is negative for positive area and positive otherwise, so
                             ' both orientations move the same way.
                             dbc = exPline.GetOffsetCurves(-2.0)
@@ -124,9 +124,9 @@ Public Class 偏移
                             Next
                             ' Only the entity MaxEntity returns is added; the other offset curves
                             ' are not drawn.
-                            Dim maxLength As Polyline = 常用已封装函数.MaxEntity(list)
-                            常用已封装函数.AddEntityToModelspace(maxLength)
-                            常用已封装函数.ChangeLayer(maxLength, "7")
+                            Dim OffsetPline As Polyline = 常用已封装函数.MaxEntity(list)
+                            常用已封装函数.AddEntityToModelspace(OffsetPline)
+                            常用已封装函数.ChangeLayer(OffsetPline, "7")
                         End If
                     End Using
 

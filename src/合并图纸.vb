@@ -107,10 +107,8 @@ Public Class 合并图纸
                                     InsertZYDraiwng(ZYDoc, FileData, InsertBasePt, 1)
                                     InsertBasePt = New Point3d(InsertBasePt.X + FileData.X, InsertBasePt.Y, 0)
                                 End If
-                                Dim ExtMin As Point3d = ZYDoc.Database.Extmin
-                                Dim ExtMax As Point3d = ZYDoc.Database.Extmax
                                 ' Zooms to extents after every insert, so progress stays visible.
-                                Zoom(ExtMin, ExtMax, New Point3d, 1, True)
+                                Zoom(ZYDoc.Database.Extmin, ZYDoc.Database.Extmax, New Point3d, 1, True)
                             Next
                             CAD_MSG("图纸合并已完成！" & vbCr)
                         Else
@@ -122,7 +120,7 @@ Public Class 合并图纸
                     If My.Computer.FileSystem.DirectoryExists(Environ("SystemDrive") & "\Temp\") = True Then My.Computer.FileSystem.DeleteDirectory(Environ("SystemDrive") & "\Temp\", FileIO.DeleteDirectoryOption.DeleteAllContents)
                 ElseIf Keyword = "E" Then
                     Keyword = "分解"
-                    Dim FileIdCol As New Collection
+                    Dim BrCol As New Collection
                     Dim doc As Document = Application.DocumentManager.MdiActiveDocument
                     Dim Db As Database = doc.Database
                     Dim Ed As Editor = doc.Editor
@@ -139,10 +137,10 @@ Public Class 合并图纸
                         Dim SS As SelectionSet = SecRes.Value
                             For Each Id As SelectedObject In SS
                                 Dim Ent As Entity = myt.GetObject(Id.ObjectId, OpenMode.ForRead)
-                                FileIdCol.Add(Ent)
+                                BrCol.Add(Ent)
                             Next
                     End If
-                    If FileIdCol.Count > 0 Then
+                    If BrCol.Count > 0 Then
                         Dim FilePath As String
                         FilePath = GetCurrentDocumentPath()
                         If FilePath = "" Then
@@ -154,7 +152,7 @@ Public Class 合并图纸
                         Dim MSG As String = ""
                         Dim SucceedCount As Integer
                         Dim SavedNames As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
-                        For Each Br As BlockReference In FileIdCol
+                        For Each Br As BlockReference In BrCol
                             Dim CadInfo As Dictionary(Of String, String) = ReadBlock(Br)
                             Dim CADName As String = ""
                             If CadInfo.ContainsKey("BSTH") Then
@@ -162,12 +160,12 @@ Public Class 合并图纸
                             End If
                             Dim MinPt As Point3d = Br.GeometricExtents.MinPoint
                             Dim MaxPt As Point3d = Br.GeometricExtents.MaxPoint
-                            Dim CWidth As Double = MaxPt.Y - MinPt.Y
+                            Dim CHeight As Double = MaxPt.Y - MinPt.Y
                             ' A block about 200 units tall gets a window whose top-right corner is
                             ' 5 right of and 75 above the block's top-right. The window is 297
                             ' wide and 280 tall. For example, block MaxPt (1000,500) gives a
                             ' window from (708,295) to (1005,575).
-                            If CWidth > 195 AndAlso CWidth < 205 Then
+                            If CHeight > 195 AndAlso CHeight < 205 Then
                                 If CADName = "" Then
                                     ' This runs only when the BSTH attribute is missing or empty.
                                     ' The name is then read from text in the 35 x 12 corner at the
@@ -176,7 +174,7 @@ Public Class 合并图纸
                                 End If
                                 MaxPt = New Point3d(MaxPt.X + 5, MaxPt.Y + 75, 0)
                                 MinPt = New Point3d(MaxPt.X - 297, MaxPt.Y - 280, 0)
-                            ElseIf CWidth > 400 AndAlso CWidth < 410 Then
+                            ElseIf CHeight > 400 AndAlso CHeight < 410 Then
                                 MaxPt = New Point3d(MaxPt.X + 8, MaxPt.Y + 110, 0)
                                 MinPt = New Point3d(MaxPt.X - 594, MaxPt.Y - 522, 0)
                             End If
@@ -186,17 +184,17 @@ Public Class 合并图纸
                             If CADName <> "" AndAlso CADName.IndexOfAny(IO.Path.GetInvalidFileNameChars) < 0 AndAlso SavedNames.Add(CADName) Then
                                 SucceedCount = SucceedCount + 1
                                 Dim ObjCol As ObjectIdCollection = ReturnObjectID(MinPt, MaxPt)
-                                Using acCurDb As Database = New Database(True, True)
+                                Using NewDb As Database = New Database(True, True)
                                     ' MinPt becomes the base point, so the window's lower-left
                                     ' corner sits at the origin of the new file.
-                                    Db.Wblock(acCurDb, ObjCol, MinPt, DuplicateRecordCloning.Ignore)
+                                    Db.Wblock(NewDb, ObjCol, MinPt, DuplicateRecordCloning.Ignore)
                                     ' Saved in AC1032 format under the drawing number.
-                                    acCurDb.SaveAs(FilePath & CADName & ".dwg", DwgVersion.AC1032)
+                                    NewDb.SaveAs(FilePath & CADName & ".dwg", DwgVersion.AC1032)
                                 End Using
                             End If
                         Next
                         MSG = "CAD文件保存在" & FilePath & "下！"
-                        If SucceedCount <> FileIdCol.Count Then
+                        If SucceedCount <> BrCol.Count Then
                             ' Replaces the folder message whenever at least one selected block was
                             ' not saved.
                             MSG = "有个文件转化失败！"
@@ -208,9 +206,9 @@ Public Class 合并图纸
                     Keyword = "取消"
                 End If
             End While
-        Catch eee As Autodesk.AutoCAD.Runtime.Exception
+        Catch ex As Autodesk.AutoCAD.Runtime.Exception
             ' Only AutoCAD runtime exceptions are caught here.
-            MsgBox(eee.Message, vbOKOnly, "提示")
+            MsgBox(ex.Message, vbOKOnly, "提示")
         End Try
     End Sub
     Private Function GetKeyWords() As String

@@ -17,9 +17,9 @@ Public Class 壁厚窗体
         Me.TopMost = True
     End Sub
     Private Sub TextBox1_KeyPress(sender As Object, e As KeyPressEventArgs) Handles TextBox1.KeyPress
-        ' ChrW(8) is Backspace. Only digits, "." and Backspace reach the box. Space confirms the
+        ' Only digits, "." and Backspace reach the box. Space confirms the
         ' dialog, the same as clicking Button2.
-        If Char.IsDigit(e.KeyChar) Or e.KeyChar = ChrW(8) Or e.KeyChar = "." Then
+        If Char.IsDigit(e.KeyChar) Or e.KeyChar = ChrW(Keys.Back) Or e.KeyChar = "." Then
             e.Handled = False
         ElseIf e.KeyChar = ChrW(Keys.Space) Then
             Button2_Click(sender, e)
@@ -28,7 +28,7 @@ Public Class 壁厚窗体
         End If
     End Sub
     Private Sub TextBox2_KeyPress(sender As Object, e As KeyPressEventArgs) Handles TextBox2.KeyPress
-        If Char.IsDigit(e.KeyChar) Or e.KeyChar = ChrW(8) Or e.KeyChar = "." Then
+        If Char.IsDigit(e.KeyChar) Or e.KeyChar = ChrW(Keys.Back) Or e.KeyChar = "." Then
             e.Handled = False
         ElseIf e.KeyChar = ChrW(Keys.Space) Then
             Button2_Click(sender, e)
@@ -108,16 +108,16 @@ Public Class 壁厚窗体
         ' The loop runs until a block has been handled or the pick returns ObjectId.Null, for
         ' example when the user escapes the selection.
         Do Until COMMAND = "取消" OrElse COMMAND = "输出"
-            Dim Temp As ObjectId
-            Temp = SelectEnt(vbCr & "请选择中亚图框")
+            Dim TKId As ObjectId
+            TKId = SelectEnt(vbCr & "请选择中亚图框")
 
-            If Temp <> ObjectId.Null Then
-                If OutPutIDIsZY(Temp) Then
+            If TKId <> ObjectId.Null Then
+                If OutPutIDIsZY(TKId) Then
                     ' This is set before the circumscribed-size check, so a block without a usable
                     ' "WD" value shows its message and still ends the loop. Only a block that
                     ' fails OutPutIDIsZY prompts again.
                     COMMAND = "输出"
-                    Dim DIC As Dictionary(Of String, String) = ReadBlock(Temp)
+                    Dim DIC As Dictionary(Of String, String) = ReadBlock(TKId)
                     ' A "WD" value of 0 is treated the same as a missing one.
                     If DIC.ContainsKey("WD") Then
                         If DIC("WD") <> 0 Then
@@ -209,7 +209,7 @@ Public Class 壁厚窗体
                             ' The block is changed from a form event rather than inside a command,
                             ' so the active document must be locked for the write.
                             Using Autodesk.AutoCAD.ApplicationServices.Core.Application.DocumentManager.MdiActiveDocument.LockDocument()
-                                UpdateBlock(Temp, {DI})
+                                UpdateBlock(TKId, {DI})
                             End Using
                             CAD_MSG(vbCr & "壁厚填入成功！" & vbCr)
                         Else

@@ -25,14 +25,14 @@ Public Class 报价
             Do Until mode = "取消" OrElse mode = "1" OrElse mode = "2" OrElse mode = "3"
                 mode = CAD_GetKeyWordsBJ()
                 If mode = "1" Then
-                    Dim ent111 As ObjectId
-                    ent111 = 常用已封装函数.SelectEnt("请选择星河图框")
-                    If ent111 <> ObjectId.Null Then
-                        If ent111.ObjectClass.DxfName = "INSERT" Then
+                    Dim TKId As ObjectId
+                    TKId = 常用已封装函数.SelectEnt("请选择星河图框")
+                    If TKId <> ObjectId.Null Then
+                        If TKId.ObjectClass.DxfName = "INSERT" Then
                             Using doclock As DocumentLock = Acap.DocumentManager.MdiActiveDocument.LockDocument()
-                                Using trans As Transaction = ent111.Database.TransactionManager.StartTransaction()
+                                Using trans As Transaction = TKId.Database.TransactionManager.StartTransaction()
                                     Dim Ent1 As BlockReference
-                                    Ent1 = ent111.GetObject(OpenMode.ForRead)
+                                    Ent1 = TKId.GetObject(OpenMode.ForRead)
                                     ' Only block references whose name contains "ZALRIZA" and that
                                     ' carry attributes are treated as frames.
                                     If Ent1.Name.Contains("ZALRIZA") AndAlso Ent1.AttributeCollection.Count > 0 Then
@@ -90,9 +90,9 @@ Public Class 报价
                                                     ' label are never touched.
                                                     Dim FoundMouldFee As Boolean = False
                                                     If EntDBCollection.Count > 0 Then
-                                                        For Each ent1111 As Entity In EntDBCollection
-                                                            If TypeOf ent1111 Is DBText Then
-                                                                Dim MouldText1 As DBText = ent1111
+                                                        For Each WinEnt As Entity In EntDBCollection
+                                                            If TypeOf WinEnt Is DBText Then
+                                                                Dim MouldText1 As DBText = WinEnt
                                                                 If Trim(MouldText1.TextString) = "模具费" OrElse Trim(MouldText1.TextString) = "改模费" Then
                                                                     FoundMouldFee = True
                                                                     Exit For
@@ -101,9 +101,9 @@ Public Class 报价
                                                         Next
                                                     End If
                                                     If FoundMouldFee Then
-                                                        For Each ent1111 As Entity In EntDBCollection
-                                                            If TypeOf ent1111 Is DBText Then
-                                                                Dim MouldText1 As DBText = ent1111
+                                                        For Each WinEnt As Entity In EntDBCollection
+                                                            If TypeOf WinEnt Is DBText Then
+                                                                Dim MouldText1 As DBText = WinEnt
                                                                 If Trim(MouldText1.TextString) = "模具费" OrElse Trim(MouldText1.TextString) = "改模费" Then
                                                                     ' BC = 0 means 模具费 with the looked-up price; BC > 0
                                                                     ' means 改模费 with the price masked as "****". A
@@ -183,9 +183,9 @@ Public Class 报价
                     ' three types through. flst(4) holds five entries, indices 0 to 4.
                     Dim flst(4) As TypedValue
                     flst.SetValue(New TypedValue(DxfCode.Operator, "<OR"), 0)
-                    flst.SetValue(New TypedValue(0, "CIRCLE"), 1)
-                    flst.SetValue(New TypedValue(0, "LWPOLYLINE"), 2)
-                    flst.SetValue(New TypedValue(0, "ELLIPSE"), 3)
+                    flst.SetValue(New TypedValue(DxfCode.Start, "CIRCLE"), 1)
+                    flst.SetValue(New TypedValue(DxfCode.Start, "LWPOLYLINE"), 2)
+                    flst.SetValue(New TypedValue(DxfCode.Start, "ELLIPSE"), 3)
                     flst.SetValue(New TypedValue(DxfCode.Operator, "OR>"), 4)
                     Dim filter As New SelectionFilter(flst)
                     Dim rlt As PromptSelectionResult
@@ -207,15 +207,14 @@ Public Class 报价
                             ' ListGREntity returns a VB Collection, which is 1-based, hence t runs
                             ' from 1 to Count.
                             GRCC = ListGREntity(EntList)
-                            Dim ListCount = GRCC.Count
-                            Dim OpenRadius As Double
+                            Dim MinD As Double
                             Dim szstring As String
                             Dim TWL As Double
                             Dim WLstr As String
                             Dim AreaWL As Double
-                            Dim ElasticLHDis As Double
+                            Dim TextHeight As Double
                             Dim MouldPriceStr As String
-                            For t = 1 To ListCount
+                            For t = 1 To GRCC.Count
                                 Dim EntList2 As List(Of Entity) = GRCC(t)
                                 Dim MaxEnt As Entity = MaxEntity(EntList2)
                                 AreaWL = 常用已封装函数.ZY_Round(ListArea(EntList2, 1), 0)
@@ -223,31 +222,31 @@ Public Class 报价
                                 Dim MinH As Double = ListMinH(EntList2, 1)
                                 Dim LH As Double = ListLH(EntList2)
                                 If t = 1 Then
-                                    OpenRadius = 常用已封装函数.ZY_Round(EntityMinD(MaxEnt, False), 2)
-                                    szstring = OpenRadius
+                                    MinD = 常用已封装函数.ZY_Round(EntityMinD(MaxEnt, False), 2)
+                                    szstring = MinD
                                     ' Area is rounded to a whole number first, then multiplied by
                                     ' 0.00271 and rounded to 3 places. An area of 1000 gives 2.71,
                                     ' printed with the KG/M unit.
                                     TWL = 常用已封装函数.ZY_Round((AreaWL * 0.00271), 3)
                                     WLstr = TWL
-                                    ExcelPrice(ExcelPath, OpenRadius, TWL, MinH, LH, MouldType)
+                                    ExcelPrice(ExcelPath, MinD, TWL, MinH, LH, MouldType)
                                     ' The lookup result is read from the shared 常用未封装函数.MouldPrice
                                     ' field, so this read must follow each ExcelPrice call.
                                     ' MouldJT and MouldGG, used in the single-group output,
                                     ' likewise hold whatever the last lookup left.
                                     MouldPriceStr = 常用未封装函数.MouldPrice
                                 Else
-                                    OpenRadius = 常用已封装函数.ZY_Round(EntityMinD(MaxEnt, False), 2)
+                                    MinD = 常用已封装函数.ZY_Round(EntityMinD(MaxEnt, False), 2)
                                     ' Parts are joined with "MM+" and the final "MM" is added at
                                     ' output. Diameters 120.5 and 80 give "120.5MM+80", printed as
                                     ' "外接圆:120.5MM+80MM". Prices are joined the same way with
                                     ' "RMB+".
-                                    szstring = szstring & "MM" & "+" & OpenRadius
+                                    szstring = szstring & "MM" & "+" & MinD
                                     TWL = 常用已封装函数.ZY_Round((AreaWL * 0.00271), 3)
                                     ' WLstr accumulates the total over all groups, e.g. 2.71 then
                                     ' + 1.355 gives 4.065.
                                     WLstr = CDbl(WLstr) + TWL
-                                    ExcelPrice(ExcelPath, OpenRadius, TWL, MinH, LH, MouldType)
+                                    ExcelPrice(ExcelPath, MinD, TWL, MinH, LH, MouldType)
                                     MouldPriceStr = MouldPriceStr & "RMB" & "+" & 常用未封装函数.MouldPrice
                                 End If
                             Next
@@ -264,12 +263,12 @@ Public Class 报价
                                 If ptr.Status = PromptStatus.OK Then
                                     If ptr.StringResult = "" Then
                                         keystr = "输出"
-                                        ElasticLHDis = My.Settings.报价字体高度
+                                        TextHeight = My.Settings.报价字体高度
                                     Else
                                         If IsNumeric(ptr.StringResult) Then
                                             keystr = "输出"
-                                            ElasticLHDis = ptr.StringResult
-                                            My.Settings.报价字体高度 = ElasticLHDis
+                                            TextHeight = ptr.StringResult
+                                            My.Settings.报价字体高度 = TextHeight
                                         Else
                                             CAD_MSG(vbCr & "你输入的字体高度必须为数字！")
                                         End If
@@ -288,17 +287,17 @@ Public Class 报价
                                     ' single group gets four rows with the machine row at the
                                     ' picked point. Several groups get three rows, the lowest one
                                     ' text height above the point, and no machine row.
-                                    Dim TextSpace As Double = ElasticLHDis * 0.35
+                                    Dim TextSpace As Double = TextHeight * 0.35
                                     If GRCC.Count = 1 Then
-                                        AddTextToModelspace("重量:" & WLstr & "KG/M", New Point3d(InputPoint.X, InputPoint.Y + ElasticLHDis * 3 + TextSpace * 3, 0), ElasticLHDis, 0.6)
-                                        AddTextToModelspace("外接圆:" & szstring & "MM", New Point3d(InputPoint.X, InputPoint.Y + ElasticLHDis * 2 + TextSpace * 2, 0), ElasticLHDis, 0.6)
-                                        AddTextToModelspace("开模费:" & MouldPriceStr & "RMB", New Point3d(InputPoint.X, InputPoint.Y + ElasticLHDis * 1 + TextSpace * 1, 0), ElasticLHDis, 0.6)
-                                        AddTextToModelspace("机台:" & MouldJT & "(" & MouldGG & ")", InputPoint, ElasticLHDis, 0.6)
+                                        AddTextToModelspace("重量:" & WLstr & "KG/M", New Point3d(InputPoint.X, InputPoint.Y + TextHeight * 3 + TextSpace * 3, 0), TextHeight, 0.6)
+                                        AddTextToModelspace("外接圆:" & szstring & "MM", New Point3d(InputPoint.X, InputPoint.Y + TextHeight * 2 + TextSpace * 2, 0), TextHeight, 0.6)
+                                        AddTextToModelspace("开模费:" & MouldPriceStr & "RMB", New Point3d(InputPoint.X, InputPoint.Y + TextHeight * 1 + TextSpace * 1, 0), TextHeight, 0.6)
+                                        AddTextToModelspace("机台:" & MouldJT & "(" & MouldGG & ")", InputPoint, TextHeight, 0.6)
                                         CAD_MSG("报价" & "(" & My.Settings.报价类别 & ")" & "成功!" & vbCr)
                                     Else
-                                        AddTextToModelspace("重量:" & WLstr & "KG/M(不含胶条重量)", New Point3d(InputPoint.X, (InputPoint.Y + ElasticLHDis * 3 + TextSpace * 2), 0), ElasticLHDis, 0.6)
-                                        AddTextToModelspace("外接圆:" & szstring & "MM", New Point3d(InputPoint.X, (InputPoint.Y + ElasticLHDis * 2 + TextSpace), 0), ElasticLHDis, 0.6)
-                                        AddTextToModelspace("开模费:" & MouldPriceStr & "RMB", New Point3d(InputPoint.X, (InputPoint.Y + ElasticLHDis), 0), ElasticLHDis, 0.6)
+                                        AddTextToModelspace("重量:" & WLstr & "KG/M(不含胶条重量)", New Point3d(InputPoint.X, (InputPoint.Y + TextHeight * 3 + TextSpace * 2), 0), TextHeight, 0.6)
+                                        AddTextToModelspace("外接圆:" & szstring & "MM", New Point3d(InputPoint.X, (InputPoint.Y + TextHeight * 2 + TextSpace), 0), TextHeight, 0.6)
+                                        AddTextToModelspace("开模费:" & MouldPriceStr & "RMB", New Point3d(InputPoint.X, (InputPoint.Y + TextHeight), 0), TextHeight, 0.6)
                                         CAD_MSG("报价" & "(" & My.Settings.报价类别 & ")" & "成功!" & vbCr)
                                     End If
                                 End If
@@ -313,7 +312,7 @@ Public Class 报价
                 ElseIf mode = "3" Then
                     Dim ed As Editor = Acap.DocumentManager.MdiActiveDocument.Editor
                     Dim flst(1) As TypedValue
-                    flst.SetValue(New TypedValue(0, "TEXT"), 0)
+                    flst.SetValue(New TypedValue(DxfCode.Start, "TEXT"), 0)
                     ' Only single-line TEXT whose string starts with "开模费:" is selectable, which
                     ' is the fee line mode 2 writes.
                     flst.SetValue(New TypedValue(1, "开模费:*"), 1)
@@ -330,22 +329,19 @@ Public Class 报价
                         ' disposed.
                         Using tr As Transaction = Acap.DocumentManager.MdiActiveDocument.Database.TransactionManager.StartTransaction
                             For Each Item As SelectedObject In SSet
-                                Dim txt11 As DBText = tr.GetObject(Item.ObjectId, OpenMode.ForRead)
-                                Dim tstr11 As String = Replace(txt11.TextString, "开模费:", "")
+                                Dim FeeText As DBText = tr.GetObject(Item.ObjectId, OpenMode.ForRead)
+                                Dim FeeStr As String = Replace(FeeText.TextString, "开模费:", "")
                                 ' Each "+"-separated part counts as one die set.
                                 ' "开模费:1500RMB+800RMB" adds two sets; if GetNumber yields 1500 and
                                 ' 800, the total grows by 2300.
-                                Dim szstringlist() As String = Split(tstr11, "+")
-                                For Each tsz11 As String In szstringlist
-                                    Dim tsz22 As Double = GetNumber(tsz11)
-                                    ZJJMFTotal = ZJJMFTotal + tsz22
+                                Dim szstringlist() As String = Split(FeeStr, "+")
+                                For Each PartStr As String In szstringlist
+                                    ZJJMFTotal = ZJJMFTotal + GetNumber(PartStr)
                                     TaoShu += 1
                                 Next
                             Next
                         End Using
-                        Dim Answer As Microsoft.VisualBasic.MsgBoxResult
-                        Answer = MsgBox("开模" & TaoShu & "套,总价" & ZJJMFTotal & "RMB(不含税,实际开模费以开模图报价为准)!", MsgBoxStyle.YesNo, "是否输出到图纸?")
-                        If Answer = vbYes Then
+                        If MsgBox("开模" & TaoShu & "套,总价" & ZJJMFTotal & "RMB(不含税,实际开模费以开模图报价为准)!", MsgBoxStyle.YesNo, "是否输出到图纸?") = vbYes Then
                             Dim Ptro As New PromptPointOptions(vbLf & "请选择一个插入点")
                             Dim PtrRes As PromptPointResult = Acap.DocumentManager.MdiActiveDocument.Editor.GetPoint(Ptro)
                             If PtrRes.Status = PromptStatus.OK Then

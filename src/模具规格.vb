@@ -25,7 +25,7 @@ Public Class 模具规格
             If RES <> ObjectId.Null Then
                 Dim BrEnt As BlockReference = Nothing
                 Using Trans As Autodesk.AutoCAD.DatabaseServices.Transaction = RES.Database.TransactionManager.StartTransaction
-                    Dim Ent As Entity = RES.GetObject(0)
+                    Dim Ent As Entity = RES.GetObject(Autodesk.AutoCAD.DatabaseServices.OpenMode.ForRead)
                     If TypeOf Ent Is BlockReference Then
                         Dim _BrEnt As BlockReference = Ent
                         ' Only a block whose name contains "ZALRIZA" and that carries attributes
@@ -75,15 +75,15 @@ Public Class 模具规格
 
                                     ' Any region in the profile makes the user confirm the die
                                     ' category by hand, whatever ListMouldType returned.
-                                    Dim Bl8 As Boolean = False
+                                    Dim HasRegion As Boolean = False
                                     For Each ent As Entity In ENTS.CheckEnt
                                         If TypeOf ent Is Autodesk.AutoCAD.DatabaseServices.Region Then
-                                            Bl8 = True
+                                            HasRegion = True
                                             Exit For
                                         End If
                                     Next
 
-                                    If Bl8 = True Then
+                                    If HasRegion = True Then
                                         Acap.ShowModalDialog(AcCoreApp.MainWindow.Handle, New 模具类别选择窗体, False)
                                     End If
 
@@ -98,7 +98,6 @@ Public Class 模具规格
                                     ' Otherwise this conversion fails.
                                     Dim ZL As Double = ENTS.CADDic("ZL")
                                     Dim WD As Double = ENTS.CADDic("WD")
-                                    Dim bjlb As String = My.Settings.报价类别
                                     Dim BJpath As String = GetMyDllPath() & "报价\常规.xls"
                                     Dim H As Double = ListMinH(ENTS.CheckEnt, 1)
                                     Dim LH As Double = ListLH(ENTS.CheckEnt)
@@ -205,14 +204,13 @@ Public Class 模具规格
     ''' outlines, all text, all dimensions, and layer-4 and layer-7 geometry.
     ''' </summary>
     Private Function GetBrZYDrawing(BrEnt As BlockReference) As ZY_CAD
-        Dim CADZY As ZY_CAD
         Dim Min As Autodesk.AutoCAD.Geometry.Point3d
         Dim Max As Autodesk.AutoCAD.Geometry.Point3d
         GetBox(BrEnt, Min, Max)
         Dim CheckAllEnt As New List(Of Entity)
         Dim CheckEnt As New List(Of Entity)
         Dim db As Autodesk.AutoCAD.DatabaseServices.Database = AcCoreApp.DocumentManager.MdiActiveDocument.Database
-        Dim myDocument As Autodesk.AutoCAD.EditorInput.Editor = AcCoreApp.DocumentManager.MdiActiveDocument.Editor
+        Dim ed As Autodesk.AutoCAD.EditorInput.Editor = AcCoreApp.DocumentManager.MdiActiveDocument.Editor
         'region
         Dim myFilterList(8) As Autodesk.AutoCAD.DatabaseServices.TypedValue
         myFilterList.SetValue(New Autodesk.AutoCAD.DatabaseServices.TypedValue(-4, "<AND"), 0)
@@ -225,12 +223,12 @@ Public Class 模具规格
         myFilterList.SetValue(New Autodesk.AutoCAD.DatabaseServices.TypedValue(8, "1"), 7)
         myFilterList.SetValue(New Autodesk.AutoCAD.DatabaseServices.TypedValue(-4, "AND>"), 8)
         Dim SelectionFilter As New Autodesk.AutoCAD.EditorInput.SelectionFilter(myFilterList)
-        Dim mySelection As Autodesk.AutoCAD.EditorInput.PromptSelectionResult = myDocument.SelectAll(SelectionFilter)
+        Dim mySelection As Autodesk.AutoCAD.EditorInput.PromptSelectionResult = ed.SelectAll(SelectionFilter)
         If mySelection.Status = Autodesk.AutoCAD.EditorInput.PromptStatus.OK Then
-            Dim myBlockIds As Autodesk.AutoCAD.EditorInput.SelectionSet = mySelection.Value
+            Dim SSet As Autodesk.AutoCAD.EditorInput.SelectionSet = mySelection.Value
             Using Trans As Autodesk.AutoCAD.DatabaseServices.Transaction = db.TransactionManager.StartTransaction()
-                For Each selObj As Autodesk.AutoCAD.EditorInput.SelectedObject In myBlockIds
-                    Dim Ent As Entity = Trans.GetObject(selObj.ObjectId, 0)
+                For Each selObj As Autodesk.AutoCAD.EditorInput.SelectedObject In SSet
+                    Dim Ent As Entity = Trans.GetObject(selObj.ObjectId, Autodesk.AutoCAD.DatabaseServices.OpenMode.ForRead)
                     ' Every selection is on the whole drawing, so each entity is kept only if
                     ' EntitySelecWindow accepts it against the frame box.
                     If EntitySelecWindow(Ent, Min, Max) Then
@@ -251,12 +249,12 @@ Public Class 模具规格
         ' The wildcard takes both TEXT and MTEXT on any layer.
         myFilterList.SetValue(New Autodesk.AutoCAD.DatabaseServices.TypedValue(0, "*TEXT"), 0)
         SelectionFilter = New Autodesk.AutoCAD.EditorInput.SelectionFilter(myFilterList)
-        mySelection = myDocument.SelectAll(SelectionFilter)
+        mySelection = ed.SelectAll(SelectionFilter)
         If mySelection.Status = Autodesk.AutoCAD.EditorInput.PromptStatus.OK Then
-            Dim myBlockIds As Autodesk.AutoCAD.EditorInput.SelectionSet = mySelection.Value
+            Dim SSet As Autodesk.AutoCAD.EditorInput.SelectionSet = mySelection.Value
             Using Trans As Autodesk.AutoCAD.DatabaseServices.Transaction = db.TransactionManager.StartTransaction()
-                For Each selObj As Autodesk.AutoCAD.EditorInput.SelectedObject In myBlockIds
-                    Dim Ent As Entity = Trans.GetObject(selObj.ObjectId, 0)
+                For Each selObj As Autodesk.AutoCAD.EditorInput.SelectedObject In SSet
+                    Dim Ent As Entity = Trans.GetObject(selObj.ObjectId, Autodesk.AutoCAD.DatabaseServices.OpenMode.ForRead)
                     If EntitySelecWindow(Ent, Min, Max) Then
                         TextEnt.Add(Ent)
                     End If
@@ -270,12 +268,12 @@ Public Class 模具规格
         ' Dimensions are taken from every layer.
         myFilterList.SetValue(New Autodesk.AutoCAD.DatabaseServices.TypedValue(0, "DIMENSION"), 0)
         SelectionFilter = New Autodesk.AutoCAD.EditorInput.SelectionFilter(myFilterList)
-        mySelection = myDocument.SelectAll(SelectionFilter)
+        mySelection = ed.SelectAll(SelectionFilter)
         If mySelection.Status = Autodesk.AutoCAD.EditorInput.PromptStatus.OK Then
-            Dim myBlockIds As Autodesk.AutoCAD.EditorInput.SelectionSet = mySelection.Value
+            Dim SSet As Autodesk.AutoCAD.EditorInput.SelectionSet = mySelection.Value
             Using Trans As Autodesk.AutoCAD.DatabaseServices.Transaction = db.TransactionManager.StartTransaction()
-                For Each selObj As Autodesk.AutoCAD.EditorInput.SelectedObject In myBlockIds
-                    Dim Ent As Entity = Trans.GetObject(selObj.ObjectId, 0)
+                For Each selObj As Autodesk.AutoCAD.EditorInput.SelectedObject In SSet
+                    Dim Ent As Entity = Trans.GetObject(selObj.ObjectId, Autodesk.AutoCAD.DatabaseServices.OpenMode.ForRead)
                     If EntitySelecWindow(Ent, Min, Max) Then
                         DimEnt.Add(Ent)
                     End If
@@ -297,12 +295,12 @@ Public Class 模具规格
         myFilterList.SetValue(New Autodesk.AutoCAD.DatabaseServices.TypedValue(8, "4"), 7)
         myFilterList.SetValue(New Autodesk.AutoCAD.DatabaseServices.TypedValue(-4, "AND>"), 8)
         SelectionFilter = New Autodesk.AutoCAD.EditorInput.SelectionFilter(myFilterList)
-        mySelection = myDocument.SelectAll(SelectionFilter)
+        mySelection = ed.SelectAll(SelectionFilter)
         If mySelection.Status = Autodesk.AutoCAD.EditorInput.PromptStatus.OK Then
-            Dim myBlockIds As Autodesk.AutoCAD.EditorInput.SelectionSet = mySelection.Value
+            Dim SSet As Autodesk.AutoCAD.EditorInput.SelectionSet = mySelection.Value
             Using Trans As Autodesk.AutoCAD.DatabaseServices.Transaction = db.TransactionManager.StartTransaction()
-                For Each selObj As Autodesk.AutoCAD.EditorInput.SelectedObject In myBlockIds
-                    Dim Ent As Entity = Trans.GetObject(selObj.ObjectId, 0)
+                For Each selObj As Autodesk.AutoCAD.EditorInput.SelectedObject In SSet
+                    Dim Ent As Entity = Trans.GetObject(selObj.ObjectId, Autodesk.AutoCAD.DatabaseServices.OpenMode.ForRead)
                     If EntitySelecWindow(Ent, Min, Max) Then
                         If CAD_Entity_Type(Ent, "") Then
                             CheckFourEnt.Add(Ent)
@@ -328,12 +326,12 @@ Public Class 模具规格
         myFilterList.SetValue(New Autodesk.AutoCAD.DatabaseServices.TypedValue(8, "7"), 8)
         myFilterList.SetValue(New Autodesk.AutoCAD.DatabaseServices.TypedValue(-4, "AND>"), 9)
         SelectionFilter = New Autodesk.AutoCAD.EditorInput.SelectionFilter(myFilterList)
-        mySelection = myDocument.SelectAll(SelectionFilter)
+        mySelection = ed.SelectAll(SelectionFilter)
         If mySelection.Status = Autodesk.AutoCAD.EditorInput.PromptStatus.OK Then
-            Dim myBlockIds As Autodesk.AutoCAD.EditorInput.SelectionSet = mySelection.Value
+            Dim SSet As Autodesk.AutoCAD.EditorInput.SelectionSet = mySelection.Value
             Using Trans As Autodesk.AutoCAD.DatabaseServices.Transaction = db.TransactionManager.StartTransaction()
-                For Each selObj As Autodesk.AutoCAD.EditorInput.SelectedObject In myBlockIds
-                    Dim Ent As Entity = Trans.GetObject(selObj.ObjectId, 0)
+                For Each selObj As Autodesk.AutoCAD.EditorInput.SelectedObject In SSet
+                    Dim Ent As Entity = Trans.GetObject(selObj.ObjectId, Autodesk.AutoCAD.DatabaseServices.OpenMode.ForRead)
                     If EntitySelecWindow(Ent, Min, Max) Then
                         CheckSevenEnt.Add(Ent)
                     End If
@@ -381,8 +379,7 @@ Public Class 模具规格
         End If
 
         ' CADName is the BSTH value, and CADEnt is the frame the collection came from.
-        CADZY = New ZY_CAD With {.CADName = BR_Text, .CADEnt = BrEnt, .CADDic = Dicbr, .CheckAllEnt = CheckAllEnt, .CheckEnt = CheckEnt, .CheckFourEnt = CheckFourEnt, .CheckSevenEnt = CheckSevenEnt, .DimEnt = DimEnt, .TextEnt = TextEnt}
-        Return CADZY
+        Return New ZY_CAD With {.CADName = BR_Text, .CADEnt = BrEnt, .CADDic = Dicbr, .CheckAllEnt = CheckAllEnt, .CheckEnt = CheckEnt, .CheckFourEnt = CheckFourEnt, .CheckSevenEnt = CheckSevenEnt, .DimEnt = DimEnt, .TextEnt = TextEnt}
 
     End Function
 End Class

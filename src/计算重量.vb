@@ -16,7 +16,7 @@ Public Class 计算重量
         Try
             Call CalculateWeight()
         Catch ex As System.Exception
-            MsgBox(ex.Message, 0, "提示")
+            MsgBox(ex.Message, MsgBoxStyle.OkOnly, "提示")
         End Try
     End Sub
 #Region "面积计算1-12"
@@ -350,7 +350,7 @@ Public Class 计算重量
     ''' </summary>
     Private Sub AddBlockReferenceData(OutPutId As ObjectId, MD As String, LayerName As String, MJJD As Integer, ZLJD As Integer)
         Dim acCurDb As Database
-        Dim MD1 As String
+        Dim OldMD As String
         acCurDb = HostApplicationServices.WorkingDatabase
 
         Using acTrans As Transaction = acCurDb.TransactionManager.StartTransaction()
@@ -358,10 +358,10 @@ Public Class 计算重量
                 Dim acBlkRef As BlockReference = OutPutId.GetObject(OpenMode.ForWrite)
                 If acBlkRef.Hyperlinks.Count >= 1 Then
                     If Not acBlkRef.Hyperlinks(0).Name = "" Then
-                        MD1 = acBlkRef.Hyperlinks(0).Name
+                        OldMD = acBlkRef.Hyperlinks(0).Name
                         ' The densities are compared as numbers, so 2.7 and 2.70 do not raise the
                         ' warning, and the leading minus of a layer-8 density is ignored.
-                        If Not Math.Abs(CDbl(MD1)) = CDbl(MD) Then
+                        If Not Math.Abs(CDbl(OldMD)) = CDbl(MD) Then
                             CAD_MSG(vbCr & vbLf & "密度和上次不一样！")
                         End If
                     End If
