@@ -99,17 +99,16 @@ Public Class PDF窗体
     Private Sub ListBox1_MouseDoubleClick(sender As Object, e As MouseEventArgs) Handles ListBox1.MouseDoubleClick
         If e.Button = MouseButtons.Left Then
             Clipboard.Clear()
-            Dim Directory As String = "\\" & My.Settings.PDF服务器 & "\pdf\" & ListBox1.SelectedItem
+            Dim PdfPath As String = "\\" & My.Settings.PDF服务器 & "\pdf\" & ListBox1.SelectedItem
             Try
-                Process.Start(Directory)
+                Process.Start(PdfPath)
             Catch ex As Exception
                 MsgBox(ex.Message, MsgBoxStyle.OkOnly, "提示")
                 Exit Sub
             End Try
 
             ' The clipboard is set only after the file opened without error.
-            Dim Filename As String = Path.GetFileNameWithoutExtension(Directory)
-            Clipboard.SetText(Filename)
+            Clipboard.SetText(Path.GetFileNameWithoutExtension(PdfPath))
         End If
     End Sub
 
@@ -136,9 +135,7 @@ Public Class PDF窗体
 
     Private Sub ToolStripMenuItem3_Click(sender As Object, e As EventArgs) Handles ToolStripMenuItem2.Click
         Try
-            Dim result As DialogResult
-            result = FolderBrowserDialog1.ShowDialog
-            If result = DialogResult.OK Then
+            If FolderBrowserDialog1.ShowDialog = DialogResult.OK Then
                 Dim Directory As String
                 Directory = FolderBrowserDialog1.SelectedPath
                 Directory = Directory & "\"

@@ -78,9 +78,9 @@ Public Class 签名
                 Dim ss As SelectionSet = SelectRes.Value
                 Using trans As Transaction = db.TransactionManager.StartTransaction
                     Dim DblCol As New DoubleCollection
-                    For Each objid As SelectedObject In ss
-                        Dim ent As Entity = trans.GetObject(objid.ObjectId, OpenMode.ForRead)
-                        If objid.ObjectId.ObjectClass.DxfName = "INSERT" Then
+                    For Each selObj As SelectedObject In ss
+                        Dim ent As Entity = trans.GetObject(selObj.ObjectId, OpenMode.ForRead)
+                        If selObj.ObjectId.ObjectClass.DxfName = "INSERT" Then
                             Dim br As BlockReference = ent
                             ' Only a block whose name contains both ZALRIZA and ZY_A3 switches to
                             ' A3. A3 found here is never turned back to A4 by the line check.
@@ -89,7 +89,7 @@ Public Class 签名
                                     Paper = "A3"
                                 End If
                             End If
-                        ElseIf objid.ObjectId.ObjectClass.DxfName = "LINE" Then
+                        ElseIf selObj.ObjectId.ObjectClass.DxfName = "LINE" Then
                             Dim line As Line = ent
                             DblCol.Add(line.Length)
                         End If
@@ -141,19 +141,19 @@ Public Class 签名
         End Using
     End Sub
 
-    Private Sub InsertSignName(ByVal FilePath As String, ByVal InPt As Point3d, ByVal str As String) '插入签名
+    Private Sub InsertSignName(ByVal FilePath As String, ByVal InPt As Point3d, ByVal Paper As String) '插入签名
         Dim doc As Document = Application.DocumentManager.MdiActiveDocument
         Dim FileName As String = Path.GetFileNameWithoutExtension(FilePath)
         Using doc.LockDocument
             Using trans As Transaction = doc.TransactionManager.StartTransaction
                 Dim bt As BlockTable = trans.GetObject(doc.Database.BlockTableId, OpenMode.ForRead)
                 Dim btr As BlockTableRecord = trans.GetObject(bt(BlockTableRecord.ModelSpace), OpenMode.ForWrite)
-                Dim name_news As BlockReference
+                Dim SignBr As BlockReference
                 Dim td As DBText
                 ' An existing definition with the file's name is reused, so the file is read only
                 ' on the first insert into a drawing.
                 If bt.Has(FileName) Then
-                    name_news = New BlockReference(InPt, bt(FileName))
+                    SignBr = New BlockReference(InPt, bt(FileName))
                 Else
                     Using BlkDb As Database = New Database(False, True)
                         ' CloseInput(True) loads the whole file, so BlkDb can be disposed once
@@ -165,18 +165,18 @@ Public Class 签名
                         ' Renamed to the bare file name so that bt.Has(FileName) finds it on the
                         ' next insert.
                         objBTR.Name = FileName
-                        name_news = New BlockReference(InPt, objBTRId)
+                        SignBr = New BlockReference(InPt, objBTRId)
                     End Using
                 End If
                 td = New DBText
-                If str = "A3" Then
+                If Paper = "A3" Then
                     ' For A3 the block is scaled 1.6 and the date sits at (31.2, 2.4) from the
                     ' point with height 6.4. For A4 it sits at (19.5, 1.5) with height 4.
-                    name_news.ScaleFactors = New Scale3d(1.6, 1.6, 1.6)
+                    SignBr.ScaleFactors = New Scale3d(1.6, 1.6, 1.6)
 
                     td.Position = New Point3d(InPt.X + 19.5 * 1.6, InPt.Y + 1.5 * 1.6, 0)
                     td.Height = 6.4
-                ElseIf str = "A4" Then
+                ElseIf Paper = "A4" Then
                     td.Position = New Point3d(InPt.X + 19.5, InPt.Y + 1.5, 0)
                     td.Height = 4
                 End If
@@ -188,11 +188,11 @@ Public Class 签名
                 End If
                 ' Both entities must be appended to model space before they are registered with
                 ' the transaction.
-                btr.AppendEntity(name_news)
+                btr.AppendEntity(SignBr)
                 btr.AppendEntity(td)
                 trans.AddNewlyCreatedDBObject(td, True)
-                trans.AddNewlyCreatedDBObject(name_news, True)
-                name_news.Dispose()
+                trans.AddNewlyCreatedDBObject(SignBr, True)
+                SignBr.Dispose()
                 td.Dispose()
                 trans.Commit()
             End Using

@@ -14,7 +14,7 @@ Public Class 签名窗体
 
     Private Sub ListBox1_KeyPress(sender As Object, e As KeyPressEventArgs) Handles ListBox1.KeyPress
         ' Space confirms the same way as the OK button.
-        If e.KeyChar = Chr(32) Then
+        If e.KeyChar = ChrW(Keys.Space) Then
             Button1_Click(sender, e)
         End If
     End Sub

@@ -16,8 +16,8 @@ Public Class 合并图纸到图册窗体
     Private Sub 整理图册窗体_Load(sender As Object, e As EventArgs) Handles Me.Load
         If Path <> "" Then
             Dim FileNameList As Collection = 常用已封装函数.GetCADFileName(Path) '从路径中获取图号文件列表
-            For Each as1 As String In FileNameList
-                ListBox1.Items.Add(as1) '将图号装载入列表
+            For Each FileName As String In FileNameList
+                ListBox1.Items.Add(FileName) '将图号装载入列表
             Next
             OpenFileDialog1.InitialDirectory = Path
         End If
@@ -35,13 +35,13 @@ Public Class 合并图纸到图册窗体
         ListBox1.SelectedItem = 常用已封装函数.GetCurrentDocumentName()
     End Sub
     Private Sub Button1_Click(sender As Object, e As EventArgs) Handles Button1.Click
-        For Each as1 As String In ListBox1.Items '将listbox1中的所有项逐项遍历
+        For Each FileName As String In ListBox1.Items '将listbox1中的所有项逐项遍历
             ' A name that is already in the work list is not added again.
             If ListBox2.Items.Count = 0 Then
-                ListBox2.Items.Add(as1)
+                ListBox2.Items.Add(FileName)
             Else
-                If Not ListBox2.Items.Contains(as1) Then
-                    ListBox2.Items.Add(as1)
+                If Not ListBox2.Items.Contains(FileName) Then
+                    ListBox2.Items.Add(FileName)
                 End If
             End If
         Next
@@ -55,12 +55,12 @@ Public Class 合并图纸到图册窗体
     End Sub
 
     Private Sub Button2_Click(sender As Object, e As EventArgs) Handles Button2.Click
-        For Each as1 As String In ListBox1.SelectedItems '将listbox1中的选中项逐项遍历
+        For Each FileName As String In ListBox1.SelectedItems '将listbox1中的选中项逐项遍历
             If ListBox2.Items.Count = 0 Then
-                ListBox2.Items.Add(as1)
+                ListBox2.Items.Add(FileName)
             Else
-                If Not ListBox2.Items.Contains(as1) Then
-                    ListBox2.Items.Add(as1)
+                If Not ListBox2.Items.Contains(FileName) Then
+                    ListBox2.Items.Add(FileName)
                 End If
             End If
         Next
@@ -165,7 +165,6 @@ Public Class 合并图纸到图册窗体
         Me.Close()
     End Sub
     Private Function WblockZY(FilePath As String, FileNum As Integer) As Boolean
-        Dim Ov As Boolean = False
         Dim FileName As String = System.IO.Path.GetFileNameWithoutExtension(FilePath)
         ' The database is created without default objects and is not opened as a document.
         ' FileShare.ReadWrite lets a drawing that is already open elsewhere still be read.
@@ -223,7 +222,7 @@ Public Class 合并图纸到图册窗体
             End If
             End Using
         End Using
-        Return Ov
+        Return False
     End Function
     ''' <summary>
     ''' Only Mode 1 does any work. For any other mode, BLStr is returned as Nothing and MidPt as the

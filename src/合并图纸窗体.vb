@@ -118,13 +118,13 @@ Public Class 合并图纸窗体
                     ListBox2.SelectedItem = ListBox2.Items(0)
                     ListBox2.Focus()
                     ListBox2.Refresh()
-                    Dim jcz As String = ListBox2.Items(0)
-                    Dim myPath As String = TextBox1.Text & jcz & ".dwg"
+                    Dim DrawingName As String = ListBox2.Items(0)
+                    Dim myPath As String = TextBox1.Text & DrawingName & ".dwg"
                     Dim cPath As String = myPath
                     ' A network folder is copied to C:\CAD\ first. That folder is deleted after
                     ' the loop.
                     If TextBox1.Text.Contains("\\") Then
-                        cPath = Environ("SystemDrive") & "\CAD\" & jcz & ".dwg"
+                        cPath = Environ("SystemDrive") & "\CAD\" & DrawingName & ".dwg"
                         My.Computer.FileSystem.CopyFile(myPath, cPath)
                     End If
                     ' xh counts only files that succeed, so a failed file does not leave a gap in
@@ -209,26 +209,26 @@ Public Class 合并图纸窗体
                     Dim JoinList As New List(Of JoinFileData), iC As Integer
                     For Each cadFrames In FrameList
                         iC = iC + 1
-                        Dim Txt = ReadBlock(cadFrames.CADEnt)
+                        Dim TKAttDic = ReadBlock(cadFrames.CADEnt)
                         Dim NewDwgTxt As String = ""
-                        If Txt.ContainsKey("BSTH") Then NewDwgTxt = Txt.Item("BSTH")
+                        If TKAttDic.ContainsKey("BSTH") Then NewDwgTxt = TKAttDic.Item("BSTH")
                         Dim minP = cadFrames.CADEnt.GeometricExtents.MinPoint
                         Dim maxP = cadFrames.CADEnt.GeometricExtents.MaxPoint
 
-                        ' dx is the frame's height. Near 200 gives a 297×280 window: frame max
+                        ' dy is the frame's height. Near 200 gives a 297×280 window: frame max
                         ' (500,300) becomes maxP (505,375) and minP (208,95). minP2/maxP2 must be
                         ' taken from the original maxP before it moves; they mark a 35×12
                         ' title-text box at the frame's top-right corner. Heights outside both
                         ' ranges keep the frame extents, and lx and ly are not assigned here.
-                        Dim dx As Double = maxP.Y - minP.Y, minP2 As Point3d, maxP2 As Point3d, lx As Double, ly As Double
-                        If dx > 195 AndAlso dx < 205 Then
+                        Dim dy As Double = maxP.Y - minP.Y, minP2 As Point3d, maxP2 As Point3d, lx As Double, ly As Double
+                        If dy > 195 AndAlso dy < 205 Then
                             maxP2 = maxP
                             minP2 = New Point3d(maxP.X - 35, maxP.Y - 12, 0)
                             maxP = New Point3d(maxP.X + 5, maxP.Y + 75, 0)
                             minP = New Point3d(maxP.X - 297, maxP.Y - 280, 0)
                             lx = 297
                             ly = 280
-                        ElseIf dx > 400 AndAlso dx < 410 Then
+                        ElseIf dy > 400 AndAlso dy < 410 Then
                             maxP = New Point3d(maxP.X + 8, maxP.Y + 110, 0)
                             minP = New Point3d(maxP.X - 594, maxP.Y - 522, 0)
                             lx = 594
@@ -262,8 +262,8 @@ Public Class 合并图纸窗体
                             If NewDwgTxt = "" AndAlso InsertDBText.Count = 1 Then
                                 For Each iDB In InsertDBText
                                     If iDB.ObjectId.ObjectClass.Name = "AcDbText" Then
-                                        Dim Db As DBText = iDB
-                                        NewDwgTxt = Replace(Db.TextString, " ", "")
+                                        Dim dbt As DBText = iDB
+                                        NewDwgTxt = Replace(dbt.TextString, " ", "")
                                     ElseIf iDB.ObjectId.ObjectClass.Name = "AcDbMText" Then
                                         Dim m As MText = iDB
                                         NewDwgTxt = Replace(m.Text, " ", "")

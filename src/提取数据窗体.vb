@@ -124,8 +124,7 @@ Public Class 提取数据窗体
                     MouldCheckExcel = CreateObject("Excel.application")   '打开新的Excel程序
                     MouldCheckExcel.Visible = False     '这个也可以隐藏Excel,比改窗口样式效率要高，可以100%隐藏
                     MouldCheckExcel.Workbooks.add
-                    Dim MouldCheckExcelBooks As Object = MouldCheckExcel.ActiveWorkbook
-                    Dim MouldCheckExcelBooksSheel As Object = MouldCheckExcelBooks.ActiveSheet
+                    Dim MouldCheckExcelBooksSheel As Object = MouldCheckExcel.ActiveWorkbook.ActiveSheet
                     ' Row 1 holds the headers. Data starts at row 2 because nowrow starts at 1 and
                     ' PickDrawingData adds 1 before each write.
                     With MouldCheckExcelBooksSheel
@@ -150,17 +149,17 @@ Public Class 提取数据窗体
                         ListBox2.Refresh()
                         Dim DrawingName As String = ListBox2.Items(0)
                         Dim FilePath As String = TextBox1.Text & DrawingName & ".dwg"                    '图纸全路径
-                        Dim Path As String = FilePath
+                        Dim ReadPath As String = FilePath
                         ' A folder text containing "\\" is taken as a network share. This CopyFile
                         ' call does not overwrite, so a name already in C:\CAD\ raises an error,
                         ' and the Catch below then ends the whole run.
                         If TextBox1.Text.Contains("\\") Then
-                            Path = Environ("SystemDrive") & "\CAD\" & DrawingName & ".dwg"
-                            My.Computer.FileSystem.CopyFile(FilePath, Path)  '局域网文件必须复制到本地文件读取
+                            ReadPath = Environ("SystemDrive") & "\CAD\" & DrawingName & ".dwg"
+                            My.Computer.FileSystem.CopyFile(FilePath, ReadPath)  '局域网文件必须复制到本地文件读取
                         End If
                         ' nowrow is passed ByRef. Each call moves it down one row per title block
                         ' written, or one row for a file that gave no data.
-                        PickDrawingData(Path, MouldCheckExcel, nowrow)
+                        PickDrawingData(ReadPath, MouldCheckExcel, nowrow)
                         ListBox2.Items.Remove(ListBox2.Items(0))
                         If Esc Then
                             Exit Do
@@ -195,7 +194,7 @@ Public Class 提取数据窗体
     ''' sheet row per title block found. Any exception adds one row marked "图形文件无效". Rows written
     ''' before the error stay.
     ''' </summary>
-    Private Sub PickDrawingData(ByVal FilePath As String, xlSheet As Object, ByRef NowRow As Integer)
+    Private Sub PickDrawingData(ByVal FilePath As String, xlApp As Object, ByRef NowRow As Integer)
         Dim DrawingName As String = IO.Path.GetFileNameWithoutExtension(FilePath)
         Try
             ' Database(False, True) makes an empty database with no document. FileShare.ReadWrite
@@ -205,7 +204,7 @@ Public Class 提取数据窗体
                 dwg.ReadDwgFile(FilePath, FileShare.ReadWrite, True, Nothing)
                 dwg.CloseInput(True)
                 Dim BrList As New List(Of BlockReference)
-                Dim AllTextList As New List(Of Entity)
+                Dim AllEntList As New List(Of Entity)
                 Dim AllLineList As New List(Of Entity)
                 Using Tr As Transaction = dwg.TransactionManager.StartTransaction
                     Dim BlockTb As BlockTable = Tr.GetObject(dwg.BlockTableId, OpenMode.ForRead)
@@ -229,15 +228,15 @@ Public Class 提取数据窗体
                                 AllLineList.Add(Ent)
                             End If
                         ElseIf TypeOf Ent Is DBText Or TypeOf Ent Is MText Then
-                            AllTextList.Add(Ent)
+                            AllEntList.Add(Ent)
                         ElseIf TypeOf Ent Is Circle Or
                             TypeOf Ent Is Polyline Or
                             TypeOf Ent Is Region Or
                             TypeOf Ent Is Ellipse Then
-                            ' Despite its name, AllTextList also collects these shapes from layer
+                            ' AllEntList also collects these shapes from layer
                             ' "1". GetAllData sorts them into CheckEnt and the texts into TextEnt.
                             If Ent.Layer = "1" AndAlso CAD_Entity_Type(Ent, "") Then
-                                AllTextList.Add(Ent)
+                                AllEntList.Add(Ent)
                             End If
                         End If
                     Next
@@ -263,70 +262,68 @@ Public Class 提取数据窗体
                     ' Both arrays run parallel to BrList: index i belongs to BrList(i).
                     Dim CheckEnt(BrList.Count - 1) As List(Of Entity)
                     Dim TextEnt(BrList.Count - 1) As List(Of Entity)
-                    GetAllData(BrList, AllTextList, CheckEnt, TextEnt)
+                    GetAllData(BrList, AllEntList, CheckEnt, TextEnt)
                     '前面获取到了图框里面的实体，实体分组了
                     Dim MyZY_CADList As New List(Of ZY_CAD)
                     For i = 0 To BrList.Count - 1
-                        Dim ListBr As Dictionary(Of String, String) = ReadBlock(BrList(i))
-                        Dim KHTH As String = ""
-                        If ListBr.ContainsKey("BSTH") Then
-                            KHTH = ListBr("BSTH")
+                        Dim TKAttDic As Dictionary(Of String, String) = ReadBlock(BrList(i))
+                        Dim BSTH As String = ""
+                        If TKAttDic.ContainsKey("BSTH") Then
+                            BSTH = TKAttDic("BSTH")
                         End If
-                        MyZY_CADList.Add(New ZY_CAD With {.CADName = KHTH, .CADEnt = BrList(i), .CADDic = ListBr, .CheckEnt = CheckEnt(i), .TextEnt = TextEnt(i)})
+                        MyZY_CADList.Add(New ZY_CAD With {.CADName = BSTH, .CADEnt = BrList(i), .CADDic = TKAttDic, .CheckEnt = CheckEnt(i), .TextEnt = TextEnt(i)})
                     Next
                     ' Sorts by CADName in descending order, so blocks with an empty number come
                     ' last.
                     MyZY_CADList.Sort(Function(x, y) y.CADName.CompareTo(x.CADName))
-                    For Each Ef As ZY_CAD In MyZY_CADList
+                    For Each cadFrame As ZY_CAD In MyZY_CADList
                         NowRow = NowRow + 1
                         ' Blocks that pass this test get only the number, the weight and a remark.
                         ' All other columns stay empty.
-                        If GeReMainID(Ef) Then
-                            If Ef.CADName = "" Then
-                                xlSheet.cells(NowRow, 1).value = DrawingName
-                                xlSheet.cells(NowRow, 5).value = ReadZY_CAD_ZL(Ef, "穿胶后")
-                                xlSheet.cells(NowRow, 13).value = "隔热料主型号,本司图号读取消失败"
+                        If GeReMainID(cadFrame) Then
+                            If cadFrame.CADName = "" Then
+                                xlApp.cells(NowRow, 1).value = DrawingName
+                                xlApp.cells(NowRow, 5).value = ReadZY_CAD_ZL(cadFrame, "穿胶后")
+                                xlApp.cells(NowRow, 13).value = "隔热料主型号,本司图号读取消失败"
                             Else
-                                xlSheet.cells(NowRow, 1).value = Ef.CADName
-                                xlSheet.cells(NowRow, 5).value = ReadZY_CAD_ZL(Ef, "穿胶后")
-                                xlSheet.cells(NowRow, 13).value = "隔热料主型号"
+                                xlApp.cells(NowRow, 1).value = cadFrame.CADName
+                                xlApp.cells(NowRow, 5).value = ReadZY_CAD_ZL(cadFrame, "穿胶后")
+                                xlApp.cells(NowRow, 13).value = "隔热料主型号"
                             End If
                         Else
-                            xlSheet.cells(NowRow, 1).value = Ef.CADName
-                            If Ef.CADDic.ContainsKey("KHTH") Then
-                                xlSheet.cells(NowRow, 2).value = Ef.CADDic("KHTH")
+                            xlApp.cells(NowRow, 1).value = cadFrame.CADName
+                            If cadFrame.CADDic.ContainsKey("KHTH") Then
+                                xlApp.cells(NowRow, 2).value = cadFrame.CADDic("KHTH")
                             End If
                             ' A missing "MJ", "WD" or "ZL" key, or a non-numeric "WD" or "ZL",
                             ' throws here. The whole file then gets an extra "图形文件无效" row.
-                            xlSheet.cells(NowRow, 3).value = Ef.CADDic("MJ")
-                            Dim 模具周长 As Double = Ef.CADDic("WD")
-                            xlSheet.cells(NowRow, 4).value = 模具周长
-                            Dim 模具重量 As Double = Ef.CADDic("ZL")
-                            xlSheet.cells(NowRow, 5).value = 模具重量
-                            Dim 模具类别 As String = ListMouldType(Ef.CheckEnt)
-                            xlSheet.cells(NowRow, 6).value = 模具类别
-                            xlSheet.cells(NowRow, 7).value = Read_CAD_BMCL(Ef)
+                            xlApp.cells(NowRow, 3).value = cadFrame.CADDic("MJ")
+                            Dim 模具外接圆 As Double = cadFrame.CADDic("WD")
+                            xlApp.cells(NowRow, 4).value = 模具外接圆
+                            Dim 模具重量 As Double = cadFrame.CADDic("ZL")
+                            xlApp.cells(NowRow, 5).value = 模具重量
+                            Dim 模具类别 As String = ListMouldType(cadFrame.CheckEnt)
+                            xlApp.cells(NowRow, 6).value = 模具类别
+                            xlApp.cells(NowRow, 7).value = Read_CAD_BMCL(cadFrame)
                             Dim PMJ As String = ""
                             Dim ZSMJ As String = ""
-                            Read_CAD_ZSMJ(Ef, ZSMJ, PMJ)
-                            xlSheet.cells(NowRow, 8).value = PMJ
-                            xlSheet.cells(NowRow, 9).value = ZSMJ
+                            Read_CAD_ZSMJ(cadFrame, ZSMJ, PMJ)
+                            xlApp.cells(NowRow, 8).value = PMJ
+                            xlApp.cells(NowRow, 9).value = ZSMJ
                             Dim 模具费用 As String
                             Dim 报价按类别 As String
                             ' "错误" means the mould type could not be found. The price fields are
                             ' cleared so this row does not show values left from an earlier block.
                             If 模具类别 <> "错误" Then
-                                Dim 模具长宽 As Double = ListMinH(Ef.CheckEnt, 1)
-                                Dim 模具齿长 As Double = ListLH(Ef.CheckEnt)
-                                Dim 报价类别 As String
-                                报价类别 = GetMyDllPath() & "报价\" & My.Settings.报价类别 & ".xls"
-                                ExcelPrice(报价类别, 模具周长, 模具重量, 模具长宽, 模具齿长, 模具类别)
+                                Dim 模具长宽 As Double = ListMinH(cadFrame.CheckEnt, 1)
+                                Dim 模具齿长 As Double = ListLH(cadFrame.CheckEnt)
+                                ExcelPrice(GetMyDllPath() & "报价\" & My.Settings.报价类别 & ".xls", 模具外接圆, 模具重量, 模具长宽, 模具齿长, 模具类别)
                             Else
                                 MouldPrice = ""
                                 MouldJT = ""
                                 MouldGG = ""
                             End If
-                            模具费用 = Read_CAD_MouldPrice(Ef)
+                            模具费用 = Read_CAD_MouldPrice(cadFrame)
                             报价按类别 = ""
                             ' The price written on the drawing wins. The computed price is used
                             ' only when no single value was found or the value held "*". Column 13
@@ -335,32 +332,32 @@ Public Class 提取数据窗体
                                 模具费用 = MouldPrice
                                 报价按类别 = "报价按" & My.Settings.报价类别
                             End If
-                            xlSheet.cells(NowRow, 10).value = 模具费用
-                            xlSheet.cells(NowRow, 11).value = MouldJT
-                            xlSheet.cells(NowRow, 12).value = MouldGG
+                            xlApp.cells(NowRow, 10).value = 模具费用
+                            xlApp.cells(NowRow, 11).value = MouldJT
+                            xlApp.cells(NowRow, 12).value = MouldGG
                             ' With no number read, the file name fills column 1 and the remark is
                             ' extended. For example, "报价按A" becomes "报价按A,本司图号读取失败".
-                            If Ef.CADName = "" Then
-                                xlSheet.cells(NowRow, 1).value = DrawingName
+                            If cadFrame.CADName = "" Then
+                                xlApp.cells(NowRow, 1).value = DrawingName
                                 If 报价按类别 = "" Then
                                     报价按类别 = "本司图号读取失败"
                                 Else
                                     报价按类别 = 报价按类别 & ",本司图号读取失败"
                                 End If
                             End If
-                            xlSheet.cells(NowRow, 13).value = 报价按类别
+                            xlApp.cells(NowRow, 13).value = 报价按类别
                         End If
                     Next
                 Else
                     NowRow = NowRow + 1
-                    xlSheet.cells(NowRow, 1).value = DrawingName
-                    xlSheet.cells(NowRow, 13).value = "未检测到有效图框"
+                    xlApp.cells(NowRow, 1).value = DrawingName
+                    xlApp.cells(NowRow, 13).value = "未检测到有效图框"
                 End If
             End Using
         Catch ex As Exception
             NowRow = NowRow + 1
-            xlSheet.cells(NowRow, 1).value = DrawingName
-            xlSheet.cells(NowRow, 13).value = "图形文件无效"
+            xlApp.cells(NowRow, 1).value = DrawingName
+            xlApp.cells(NowRow, 13).value = "图形文件无效"
         End Try
     End Sub
     '获取所有的实体参与计算
@@ -412,15 +409,14 @@ Public Class 提取数据窗体
     ''' otherwise the trimmed text.
     ''' </summary>
     Private Function Read_CAD_MouldPrice(ByVal CAD As ZY_CAD) As String
-        Dim Mc As String = ""
+        Dim 模具费用 As String = ""
         Dim jbfy_Entlist As List(Of Entity) = CAD.TextEnt.Where(Function(value)
                                                                     Dim id As ObjectId = ObjectId.Null
                                                                     If TypeOf value Is DBText Then
                                                                         Dim dbt As DBText = value
                                                                         ' Only single-line text counts; MText is never
                                                                         ' matched. Spaces around the label are ignored.
-                                                                        Dim Dbstring = Trim(dbt.TextString)
-                                                                        If Dbstring = "模具费" Then
+                                                                        If Trim(dbt.TextString) = "模具费" Then
                                                                             id = dbt.ObjectId
                                                                         End If
                                                                     End If
@@ -453,16 +449,16 @@ Public Class 提取数据窗体
             If ymfy_Entlist.Count = 1 Then                                                    '找到了模具费
                 Dim ymfyText As DBText = ymfy_Entlist(0)
                 If ymfyText.TextString.Contains("*") Then
-                    Mc = ""
+                    模具费用 = ""
                 Else
-                    Mc = Trim(ymfyText.TextString)
+                    模具费用 = Trim(ymfyText.TextString)
                 End If
             Else
-                Mc = "获取失败"
+                模具费用 = "获取失败"
             End If
         Else
-            Mc = "获取失败"
+            模具费用 = "获取失败"
         End If
-        Return Mc
+        Return 模具费用
     End Function
 End Class
